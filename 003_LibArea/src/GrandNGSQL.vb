@@ -128,7 +128,7 @@ Public Class GrandNGSQL
         Dim RowItems As New List(Of Std.FinRowItem)
         Dim ds As DataTable = Nothing
         If Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.AnyWhere Or _
-             Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Sqlite Then
+             Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.FoxPro Then
             ' OnLoadDataFile falls back to ConnectParamter.DataBase when the parameter is empty.
             ds = OnLoadDataFile(Me.CurrentSearchResult.Parameter)
         Else
@@ -282,7 +282,7 @@ Public Class GrandNGSQL
                 MainRow("DispName") = Microsoft.VisualBasic.Right(Extend.FileOperator.GetFileNameWOExt(sFile), 4)
                 dsAll.Rows.Add(MainRow)
             End If
-        ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Sqlite Then
+        ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.FoxPro Then
             ' A Sqlite source counts only when KM.DBF is in the folder; otherwise Nothing is
             ' returned.
             If Not IO.File.Exists(sFile & "\KM.DBF") Then Exit Function
@@ -399,7 +399,7 @@ Public Class GrandNGSQL
             ' gives "PUBDATA".
             If InStr(1, sServer, ",") <> 0 Then sServer = Left(sServer, InStr(1, sServer, ",") - 1)
             Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(Me.CurrentMainConfig.DataBaseType, sServer, Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
-        ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Sqlite Then
+        ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.FoxPro Then
             If Me.CurrentMainConfig.ConnectParamter.Server = "" Then Exit Function
             sServer = Me.CurrentMainConfig.ConnectParamter.Server
             Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(Me.CurrentMainConfig.DataBaseType, sServer, Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
@@ -639,7 +639,7 @@ Public Class GrandNGSQL
 
         SQL = SQL & vbCrLf & " from " & fn_TBName("z_items")
         SQL = SQL & vbCrLf & " order  by 1,2"
-        If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.FoxPro Then
             ' UCase also changes string literals, so any lower-case literal added to these queries
             ' comes out upper-case on Sqlite.
             SQL = UCase(SQL)
@@ -714,7 +714,7 @@ Public Class GrandNGSQL
             SQL = SQL & vbCrLf & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "1", "0")
             SQL = SQL & vbCrLf & "+" & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "k.kmxz='6'", "1", "0")
             SQL = SQL & vbCrLf & "+" & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "k.bm<>0", "1", "0")
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = SQL & vbCrLf & "+(select iif(Count(*)>0,1,0) from " & fn_TBName("z_projkm", "p")
                 SQL = SQL & vbCrLf & " where p.kmdm=k.kmdm)" & AppendColName("AcctProjCount")
             Else
@@ -736,7 +736,7 @@ Public Class GrandNGSQL
         ' one row. yefx is in the group because NG_DC uses it.
         SQL = SQL & vbCrLf & " group by k.kmdm,k.kmmc,k.kmxz,k.bm,k.yefx"
         SQL = SQL & vbCrLf & " Order by k.kmdm"
-        If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.FoxPro Then
             SQL = UCase(SQL)
         End If
         Return CurrentTransfer.TranData(SQL)
@@ -788,7 +788,7 @@ Public Class GrandNGSQL
         sSQL = sSQL & " and not mc is null"
         sSQL = sSQL & " and mc <> ''"
         sSQL = sSQL & " order by seq"
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then sSQL = UCase(sSQL)
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then sSQL = UCase(sSQL)
         CurrentRowItem.ItemConn.CommandText = sSQL
         dsGZKX = CurrentRowItem.ItemConn.GetDataTable
         If CheckEmpty(dsGZKX) = True Then Exit Function
@@ -844,7 +844,7 @@ Err_:
                     NG_PZType = NG_PZType & " else 'ZZ' "
                     NG_PZType = NG_PZType & " end "
             End Select
-        ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             Select Case iPZTypeID
                 Case 1
                     NG_PZType = " 'JZ' "
@@ -958,7 +958,7 @@ Err_:
         SQL = SQL & vbCrLf & ",''"
         SQL = SQL & vbCrLf & ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
         '数量
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = SQL & vbCrLf & ",0"
         ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle Then
             SQL = SQL & vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
@@ -984,7 +984,7 @@ Err_:
         SQL = SQL & vbCrLf & ",sum((" & N2Z("d.j") & " - " & N2Z("d.d") & ") * " & NG_DC("k") & ")"
 
         '数量
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = SQL & vbCrLf & ",0"
         ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle Then
             SQL = SQL & vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
@@ -1051,7 +1051,7 @@ Err_:
             ' Only project lines dated before the first day of BegPeriod count; for Year 2015 and
             ' BegPeriod 3 the bound is 2015-03-01.
             SQL = SQL & vbCrLf & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "','yyyy-mm-dd')"
-        ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = SQL & vbCrLf & " and d.pzrq < CDate('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "')"
         Else
             SQL = SQL & vbCrLf & " and d.pzrq < '" & GetBegDate(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1) & "'"
@@ -1066,7 +1066,7 @@ Err_:
         Next
 
 
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = UCase(SQL)
         End If
 
@@ -1152,7 +1152,7 @@ Err_:
             SQL = SQL & vbCrLf & ",p.pzrq" & AppendColName("MakeDate")
             SQL = SQL & vbCrLf & "," & iPeriod & AppendColName("IntPeriod")
 
-            If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.FoxPro Then
                 SQL = SQL & vbCrLf & ",''"
             Else
                 If iPZTypeID <> 5 Then
@@ -1180,7 +1180,7 @@ Err_:
             SQL = SQL & vbCrLf & AppendColName("ProjCode1")
             SQL = SQL & vbCrLf & " ,p.lxr" & AppendColName("ProjCode2")
             SQL = SQL & vbCrLf & " ,p.bmry" & AppendColName("ProjCode3")
-            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.FoxPro Then
                 SQL = SQL & vbCrLf & " ," & N2Z("p.proj", "x.proj")
             Else
                 SQL = SQL & vbCrLf & " ,p.proj"
@@ -1188,7 +1188,7 @@ Err_:
 
             SQL = SQL & vbCrLf & AppendColName("ProjCode4")
             SQL = SQL & vbCrLf & " ,p.zy" & AppendColName("Summary")
-            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.FoxPro Then
                 ' When split rows exist, the split amount wins; otherwise the voucher line amount
                 ' is used. x.id is null in that case.
                 SQL = SQL & vbCrLf & " ," & N2Z("x.j", "p.j") & AppendColName("DebitBal")
@@ -1209,7 +1209,7 @@ Err_:
 
             SQL = SQL & vbCrLf & " ,p.zdy" & AppendColName("MakeUser")
             SQL = SQL & vbCrLf & " ,p.id"
-            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.FoxPro Then
                 SQL = SQL & vbCrLf & " ,x.id"
             Else
                 SQL = SQL & vbCrLf & " ,0"
@@ -1217,7 +1217,7 @@ Err_:
 
             ' The month comes from the z_pzNN table name, so IntPeriod is the loop value.
             SQL = SQL & vbCrLf & " From " & fn_TBName("z_pz" & Format(iPeriod, "00"), "p")
-            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.FoxPro Then
                 If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.Oracle Then
                     SQL = SQL & vbCrLf & "," & fn_TBName("z_pzxm", "x")
                     SQL = SQL & vbCrLf & "," & fn_TBName("pzlxzdy", "t")
@@ -1245,7 +1245,7 @@ Err_:
         ' x.id. Any column added before position 18 shifts these numbers.
         SQL = SQL & vbCrLf & " order by 2,4,5,18 desc,19 desc"
 
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = UCase(SQL)
         End If
 
@@ -1309,7 +1309,7 @@ Err_:
             SQL = SQL & vbCrLf & " and islb=0 "
             SQL = SQL & vbCrLf & " Order by dm "
 
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then SQL = UCase(SQL)
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then SQL = UCase(SQL)
         End If
 
         Return CurrentTransfer.TranData(SQL)
@@ -1327,7 +1327,7 @@ Err_:
             ' rows with that code.
             SQL = SQL & vbCrLf & " Where dm<>'00' "
             SQL = SQL & vbCrLf & " Order by dm"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = UCase(SQL)
             End If
         End If
@@ -1361,7 +1361,7 @@ Err_:
             SQL = SQL & vbCrLf & ",1"
             SQL = SQL & vbCrLf & " from " & fn_TBName("kc_yt")
             SQL = SQL & vbCrLf & " order by 1"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = UCase(SQL)
             End If
         End If
@@ -1453,7 +1453,7 @@ Err_:
 
             Next
             SQL = SQL & vbCrLf & " ORDER BY 1,2"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then SQL = UCase(SQL)
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then SQL = UCase(SQL)
         End If
         Return CurrentTransfer.TranData(SQL)
     End Function
@@ -1469,7 +1469,7 @@ Err_:
                 ' Example: period 3 and id '25' give 3000000 - 25 + 1 = 2999976. For ids from 1 to
                 ' 1000000, each period keeps its own range, and ids count down within it.
                 SQL = SQL & vbCrLf & "SELECT " & iij & " * 1000000 - TO_NUMBER(b.id) + 1"
-            ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = SQL & vbCrLf & "SELECT " & iij & " * 1000000 - CLng(b.id) + 1"
             Else
                 SQL = SQL & vbCrLf & "SELECT " & iij & " * 1000000 - Convert(int,b.id) + 1"
@@ -1498,7 +1498,7 @@ Err_:
             SQL = SQL & vbCrLf & ",m.note" & AppendColName("ICSummary")
             SQL = SQL & vbCrLf & ",m.jzy" & AppendColName("ICMaker")
             SQL = SQL & vbCrLf & ",m.smon"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 ' If any month's tables are missing, the whole transfer ends with an empty query,
                 ' and months already added to SQL are dropped as well.
                 If fn_Check(fn_TBName("kc_dj"), "*") And fn_Check(fn_TBName("kc_mx" & Format(iij, "00"), "b"), "*") And fn_Check(fn_TBName("dwtx", "c"), "*") Then
@@ -1531,7 +1531,7 @@ Err_:
         ' 16 is m.smon, 3 the document number, 2 the type code and 1 the list ID.
         SQL = SQL & vbCrLf & " Order By 16,3,2,1 "
 
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then SQL = UCase(SQL)
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then SQL = UCase(SQL)
         Return CurrentTransfer.TranData(SQL)
     End Function
 
@@ -1580,7 +1580,7 @@ Err_:
                     ' d.mon is text and k.mon is compared as a number, so each database converts
                     ' d.mon its own way.
                     SQL = SQL & vbCrLf & " where TO_NUMBER(d.mon)=k.mon"
-                ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+                ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                     SQL = SQL & vbCrLf & " where CLng(d.mon)=k.mon"
                 Else
                     SQL = SQL & vbCrLf & " where convert(int,d.mon)=k.mon"
@@ -1596,7 +1596,7 @@ Err_:
                 ' keep the text comparison in month order.
                 SQL = SQL & vbCrLf & " and d.mon between '" & Format(CurrentRowItem.BegPeriod, "00") & "' and '" & Format(CurrentRowItem.EndPeriod, "00") & "'"
                 SQL = SQL & vbCrLf & " order by 1,2,3,4,5,k.seq"
-                If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+                If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                     SQL = UCase(SQL)
                 End If
             End If
@@ -1614,7 +1614,7 @@ Err_:
             SQL = "select * "
             SQL = SQL & vbCrLf & " from " & fn_TBName("gd_jzbz", "z")
             SQL = SQL & vbCrLf & " where z.id = 1"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = UCase(SQL)
             End If
             CurrentRowItem.ItemConn.CommandText = SQL
@@ -1642,7 +1642,7 @@ Err_:
             SQL = SQL & vbCrLf & ",d.mc" & AppendColName("FAName")
             SQL = SQL & vbCrLf & "," & GetParentCode(CurrentRowItem.ExpPara("DBType"), "d.dm", sLen, "") & AppendColName("FAParent")
             SQL = SQL & vbCrLf & "," & GetCodeLevel(CurrentRowItem.ExpPara("DBType"), "d.dm", sLen, "") & AppendColName("FALevel")
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 ' A category is detail when no other category code starts with its code; the count
                 ' includes the row itself, so 1 means detail.
                 SQL = SQL & vbCrLf & ",(select iif(count(*)>1,0,1) "
@@ -1664,7 +1664,7 @@ Err_:
         Else
             SQL = ""
         End If
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = UCase(SQL)
         End If
 
@@ -1705,7 +1705,7 @@ Err_:
         Else
             SQL = ""
         End If
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             SQL = UCase(SQL)
         End If
         Return CurrentTransfer.TranData(SQL)
@@ -1729,7 +1729,7 @@ Err_:
             SQL = SQL & vbCrLf & " where gdyy=11"
             SQL = SQL & vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
             SQL = SQL & vbCrLf & " order by 1,3"
-            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Sqlite Then
+            If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
                 SQL = UCase(SQL)
             End If
         Else

@@ -85,7 +85,7 @@ Public Class Grandi6
             Me.CurrentMainConfig.DataBaseType = spParams(1)
             ' Only ACCESS takes the database from the Parameter. For server types only the type is
             ' set here.
-            If spParams(1) = DataProvider.DbCate.ACCESS Then
+            If spParams(1) = DataProvider.DbCate.I6 Then
                 Me.CurrentMainConfig.ConnectParamter.DataBase = spParams(0)
             End If
         End If
@@ -116,11 +116,11 @@ Public Class Grandi6
             Dim dbType As String = Left(UCase(FileOperator.ReadProFile(dbPath, "Database", "Vendor")), 3) '数据库类型
             CompanyName = "i6-URP国际版"
             If dbType = "ASA" Then      'ACCESS
-                CompanyName = CompanyName & "@(" & SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.ACCESS) & ")"
+                CompanyName = CompanyName & "@(" & SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.I6) & ")"
                 ' NGSOFT is the marker that OnLoadDataFile checks for. The Parameter built here
                 ' has the form "database|type", which AutoGet splits.
                 serverName = "NGSOFT"
-                dbParam = serverName & "|" & DataProvider.DbCate.ACCESS
+                dbParam = serverName & "|" & DataProvider.DbCate.I6
             ElseIf dbType = "MSS" Then   'MSSQL
                 CompanyName = CompanyName & "@(" & SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.MSSQL) & ")"
                 ' For server databases the server name is read from the ini section whose name is
@@ -155,7 +155,7 @@ Public Class Grandi6
         Dim tmpTable As DataTable = Nothing
 
         '区分数据库装入
-        If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.ACCESS Then
+        If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
             ' For ACCESS the Parameter, NGSOFT or a file path, is passed straight to
             ' OnLoadDataFile.
             tmpTable = OnLoadDataFile(CurrentSearchResult.Parameter)
@@ -560,7 +560,7 @@ Public Class Grandi6
     Protected Overrides Function TransferProjectType() As Boolean
         Dim sSql As String = ""
         '核算项目类
-        If CurrentRowItem.ExpPara.Item("DBType") = DataProvider.DbCate.ACCESS Then
+        If CurrentRowItem.ExpPara.Item("DBType") = DataProvider.DbCate.I6 Then
             sSql = ""
             sSql += vbNewLine & " SELECT distinct 'C','Customer'"  '客户类型核算编号
             '2013-2-26 修改

@@ -88,7 +88,7 @@ Public Class Grandi6Oracle
         arr = Split(CurrentSearchResult.Parameter, "|")
         CurrentMainConfig.DataBaseType = arr(1)
         ' Only for the local database type is the first part kept, as the database name.
-        If CLng(arr(1)) = DataProvider.DbCate.Access Then
+        If CLng(arr(1)) = DataProvider.DbCate.I6 Then
             CurrentMainConfig.ConnectParamter.DataBase = arr(0)
         End If
 
@@ -120,11 +120,11 @@ Public Class Grandi6Oracle
             ' uses the fixed server "NGSOFT" instead of reading ServerName.
             Select Case Left(UCase(FileOperator.ReadProFile(sIniFile, "Database", "Vendor")), 3)
                 Case "ASA"
-                    sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.Access) & ")"
+                    sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.I6) & ")"
                     server = "NGSOFT"
                     ' The parameter built here is split on "|" in AutoGet: server first, then the
                     ' numeric type.
-                    dbType = server & "|" & DataProvider.DbCate.Access
+                    dbType = server & "|" & DataProvider.DbCate.I6
                 Case "MSS"
                     sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.sqlServer) & ")"
                     server = FileOperator.ReadProFile(sIniFile, sSupercat, "ServerName")
@@ -153,7 +153,7 @@ Public Class Grandi6Oracle
         Dim theRe As New List(Of FinRowItem)
         Dim accTable As DataTable = Nothing
         ''Categray parameter=DBNO|DBType
-        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Access Then
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
             accTable = OnLoadDataFile(CurrentSearchResult.Parameter)
         ElseIf AccountLoadCate = StdEnum.LoadCate.OnlySearchMasterDB Then
             accTable = OnLoadAcct()
@@ -523,7 +523,7 @@ Public Class Grandi6Oracle
         ' Each branch yields at most one row, and only when its table has rows for this ledger, so
         ' auxiliary types with no items are left out. The local type gets English names, the
         ' others Chinese ones.
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Access Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.I6 Then
             sqlstr = ""
             sqlstr = sqlstr + vbCrLf + " SELECT distinct 'C','Customer'"
             sqlstr = sqlstr + vbCrLf + " from " + fn_TBName("customfile", "")

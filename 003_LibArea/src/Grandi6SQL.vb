@@ -113,11 +113,11 @@ Public Class Grandi6SQL
             ' Only the first three upper-case letters of Vendor are compared.
             Select Case Left(UCase(FileOperator.ReadProFile(ConfigFile, "Database", "Vendor")), 3)
                 Case "ASA"
-                    myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.Access) + ")"
+                    myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.I6) + ")"
                     ' ASA installs get the fixed marker "NGSOFT" instead of a server name.
                     ' OnLoadDataFile checks for that marker.
                     SR = "NGSOFT"
-                    ST = SR & "|" & CStr(DataProvider.DbCate.Access)
+                    ST = SR & "|" & CStr(DataProvider.DbCate.I6)
                 Case "MSS"
                     myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.MSSQL) + ")"
                     SR = FileOperator.ReadProFile(ConfigFile, Mid, "ServerName")
@@ -145,7 +145,7 @@ Public Class Grandi6SQL
         Dim RowItem As FinRowItem
         ' Access reads a single file or the marker. Other databases list either the current
         ' install's sets or every database that looks like one.
-        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Access Then
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
             db = OnLoadDataFile(CurrentSearchResult.Parameter)
         Else
             If (MyBase.AccountLoadCate = StdEnum.LoadCate.OnlyCurrent) Then
@@ -525,7 +525,7 @@ Public Class Grandi6SQL
         ' Access gets English type names and the other databases Chinese ones. Because of
         ' "distinct", a type appears once, and only when its table has at least one row for this
         ' set.
-        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Access Then
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.I6 Then
             Str = ""
             Str = Str & vbCrLf & " SELECT distinct 'C','Customer'"
             Str = Str & vbCrLf & " from " & fn_TBName("customfile", "")

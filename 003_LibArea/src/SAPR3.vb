@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 
-Public Class SAPR3
+Partial Public Class SAPR3
     Inherits Std.LibFinCollect
 
     Private m_KTOPL As String

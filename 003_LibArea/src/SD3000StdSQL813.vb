@@ -19,7 +19,7 @@ Public Class SD3000StdSQL813
     ''' its code to that table.
     ''' </summary>
     Protected Overrides Sub Initial()
-        CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Access
+        CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.MsSql
 
         With CurrentMainConfig.CheckService
             .GLChecker.Add(New Checker(104, "subject"))

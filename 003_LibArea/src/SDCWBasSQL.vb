@@ -20,7 +20,7 @@ Public Class SDCWBasSQL
         With CurrentMainConfig
             ' Checkers are registered only here. AutoGet must not add them again, or every
             ' check row would appear twice.
-            .DataBaseType = DataProvider.DbCate.DBASE
+            .DataBaseType = DataProvider.DbCate.SQL2000
             With .CheckService
                 With .GLChecker
                     .Add(New Checker(104, "AL_SUBJECT"))

@@ -12,7 +12,7 @@ Public Class UFR9_Orcl97
 Protected Overrides Sub Initial()
     ' The database type is set here so that it is in place before any later hook opens a
     ' connection.
-    CurrentMainConfig.DataBaseType = DataProvider.DbCate.DbSQLServer
+    CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle
     ' Each entry pairs a numeric check code with the table it inspects. An empty table name
     ' registers the code without a table.
     CurrentMainConfig.CheckService.GLChecker.Add(New Checker(104, "GL_Kmxx"))

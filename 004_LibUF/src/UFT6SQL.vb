@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports Std
 
-Public Class UFT6SQL : Inherits UF9SQL
+Public Class UFT6SQL : Inherits UFU9SQL
 
     ''' <summary>
     ''' 安装成功后，数据库外文件的查找路径（注册表、快捷方式、文件等）

@@ -915,4 +915,36 @@ Public Class UFU9SQL
 
 #End Region
 
+#Region "注册表搜索"
+    ''' <summary>
+    ''' Finds the first Uninstall entry (native view, then the 32-bit view) whose DisplayName is Like
+    ''' LikeName, and gives its name, version and install folder. Nothing found leaves the arguments
+    ''' as they were. As in the other plug-ins, a version inside the name is cut from it and a
+    ''' leading V is cut from the version.
+    ''' </summary>
+    Protected Shared Sub SearchRegedit(ByVal LikeName As String, ByRef DisplayName As String, ByRef DisplayVersion As String, ByRef InstallPath As String)
+        For Each strzcb As String In New String() {"Software\Microsoft\Windows\CurrentVersion\Uninstall", "SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall"}
+            Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strzcb)
+            If regKey Is Nothing Then Continue For
+            Try
+                For Each strname As String In regKey.GetSubKeyNames()
+                    Dim myreg As Microsoft.Win32.RegistryKey = regKey.OpenSubKey(strname)
+                    Dim strtemp As String = CStr(myreg.GetValue("DisplayName", ""))
+                    If Not (strtemp Like LikeName) Then Continue For
+                    DisplayName = strtemp
+                    DisplayVersion = CStr(myreg.GetValue("DisplayVersion", "")).Trim()
+                    InstallPath = CStr(myreg.GetValue("InstallLocation", "")).Trim()
+                    If DisplayVersion <> "" Then
+                        If DisplayName.Contains(DisplayVersion) Then DisplayName = DisplayName.Replace(DisplayVersion, "").Trim()
+                        If DisplayVersion.ToUpper().StartsWith("V") Then DisplayVersion = DisplayVersion.Substring(1)
+                    End If
+                    Return
+                Next
+            Finally
+                regKey.Close()
+            End Try
+        Next
+    End Sub
+#End Region
+
 End Class
