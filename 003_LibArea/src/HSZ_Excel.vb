@@ -1499,7 +1499,7 @@ Public Class HSZ_Excel
             drn = dt.NewRow
             drn("Flag") = ""
             drn("MakeDate") = lstv(i).VchDate
-            drn("IntPeriod") = lstv(i).VchDate.Substring(4, 2)
+            drn("IntPeriod") = lstv(i).VchDate.Substring(5, 2)
             drn("VchGroup") = ""
             drn("GroupNum") = lstv(i).VchNO
             drn("AttachmentCount") = lstv(i).AttachCount
