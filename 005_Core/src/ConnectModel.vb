@@ -35,6 +35,8 @@ Namespace Core
                     Case DataProvider.DbCate.SQLite
                         Add(sb, "Data Source", DataBase)
                         Add(sb, "Version", "3")
+                        ' A missing store is an error, not a new empty file.
+                        Add(sb, "FailIfMissing", "True")
                         Add(sb, "Password", Password)
                     Case DataProvider.DbCate.SQLServer
                         Add(sb, "Data Source", If(Str(Port) = "", Server, Server & "," & Port))

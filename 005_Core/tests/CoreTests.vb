@@ -79,6 +79,7 @@ Public Class DataProviderTests
     Public Sub SQLite_ReadsRowsValuesAndReportsErrorsAsText()
         Dim file As String = Path.Combine(Path.GetTempPath(), "core_" & Guid.NewGuid.ToString("N") & ".db")
         Try
+            System.IO.File.WriteAllBytes(file, New Byte() {})
             Dim db As New DataProvider(DbCate.SQLite)
             db.ConnectStringModel = ConnectService.Instance.NewConnectionModel(DbCate.SQLite, file, "", "", "", "", "", "", "", "")
             db.CommandText = "create table Parameter (fKey text, fValue text)"

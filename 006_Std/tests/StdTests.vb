@@ -138,6 +138,7 @@ Public Class StdTests
         Dim file As String = Path.Combine(Path.GetTempPath(), "StdTests_" & Guid.NewGuid.ToString("N") & If(sqlite, ".db", ".xml"))
         Try
             If sqlite Then
+                System.IO.File.WriteAllBytes(file, New Byte() {})
                 plugin.Conn = Core.ConnectService.Instance.CreateProvider(Core.DataProvider.DbCate.SQLite, file, "")
                 plugin.Conn.CommandText = "create table acct(code text, name text); insert into acct values('1001','Cash'); insert into acct values('2001','Loan')"
                 Assert.Equal("", plugin.Conn.Execute())
