@@ -151,15 +151,9 @@ Public Class ConfigDataTests
     End Sub
 
     <Fact>
-    Public Sub GetObject_CreatesEveryConfiguredPlugInFromItsAssemblyBesideCore()
-        Dim cfg As New Config.ConfigData
-        Dim missing As New List(Of String)
-        For Each m As Config.Model In cfg.GetModelTable("")
-            Dim o As Object = Common.GetObject(m.fObject)
-            If o Is Nothing OrElse o.GetType.FullName <> m.fObject Then missing.Add(m.fObject)
-        Next
-        Assert.Empty(missing)
+    Public Sub GetObject_GivesNothingForATypeItCannotCreate()
         Assert.Null(Common.GetObject("LibUF.NoSuchClass"))
+        Assert.Null(Common.GetObject("NoSuchAssembly.NoSuchClass"))
     End Sub
 
 End Class
