@@ -120,7 +120,7 @@ Public Class GrandNGSQL
     End Function
 
     ''' <summary>
-    ''' AnyWhere and Sqlite ledgers come from a file; other types come from the catalog per year or
+    ''' AnyWhere and FoxPro ledgers come from a file; other types come from the catalog per year or
     ''' from a database scan. Returns Nothing when no ledger is found.
     ''' </summary>
     Protected Overrides Function GetAccounts() As System.Collections.Generic.List(Of Std.FinRowItem)
@@ -283,7 +283,7 @@ Public Class GrandNGSQL
                 dsAll.Rows.Add(MainRow)
             End If
         ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.FoxPro Then
-            ' A Sqlite source counts only when KM.DBF is in the folder; otherwise Nothing is
+            ' A FoxPro source counts only when KM.DBF is in the folder; otherwise Nothing is
             ' returned.
             If Not IO.File.Exists(sFile & "\KM.DBF") Then Exit Function
             MainRow = dsAll.NewRow
@@ -360,7 +360,7 @@ Public Class GrandNGSQL
             SQL = SQL & " order by OWNER "
         End If
         ' Only SQL Server, Sybase and Oracle set a query here; GetAccounts sends AnyWhere and
-        ' Sqlite to OnLoadDataFile.
+        ' FoxPro to OnLoadDataFile.
         Me.CurrentMainConfig.MainConn.CommandText = SQL
         ds = Me.CurrentMainConfig.MainConn.GetDataTable
         If CheckEmpty(ds) Then Exit Function
@@ -641,7 +641,7 @@ Public Class GrandNGSQL
         SQL = SQL & vbCrLf & " order  by 1,2"
         If CurrentRowItem.ExpPara("DBType") = Core.DataProvider.DbCate.FoxPro Then
             ' UCase also changes string literals, so any lower-case literal added to these queries
-            ' comes out upper-case on Sqlite.
+            ' comes out upper-case on FoxPro.
             SQL = UCase(SQL)
         End If
         Return CurrentTransfer.TranData(SQL)

@@ -12,7 +12,7 @@ Imports System.Security
 
 ''' <summary>
 ''' This reads an i6 installation's data. It locates the install from the registry and Database.ini,
-''' lists account sets, and builds one SQL statement per export area, written for ACCESS, SQL
+''' lists account sets, and builds one SQL statement per export area, written for I6 (ASA), SQL
 ''' Server, Sybase or Oracle.
 ''' </summary>
 Public Class Grandi6
@@ -83,7 +83,7 @@ Public Class Grandi6
             ' the database type.
             Dim spParams As Object = Split(CurrentSearchResult.Parameter, "|")
             Me.CurrentMainConfig.DataBaseType = spParams(1)
-            ' Only ACCESS takes the database from the Parameter. For server types only the type is
+            ' Only I6 (ASA) takes the database from the Parameter. For server types only the type is
             ' set here.
             If spParams(1) = DataProvider.DbCate.I6 Then
                 Me.CurrentMainConfig.ConnectParamter.DataBase = spParams(0)
@@ -115,7 +115,7 @@ Public Class Grandi6
             ' starting with ASA, MSS, SYB or ORA is matched.
             Dim dbType As String = Left(UCase(FileOperator.ReadProFile(dbPath, "Database", "Vendor")), 3) '数据库类型
             CompanyName = "i6-URP国际版"
-            If dbType = "ASA" Then      'ACCESS
+            If dbType = "ASA" Then      'I6
                 CompanyName = CompanyName & "@(" & SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.I6) & ")"
                 ' NGSOFT is the marker that OnLoadDataFile checks for. The Parameter built here
                 ' has the form "database|type", which AutoGet splits.
@@ -156,7 +156,7 @@ Public Class Grandi6
 
         '区分数据库装入
         If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
-            ' For ACCESS the Parameter, NGSOFT or a file path, is passed straight to
+            ' For I6 (ASA) the Parameter, NGSOFT or a file path, is passed straight to
             ' OnLoadDataFile.
             tmpTable = OnLoadDataFile(CurrentSearchResult.Parameter)
         Else

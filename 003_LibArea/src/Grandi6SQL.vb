@@ -143,7 +143,7 @@ Public Class Grandi6SQL
         Dim List As New List(Of FinRowItem)
         Dim db As System.Data.DataTable = Nothing, i As Integer
         Dim RowItem As FinRowItem
-        ' Access reads a single file or the marker. Other databases list either the current
+        ' I6 (ASA) reads a single file or the marker. Other databases list either the current
         ' install's sets or every database that looks like one.
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
             db = OnLoadDataFile(CurrentSearchResult.Parameter)
@@ -522,7 +522,7 @@ Public Class Grandi6SQL
     '项目类型
     Protected Overrides Function TransferProjectType() As Boolean
         Dim Str As String = ""
-        ' Access gets English type names and the other databases Chinese ones. Because of
+        ' I6 (ASA) gets English type names and the other databases Chinese ones. Because of
         ' "distinct", a type appears once, and only when its table has at least one row for this
         ' set.
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.I6 Then
