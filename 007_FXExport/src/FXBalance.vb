@@ -279,7 +279,8 @@ Public Class FXBalance
             Dim dLJDF As Double = GetNumber(dr, "FX_LJ_DF")
             Dim bItem As Boolean = GetText(dr, "ProjCode") <> ""
             For i As Integer = 1 To 6
-                bItem = bItem OrElse GetText(dr, "ProjCode" & i) <> ""
+                ' Some SQL plug-ins (AY8xSQL and others) give the item code in AcctProjTypeCode instead.
+                bItem = bItem OrElse GetText(dr, "ProjCode" & i) <> "" OrElse GetText(dr, "AcctProjTypeCode" & i) <> ""
             Next
             If bItem Then
                 If Not dictItems.ContainsKey(item.Code) Then dictItems.Add(item.Code, New Double() {0, 0, 0})
