@@ -50,7 +50,6 @@ Public Class FXBalance
         Public IsAdjust As String
         Public CurUnit As String
         Public ProjTypes(5) As String
-        Public Parent As String = ""
         Public Children As New List(Of AcctItem)
         ' Opening at the row's first period and the year's debit and credit before it.
         Public HasBeg As Boolean
@@ -153,7 +152,6 @@ Public Class FXBalance
             If iCodeLevel > 1 Then
                 Dim sParent As String = item.Code.Substring(0, mLengths(iCodeLevel - 2))
                 If mAccounts.ContainsKey(sParent) Then
-                    item.Parent = sParent
                     mAccounts(sParent).Children.Add(item)
                 End If
             End If
@@ -210,7 +208,7 @@ Public Class FXBalance
         LoadBalanceFigures(Row)
         ' Children first, so a parent with no rows of its own sums figures already complete.
         Dim lstOrder As New List(Of AcctItem)(mAccounts.Values)
-        lstOrder.Sort(Function(a, b) b.Code.Length.CompareTo(a.Code.Length))
+        lstOrder.Sort(AddressOf CompareLongerFirst)
         For Each item As AcctItem In lstOrder
             If Not item.HasBeg Then
                 For Each child As AcctItem In item.Children
@@ -238,7 +236,7 @@ Public Class FXBalance
         Dim iFirst As Integer = Math.Max(Row.BegPeriod, 1)
         Dim iLast As Integer = Math.Min(If(Row.EndPeriod < 1, 12, Row.EndPeriod), 13)
         For Each item As AcctItem In mAccounts.Values
-            If lstCFLKM.Count > 0 AndAlso Not lstCFLKM.Exists(Function(s) item.Code.StartsWith(s)) Then Continue For
+            If lstCFLKM.Count > 0 AndAlso Not StartsWithAny(item.Code, lstCFLKM) Then Continue For
             Dim d As Integer = item.Dir
             Dim dBeg As Double = item.Beg * d
             ' The year opening: the opening at the first period less what the year moved before it.
@@ -350,6 +348,23 @@ Public Class FXBalance
             End Select
         Next
     End Sub
+
+    ''' <summary>
+    ''' WriteBalance's order: the longer code first.
+    ''' </summary>
+    Private Function CompareLongerFirst(ByVal a As AcctItem, ByVal b As AcctItem) As Integer
+        Return b.Code.Length.CompareTo(a.Code.Length)
+    End Function
+
+    ''' <summary>
+    ''' Whether the code starts with one of the CFLKM codes.
+    ''' </summary>
+    Private Function StartsWithAny(ByVal sCode As String, ByVal lstCFLKM As List(Of String)) As Boolean
+        For Each s As String In lstCFLKM
+            If sCode.StartsWith(s) Then Return True
+        Next
+        Return False
+    End Function
 #End Region
 
 #Region " Voucher "
