@@ -326,7 +326,7 @@ Public Class WB_Excel
             Common.FormatValue(dr(dictIndex("AcctName")), iDataFormat.iString, Nothing, -1) = "" Then
             Exit Sub
         End If
-        If Common.FormatValue(dr(dictIndex("AcctCode")), iDataFormat.iString, Nothing, -1) = "科目编号" Then
+        If Common.FormatValue(dr(dictIndex("AcctCode")), iDataFormat.iString, Nothing, -1) = "科目编码" Then
             Exit Sub
         End If
 
