@@ -1762,8 +1762,6 @@ Public Class YD_Excel
             dr = dtb.NewRow()
             dr("AcctCode") = olstBAL(i).AcctCode
             dr("AcctCate") = getKMLB(CurrentRowItem.ExpPara("kjzd"), olstBAL(i).AcctCode)
-            ' The exported category is the first character of the account code.
-            dr("AcctCate") = olstBAL(i).AcctCode.Substring(0, 1)
             dr("AcctName") = olstBAL(i).AcctName
             ' Only 贷 gives -1. Every other value, including an unset direction, gives 1.
             dr("AcctDC") = IIf(olstBAL(i).FX = "贷", "-1", "1")
