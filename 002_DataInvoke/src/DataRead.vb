@@ -477,6 +477,7 @@ Friend Class DataRead
         ' empty Row list.
         If CheckEmpty(models) Then Return ret
         For i = 0 To models.Count - 1
+            lst = Nothing
             Dim ser As ISearch
             Try
                 ser = GetObject(models(i).fObject)

@@ -158,4 +158,29 @@ Public Class BalanceServiceTests
         Assert.DoesNotContain(lstWithout, Function(r) r.Element("softname").Value.StartsWith("TestLedger"))
     End Sub
 
+    ''' <summary>
+    ''' LibArea.AY2000SQL97 lists 安易2000ERP from HKCU\Anyi2000 for SQLServer; LibArea.AY3xDBF, next in
+    ''' order, throws on an uninstall key with an empty UninstallString and so lists nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub GetSoftWare_APlugInThatThrowsListsNothing()
+        Const sServer As String = "Anyi2000 for SQLServer"
+        Const sUninstall As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\安易账务集成系统 BalanceServiceTests"
+        Using k As RegistryKey = Registry.CurrentUser.CreateSubKey(sServer)
+            k.SetValue("ServerName", "TestServer")
+        End Using
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey(sUninstall)
+            k.SetValue("UninstallString", "")
+        End Using
+        Dim lst As List(Of XElement)
+        Try
+            lst = Rows(Reply(mService.getSoftWare()), "SoftWare")
+        Finally
+            Registry.CurrentUser.DeleteSubKeyTree(sServer)
+            Registry.LocalMachine.DeleteSubKeyTree(sUninstall)
+        End Try
+        Assert.Contains(lst, Function(r) r.Element("softcode").Value = "AY2000SQL97" AndAlso r.Element("softname").Value = "安易2000ERP")
+        Assert.DoesNotContain(lst, Function(r) r.Element("softcode").Value = "AY3xDBF" AndAlso r.Element("softname").Value = "安易2000ERP")
+    End Sub
+
 End Class
