@@ -5,8 +5,9 @@ Imports Microsoft.Win32
 
 ''' <summary>
 ''' BalanceService end to end, as a COM client calls it, over the workbooks of one
-''' LibArea.YDZ_Excel account set (data/make_workbooks.py): 示例公司, January 2023 opening, vouchers
-''' of January and February. The calls share DataResolve's singleton and jchl.db, so they run in
+''' LibArea.YDZ_Excel account set in data/: the chart of accounts, one sheet per category; the
+''' trial balance of 示例公司 for January 2023, with item rows for 1122 and 2202; the vouchers of
+''' January and February. The calls share DataResolve's singleton and jchl.db, so they run in
 ''' one collection, one at a time.
 ''' </summary>
 Public Class BalanceServiceTests
