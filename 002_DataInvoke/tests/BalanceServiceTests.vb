@@ -5,8 +5,9 @@ Imports Microsoft.Win32
 
 ''' <summary>
 ''' BalanceService end to end, as a COM client calls it, over the workbooks of one
-''' LibArea.YDZ_Excel account set (data/make_workbooks.py): 示例公司, January 2023 opening, vouchers
-''' of January and February. The calls share DataResolve's singleton and jchl.db, so they run in
+''' LibArea.YDZ_Excel account set in data/: the chart of accounts, one sheet per category; the
+''' trial balance of 示例公司 for January 2023, with item rows for 1122 and 2202; the vouchers of
+''' January and February. The calls share DataResolve's singleton and jchl.db, so they run in
 ''' one collection, one at a time.
 ''' </summary>
 Public Class BalanceServiceTests
@@ -156,6 +157,31 @@ Public Class BalanceServiceTests
         Assert.Contains(lstWith, Function(r) r.Element("softcode").Value = "JSPAcc" AndAlso r.Element("softname").Value = "TestLedger V1.0")
         Dim lstWithout = Rows(Reply(mService.getSoftWare()), "SoftWare")
         Assert.DoesNotContain(lstWithout, Function(r) r.Element("softname").Value.StartsWith("TestLedger"))
+    End Sub
+
+    ''' <summary>
+    ''' LibArea.AY2000SQL97 lists 安易2000ERP from HKCU\Anyi2000 for SQLServer; LibArea.AY3xDBF, next in
+    ''' order, throws on an uninstall key with an empty UninstallString and so lists nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub GetSoftWare_APlugInThatThrowsListsNothing()
+        Const sServer As String = "Anyi2000 for SQLServer"
+        Const sUninstall As String = "SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\安易账务集成系统 BalanceServiceTests"
+        Using k As RegistryKey = Registry.CurrentUser.CreateSubKey(sServer)
+            k.SetValue("ServerName", "TestServer")
+        End Using
+        Using k As RegistryKey = Registry.LocalMachine.CreateSubKey(sUninstall)
+            k.SetValue("UninstallString", "")
+        End Using
+        Dim lst As List(Of XElement)
+        Try
+            lst = Rows(Reply(mService.getSoftWare()), "SoftWare")
+        Finally
+            Registry.CurrentUser.DeleteSubKeyTree(sServer)
+            Registry.LocalMachine.DeleteSubKeyTree(sUninstall)
+        End Try
+        Assert.Contains(lst, Function(r) r.Element("softcode").Value = "AY2000SQL97" AndAlso r.Element("softname").Value = "安易2000ERP")
+        Assert.DoesNotContain(lst, Function(r) r.Element("softcode").Value = "AY3xDBF" AndAlso r.Element("softname").Value = "安易2000ERP")
     End Sub
 
 End Class
