@@ -222,6 +222,9 @@ Namespace Core
         End Function
 
         Friend Function Open() As DbConnection
+            ' Mono's OleDb is a stub with no factory Instance: its connection string builder raises the driver's
+            ' own error. (A stub OleDbConnection raises it too, but its finalizer throws again and ends the process.)
+            If mCate = DbCate.MSAccess AndAlso System.Data.OleDb.OleDbFactory.Instance Is Nothing Then Dim check As New System.Data.OleDb.OleDbConnectionStringBuilder(mModel.ConnectString)
             Dim conn As DbConnection = Factory().CreateConnection()
             conn.ConnectionString = mModel.ConnectString
             conn.Open()

@@ -107,6 +107,16 @@ Public Class DataProviderTests
     End Sub
 
     <Fact>
+    Public Sub MSAccess_FailsWithTheOleDbDriversOwnError()
+        Dim db As DataProvider = ConnectService.Instance.CreateProvider(DbCate.MSAccess, Path.Combine(Path.GetTempPath(), "core_none.mdb"), "")
+        db.CommandText = "select 1"
+        Dim ex As Exception = Assert.ThrowsAny(Of Exception)(Function() db.GetDataTable())
+        Assert.IsNotType(Of NullReferenceException)(ex)
+        Assert.Contains("System.Data.OleDb.", ex.StackTrace)
+        Assert.Equal(ex.Message, db.Execute())
+    End Sub
+
+    <Fact>
     Public Sub Excel_ListsSheetsAndReturnsTheCellsAsTextRows()
         Dim xls As String = Path.Combine(Path.GetDirectoryName(GetType(DataProviderTests).Assembly.Location), "CoreTestData", "Balance.xlsx")
         Dim db As DataProvider = ConnectService.Instance.CreateProvider(DbCate.Excel, xls, ";Extended Properties='Excel 8.0;HDR=NO;IMEX=1'")
