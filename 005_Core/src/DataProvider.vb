@@ -236,17 +236,13 @@ Namespace Core
             Dim text As String = If(sql, mCommandText)
             If Values IsNot Nothing AndAlso Values.Length > 0 Then
                 ' ODBC and OleDb take positional "?" markers, OracleClient takes ":name".
-                Dim names As New List(Of String)
-                text = Regex.Replace(text, "@p(\d+)\b", Function(m As Match)
-                                                            names.Add(m.Value)
-                                                            Select Case mCate
-                                                                Case DbCate.Oracle : Return ":p" & m.Groups(1).Value
-                                                                Case DbCate.SQLServer, DbCate.SQLite : Return m.Value
-                                                                Case Else : Return "?"
-                                                            End Select
-                                                        End Function)
                 Dim marker As Boolean = (mCate = DbCate.SQLServer OrElse mCate = DbCate.SQLite OrElse mCate = DbCate.Oracle)
-                If marker Then names = names.Distinct.ToList
+                Dim names As New List(Of String)
+                For Each m As Match In Regex.Matches(text, "@p(\d+)\b")
+                    If Not marker OrElse Not names.Contains(m.Value) Then names.Add(m.Value)
+                Next
+                If mCate = DbCate.Oracle Then text = Regex.Replace(text, "@p(\d+)\b", ":p$1")
+                If Not marker Then text = Regex.Replace(text, "@p(\d+)\b", "?")
                 For Each n As String In names
                     Dim p As DbParameter = cmd.CreateParameter()
                     p.ParameterName = If(mCate = DbCate.Oracle, "p" & n.Substring(2), n)

@@ -105,7 +105,10 @@ Namespace Core
             Dim items As String()
             Dim s As String = If(Levels, "").Trim
             If System.Text.RegularExpressions.Regex.IsMatch(s, "^\d+$") Then
-                items = s.Select(Function(c) c.ToString).ToArray
+                ReDim items(s.Length - 1)
+                For i As Integer = 0 To s.Length - 1
+                    items(i) = s.Substring(i, 1)
+                Next
             Else
                 items = System.Text.RegularExpressions.Regex.Split(s, "\D+")
             End If
@@ -175,7 +178,11 @@ Namespace Core
             For i As Integer = 0 To 3
                 result.Columns.Add("COL" & i, GetType(String))
             Next
-            Dim names As String() = If(Tables, "").Split(","c).Select(Function(t) t.Trim).Where(Function(t) t <> "").ToArray
+            Dim given As New List(Of String)
+            For Each t As String In If(Tables, "").Split(","c)
+                If t.Trim <> "" Then given.Add(t.Trim)
+            Next
+            Dim names As String() = given.ToArray
             Dim found As New List(Of String)
             Select Case Conn.ProviderType
                 Case DbCate.SQLServer, DbCate.Sybase
