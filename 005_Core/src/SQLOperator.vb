@@ -226,7 +226,15 @@ Namespace Core
                 For Each r As DataRow In Conn.Query(sql, t).Rows
                     these.Add(CStr(r(0)))
                 Next
-                owners = If(owners Is Nothing, these, owners.Intersect(these, StringComparer.OrdinalIgnoreCase).ToList)
+                If owners IsNot Nothing Then
+                    ' The owners that hold every table so far, each once.
+                    Dim holding As New HashSet(Of String)(these, StringComparer.OrdinalIgnoreCase)
+                    these = New List(Of String)
+                    For Each o As String In owners
+                        If holding.Remove(o) Then these.Add(o)
+                    Next
+                End If
+                owners = these
             Next
             If owners Is Nothing Then Return New List(Of String)
             owners.Sort(StringComparer.OrdinalIgnoreCase)
