@@ -35,6 +35,7 @@ Public Class AsyncHelper
         ' True makes Stoped ask the supplied object instead of checking for an open FrmProgress.
         mOutProgress = True
         mProgress = pgr
+        mStartTime = Date.Now
     End Sub
 
     Public Sub New(ByVal _FrmPara As Form,Optional ByVal iFormStyle As SysProgress.FormStyle = CType(3, SysProgress.FormStyle), Optional ByVal iAviType As SysProgress.AviType = SysProgress.AviType.iFind)
