@@ -44,7 +44,7 @@ Friend Class FrmProgress
     Private Sub ResizeForm()
         ' Rows use AutoSize, so hidden controls collapse and lblEnd moves up; its Top marks where
         ' the visible content ends.
-        Me.Height = lblEnd.Top + SystemInformation.BorderSize.Height * 2 + 5
+        Me.Height = lblEnd.Top + (Me.Height - Me.ClientSize.Height) + 5
 
         Me.Refresh()
     End Sub
@@ -67,7 +67,8 @@ Friend Class FrmProgress
                 End If
         End Select
 
-        If CheckFormStyle(SysProgress.FormStyle.iLeft_Right) Then
+        If CheckFormStyle(SysProgress.FormStyle.iLeft_Right) AndAlso
+            mAviType <> SysProgress.AviType.iNone Then
             Me.picLeftRightShow.Visible = True
             Me.picUpDownShow.Visible = False
             Me.lblNotice.TextAlign = ContentAlignment.MiddleLeft
