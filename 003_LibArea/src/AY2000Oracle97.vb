@@ -128,7 +128,7 @@ Public Class AY2000Oracle97
         Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, "anyisys")
         If AccountLoadCate = StdEnum.LoadCate.FromFin Then
             sql = "SELECT zth"
-            sql += ",rtrim(zth+'|'+ztmc)"
+            sql += ",rtrim(zth||'|'||ztmc)"
             sql += ",rtrim(ztmc) "
             sql += ",rtrim(dbname)"
             sql += " FROM  " & fn_TbName("AnyiGL")
@@ -211,7 +211,7 @@ Public Class AY2000Oracle97
     ''' <remarks></remarks>
     Private Function fn_TbName(ByVal sTable As String, Optional ByVal sAliasName As String = "") As String
         On Error Resume Next
-        fn_TbName = Me.CurrentRowItem.Name & "." & Trim(sTable)
+        fn_TbName = CStr(Me.CurrentRowItem.ExpPara.Item("dbname")) & "." & Trim(sTable)
         If sAliasName <> "" Then
             fn_TbName = fn_TbName & " " & sAliasName
         End If
@@ -238,9 +238,9 @@ Public Class AY2000Oracle97
         sSQL = "select ztbh from " & fn_TbName("GL_ZTCS")
         Me.CurrentMainConfig.MainConn.CommandText = sSQL
         gsdm = Common.FormatValue(Me.CurrentMainConfig.MainConn.GetValue, DataType:=Enums.iDataFormat.iString)
-        sSQL = "select distinct min(Left(kjqj,4)),max(Left(kjqj,4)) "
+        sSQL = "select distinct min(substr(kjqj,1,4)),max(substr(kjqj,1,4)) "
         sSQL += vbCrLf & " from " & fn_TbName("GL_Pzml")
-        sSQL += vbCrLf & " where zt <> 0 and len(kjqj) > 4"
+        sSQL += vbCrLf & " where zt <> 0 and length(kjqj) > 4"
         ' The company filter is added only when GL_ZTCS returns a non-empty ztbh.
         If gsdm <> "" Then
             sSQL += vbCrLf & " and (gsdm='' or gsdm='_' or gsdm='" & gsdm & "')"
@@ -250,7 +250,7 @@ Public Class AY2000Oracle97
 
         Me.CurrentMainConfig.MainConn.CommandText = sSQL
         data = Me.CurrentMainConfig.MainConn.GetDataTable
-        If IsNothing(data) OrElse data.Rows.Count = 0 Then
+        If IsNothing(data) OrElse data.Rows.Count = 0 OrElse IsDBNull(data.Rows(0).Item(0)) Then
             Return YearList
         End If
         startYear = Common.FormatValue(data.Rows(0).Item(0), DataType:=Enums.iDataFormat.iInteger)
@@ -277,13 +277,13 @@ Public Class AY2000Oracle97
 
         ' kjqj ends in a zero-padded two-digit period, so text ordering equals numeric ordering.
         ' With Option Strict Off, Add converts "03" to 3.
-        sSQL = "select distinct right(kjqj,2) "
+        sSQL = "select distinct substr(kjqj,5,2) "
         sSQL += " from " & fn_TbName("GL_Pzml")
         sSQL += " where zt <> 0"
         If gsdm <> "" Then
             sSQL += " and (gsdm='' or gsdm='_' or gsdm='" & gsdm & "')"
         End If
-        sSQL += " and left(kjqj,4)='" & year & "'"
+        sSQL += " and substr(kjqj,1,4)='" & year & "'"
         sSQL += " order by 1"
 
 
@@ -429,7 +429,7 @@ Public Class AY2000Oracle97
         sql += " union all"
         sql += " SELECT distinct lbdm"
         sql += " FROM " & fn_TbName("GL_Fzxlb")
-        sql += " where gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''"
+        sql += " where (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm='')"
         ' kjnd is filtered only when the column can be selected from GL_Fzxlb.
         If Me.fn_Check(fn_TbName("GL_Fzxlb"), "kjnd") Then
             sql &= " and kjnd ='" & Me.CurrentRowItem.Year & "'"
@@ -477,7 +477,7 @@ Public Class AY2000Oracle97
         sql += " SELECT distinct lbdm"
         sql += ",lbmc"
         sql += " FROM " & fn_TbName("GL_Fzxlb")
-        sql += " where gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''"
+        sql += " where (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm='')"
         If Me.fn_Check(fn_TbName("GL_Fzxlb"), "kjnd") Then
             sql &= " and kjnd ='" & Me.CurrentRowItem.Year & "'"
         End If
@@ -550,12 +550,12 @@ ErrorCat:
 
         ' The parent is the longest shorter code that prefixes this one. For 100101, with 1001
         ' present, the parent is 1001, and a top-level code gets ''.
-        sql += vbCrLf & ",(SELECT isnull(MAX(kmdm),'') FROM " & fn_TbName("GL_Kmxx") _
-            & "  WHERE rtrim(b.kmdm) LIKE rtrim(kmdm) + '%' and rtrim(b.kmdm)>rtrim(kmdm) and (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''))" & vbCr
+        sql += vbCrLf & ",(SELECT nvl(MAX(kmdm),'') FROM " & fn_TbName("GL_Kmxx") _
+            & "  WHERE rtrim(b.kmdm) LIKE rtrim(kmdm) || '%' and rtrim(b.kmdm)>rtrim(kmdm) and (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''))" & vbCr
         ' Level is the number of shorter prefixing codes plus one. 100101 under 1001 under nothing
         ' is level 2.
         sql += vbCrLf & ",(SELECT case when count(*)=0 then 1 else count(*)+1 end  FROM " & fn_TbName("GL_Kmxx") _
-            & " WHERE rtrim(b.kmdm) LIKE rtrim(kmdm) + '%' and rtrim(b.kmdm)>rtrim(kmdm) and (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''))" & vbCr
+            & " WHERE rtrim(b.kmdm) LIKE rtrim(kmdm) || '%' and rtrim(b.kmdm)>rtrim(kmdm) and (gsdm ='" & Me.CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''))" & vbCr
         sql += vbCrLf & ",max(b.kmmx)" & vbCr
         sql += vbCrLf & " FROM " & fn_TbName("GL_Kmxx", "b")
         sql += vbCrLf & " where b.gsdm ='" & Me.CurrentRowItem.Year & "' or b.gsdm='" & m_PK_Corp & "' or b.gsdm=''"
@@ -650,7 +650,7 @@ ErrorCat:
         sql += vbCrLf & " and w.KMDM=k.KMDM and w.kjnd='" & Me.CurrentRowItem.Year & "'"
         ' The balance-type code is the first two characters of the account's fzhs followed by 'B'.
         ' Each account therefore joins only the GL_fzye rows of its first auxiliary type.
-        sql += vbCrLf & " and w.yeblx= left(k.fzhs,2) +'B'"
+        sql += vbCrLf & " and w.yeblx= substr(k.fzhs,1,2) ||'B'"
         sql += vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
 
         sql += vbCrLf & vbCrLf & " Union All" & vbCrLf
@@ -686,6 +686,7 @@ ErrorCat:
     ''' </summary>
     Protected Overrides Function TransferBalanceFull() As Boolean
         Dim sql As String
+        Dim bResult As Boolean = True
         For iPeriod As Integer = Me.CurrentRowItem.BegPeriod To Me.CurrentRowItem.EndPeriod
 
             sql = "select kmdm" & AppendColName("Code")
@@ -717,7 +718,7 @@ ErrorCat:
             sql += vbCrLf & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'B' and y.kjnd='" & Me.CurrentRowItem.Year & "'"
 
             sql += vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
-            sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
             ' yefx and the current-period columns are grouped because they appear outside the sum.
             sql += vbCrLf & " group by k.kmdm,k.yefx"
             sql += vbCrLf & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
@@ -739,20 +740,20 @@ ErrorCat:
             sql += vbCrLf & "," & fn_TbName("GL_kmye y")
             sql += vbCrLf & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'S' and y.kjnd='" & Me.CurrentRowItem.Year & "'"
             sql += vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
-            sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
             sql += vbCrLf & " group by k.kmdm,k.yefx"
             sql += vbCrLf & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
             sql += vbCrLf & ") a"
             sql += vbCrLf & " group by kmdm "
             sql += vbCrLf & " order by 1,2"
             If iPeriod = Me.CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(sql)
+                bResult = Me.CurrentTransfer.TranData(sql) AndAlso bResult
             Else
-                Me.CurrentTransfer.TranData(sql, True)
+                bResult = Me.CurrentTransfer.TranData(sql, True) AndAlso bResult
             End If
         Next
 
-        Return True
+        Return bResult
     End Function
 
     ''' <summary>
@@ -885,19 +886,19 @@ ErrorCat:
 
         sql += vbCrLf & ",(select max(lbdm) "
         sql += vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        sql += vbCrLf & " where lbdm =o.lbdm"
-        sql += vbCrLf & " and o.lbdm like lbdm+'%'"
+        sql += vbCrLf & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
+        sql += vbCrLf & " and o.lbdm like lbdm||'%'"
         sql += vbCrLf & " and lbdm <>o.lbdm)" & AppendColName("FAParent")
 
         sql += vbCrLf & ",(select count(*) "
         sql += vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        sql += vbCrLf & " where lbdm =o.lbdm"
-        sql += vbCrLf & " and o.lbdm like lbdm+'%')" & AppendColName("FALevel")
+        sql += vbCrLf & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
+        sql += vbCrLf & " and o.lbdm like lbdm||'%')" & AppendColName("FALevel")
 
         sql += vbCrLf & ",(select case when count(*) >1 then 0 else 1 end "
         sql += vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        sql += vbCrLf & " where lbdm =o.lbdm"
-        sql += vbCrLf & " and lbdm like o.lbdm+'%')" & AppendColName("FAIsDetail")
+        sql += vbCrLf & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
+        sql += vbCrLf & " and lbdm like o.lbdm||'%')" & AppendColName("FAIsDetail")
 
         sql += vbCrLf & " from " & fn_TbName("FA_Gdlb o")
         sql += vbCrLf & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
