@@ -231,7 +231,7 @@ Public Class AY2000SQL95
         mDT = Me.CurrentMainConfig.MainConn.GetDataTable
 
         ' No rows returns Nothing, not an empty list.
-        If IsNothing(mDT) OrElse mDT.Rows.Count = 0 Then
+        If IsNothing(mDT) OrElse mDT.Rows.Count = 0 OrElse IsDBNull(mDT.Rows(0).Item(0)) Then
             Exit Function
         Else
             iMinYear = CInt(Common.FormatValue(mDT.Rows(0).Item(0), Enums.iDataFormat.IntegerFormat))
@@ -607,9 +607,9 @@ Public Class AY2000SQL95
             ' Only the first period's call omits the second argument True; every later period
             ' passes it.
             If i = CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(sSQL)
+                If Not Me.CurrentTransfer.TranData(sSQL) Then Return False
             Else
-                Me.CurrentTransfer.TranData(sSQL, True)
+                If Not Me.CurrentTransfer.TranData(sSQL, True) Then Return False
             End If
         Next
         Return True
@@ -632,12 +632,12 @@ Public Class AY2000SQL95
         sSQL += vbCrLf + ",m.fjzs" + AppendColName("AttachmentCount")
 
         sSQL += vbCrLf + ",b.kmdm" + AppendColName("AcctCode")
-        ' wldm goes to slot 1 when the account's fzhs contains '3', and to slot 3 when it contains
+        ' wldm goes to slot 4 when the account's fzhs contains '3', and to slot 3 when it contains
         ' '2'. An account with both gets the same code in both slots.
-        sSQL += vbCrLf + ",case when k.fzhs like '%3%' then b.wldm else '' end" + AppendColName("ProjCode1")
-        sSQL += vbCrLf + ",b.bmdm" + AppendColName("ProjCode2")
+        sSQL += vbCrLf + ",b.bmdm" + AppendColName("ProjCode1")
+        sSQL += vbCrLf + ",b.xmdm" + AppendColName("ProjCode2")
         sSQL += vbCrLf + ",case when k.fzhs like '%2%' then b.wldm else '' end" + AppendColName("ProjCode3")
-        sSQL += vbCrLf + ",b.xmdm" + AppendColName("ProjCode4")
+        sSQL += vbCrLf + ",case when k.fzhs like '%3%' then b.wldm else '' end" + AppendColName("ProjCode4")
         sSQL += vbCrLf + ",b.zy" + AppendColName("Summary")
         ' jdbz '借' marks a debit line and '贷' a credit line. Any other value leaves both sides 0.
         sSQL += vbCrLf + ",case when b.jdbz='借' then b.je else 0 end" + AppendColName("DebitBal")
