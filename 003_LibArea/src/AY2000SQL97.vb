@@ -250,7 +250,7 @@ Public Class AY2000SQL97
 
         CurrentMainConfig.MainConn.CommandText = szSQL
         ds = CurrentMainConfig.MainConn.GetDataTable
-        If CheckEmpty(ds) Then Return iResults
+        If CheckEmpty(ds) OrElse IsDBNull(ds.Rows(0)(0)) Then Return iResults
 
         iMinPeriod = FormatValue(ds.Rows(0)(0), iDataFormat.Int_Format)
         iMaxPeriod = FormatValue(ds.Rows(0)(1), iDataFormat.Int_Format)
@@ -417,7 +417,7 @@ Public Class AY2000SQL97
         szSQL = szSQL & " union all"
         szSQL = szSQL & " SELECT distinct lbdm"
         szSQL = szSQL & " FROM " & fn_TbName("GL_Fzxlb")
-        szSQL = szSQL & " where gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''"
+        szSQL = szSQL & " where (gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm='')"
         ' fn_Check also uses ItemConn.CommandText, so it has to run before the real query is
         ' assigned to it.
         If fn_Check(fn_TbName("GL_Fzxlb"), "kjnd") Then
@@ -463,7 +463,7 @@ Public Class AY2000SQL97
         szSQL = szSQL & " SELECT distinct lbdm"
         szSQL = szSQL & ",lbmc"
         szSQL = szSQL & " FROM " & fn_TbName("GL_Fzxlb")
-        szSQL = szSQL & " where gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm=''"
+        szSQL = szSQL & " where (gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & m_PK_Corp & "' or gsdm='')"
         If fn_Check(fn_TbName("GL_Fzxlb"), "kjnd") Then
             szSQL = szSQL & " and kjnd ='" & CurrentRowItem.Year & "'"
         End If
@@ -737,13 +737,13 @@ Err_Handle:
             ' Only the first period's call omits the True argument, so the first period has to
             ' stay first.
             If m = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sbegSQL)
+                If Not CurrentTransfer.TranData(sbegSQL) Then Return False
             Else
-                CurrentTransfer.TranData(sbegSQL, True)
+                If Not CurrentTransfer.TranData(sbegSQL, True) Then Return False
             End If
         Next
 
-        ' True is returned whatever TranData reports for each period.
+        ' True is returned only when TranData succeeds for every period.
         Return True
     End Function
 
@@ -878,16 +878,16 @@ Err_Handle:
         szSQL = szSQL & vbNewLine & ",lbmc" & AppendColName("FAName")
         szSQL = szSQL & vbNewLine & ",(select max(lbdm) "
         szSQL = szSQL & vbNewLine & " from " & fn_TbName("FA_Gdlb")
-        szSQL = szSQL & vbNewLine & " where lbdm =o.lbdm"
+        szSQL = szSQL & vbNewLine & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         szSQL = szSQL & vbNewLine & " and o.lbdm like lbdm+'%'"
         szSQL = szSQL & vbNewLine & " and lbdm <>o.lbdm)" & AppendColName("FAParent")
         szSQL = szSQL & vbNewLine & ",(select count(*) "
         szSQL = szSQL & vbNewLine & " from " & fn_TbName("FA_Gdlb")
-        szSQL = szSQL & vbNewLine & " where lbdm =o.lbdm"
+        szSQL = szSQL & vbNewLine & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         szSQL = szSQL & vbNewLine & " and o.lbdm like lbdm+'%')" & AppendColName("FALevel")
         szSQL = szSQL & vbNewLine & ",(select case when count(*) >1 then 0 else 1 end "
         szSQL = szSQL & vbNewLine & " from " & fn_TbName("FA_Gdlb")
-        szSQL = szSQL & vbNewLine & " where lbdm =o.lbdm"
+        szSQL = szSQL & vbNewLine & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
         szSQL = szSQL & vbNewLine & " and lbdm like o.lbdm+'%')" & AppendColName("FAIsDetail")
         szSQL = szSQL & vbNewLine & " from " & fn_TbName("FA_Gdlb o")
         szSQL = szSQL & vbNewLine & " where (gsdm='' or gsdm='_' or gsdm='" & m_PK_Corp & "')"
