@@ -216,6 +216,7 @@ Public Class AY3xDBF
         Loop
 
         If _years.Count <> 0 Then
+            bReturn = _years
         End If
         Return bReturn
 
@@ -239,6 +240,7 @@ Public Class AY3xDBF
         For ii As Integer = 0 To dt.Rows.Count - 1
             _periods.Add(dt.Rows(ii)(0))
         Next
+        bReturn = _periods
         Return bReturn
     End Function
 
@@ -370,6 +372,7 @@ Public Class AY3xDBF
         sText &= vbCrLf & " from (" & fn_TbName("kmye", "y")
         sText &= vbCrLf & " Inner Join " & fn_TbName("wlkm", "w") & " on w.KMDM like y.KMDM"
         sText &= vbCrLf & ")left join " & fn_TbName("wlsl") & " s on w.KMDM like s.KMDM and w.DWBH like s.DWBH"
+        sText &= vbCrLf & " where y.WBDM like '' or y.WBDM is null"
         sText &= vbCrLf & " group by w.KMDM,w.DWBH"
 
         ' This ORDER BY sorts the whole union by account and then project.
@@ -383,7 +386,8 @@ Public Class AY3xDBF
         Dim bReturn As Boolean = False
         Dim sText As String = ""
         ' One query is sent per period. Only the first period's call omits the True argument to
-        ' TranData, and the function returns True whatever those calls return.
+        ' TranData, and the function returns False if any of those calls fails.
+        Dim bFailed As Boolean = False
         For iPeriod As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
 
             '科目余额表
@@ -415,14 +419,14 @@ Public Class AY3xDBF
             sText &= vbCrLf & " ORDER BY 1,2"
 
             If iPeriod = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sText)
+                If Not CurrentTransfer.TranData(sText) Then bFailed = True
             Else
-                CurrentTransfer.TranData(sText, True)
+                If Not CurrentTransfer.TranData(sText, True) Then bFailed = True
             End If
 
         Next
 
-        bReturn = True
+        bReturn = Not bFailed
 
         Return bReturn
     End Function
