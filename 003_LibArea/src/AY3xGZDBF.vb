@@ -150,10 +150,10 @@ err_:
         str = Dir(SPath & "\gz*.dbf")
         Do While str <> ""
             ' Wage files are named gz plus a four-digit year plus a period, so "gz200403.dbf"
-            ' gives year 2004. Val returns 0 for non-digits, and such files are skipped. Years are
-            ' not deduplicated, so each matching file adds its year again.
+            ' gives year 2004. Val returns 0 for non-digits, and such files are skipped. Contains
+            ' keeps each year once.
             i = Val(Mid(str, 3, 4))
-            If i > 0 Then IYears.Add(i)
+            If i > 0 And Not IYears.Contains(i) Then IYears.Add(i)
             str = Dir()
         Loop
         ' When no file matches, Nothing is returned rather than an empty list.
