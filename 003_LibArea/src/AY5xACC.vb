@@ -96,7 +96,7 @@ Public Class AY5xACC
             strTemp = Lnkrder(strTemp)
             strTemp = xGetPath(strTemp)
         Else
-            strTemp = Replace(strTemp, "\" & Environment.UserName & "\", "\All Users\")
+            strTemp = Environment.GetFolderPath(Environment.SpecialFolder.Programs) & "\安易财务V5E\总账.lnk"
             If File.Exists(strTemp) Then
                 strTemp = Lnkrder(strTemp)
                 strTemp = xGetPath(strTemp)
@@ -224,10 +224,13 @@ Public Class AY5xACC
 
                         d = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.AllFile, vdt.Rows(i)(4).ToString.Trim)
                         ' qyqj is read as yyyymm: "200904" gives year "2009" and month "04". A
-                        ' value shorter than six characters throws here and stops the whole
-                        ' listing.
-                        fr.AcctInfo_UseYear = Core.Common.FormatValue(vdt.rows(i)(3), iDataFormat.String).ToString.Substring(0, 4)
-                        fr.AcctInfo_UseMonth = Core.Common.FormatValue(vdt.rows(i)(3), iDataFormat.String).ToString.Substring(4, 2)
+                        ' value shorter than six characters leaves both unset here, and the
+                        ' period lookup below then skips this company.
+                        Dim qyqj As String = Core.Common.FormatValue(vdt.rows(i)(3), iDataFormat.String).ToString
+                        If qyqj.Length >= 6 Then
+                            fr.AcctInfo_UseYear = qyqj.Substring(0, 4)
+                            fr.AcctInfo_UseMonth = qyqj.Substring(4, 2)
+                        End If
                         '取当前数据库设置
                         If Me.OnGetKingDeeOption(d, _
                         fr.AcctInfo_UseYear, fr.AcctInfo_UseMonth, fr.AcctInfo_CurrentYear, fr.AcctInfo_CurrentMonth, _
@@ -295,7 +298,7 @@ Public Class AY5xACC
                             '数据库设置获取失败，请检查数据库(账号) 
                             Continue For
                         End If
-                        fr.ExpPara.Add("path", vdt.Rows(i)(3).ToString.Trim)
+                        fr.ExpPara.Add("path", vdt.Rows(i)(4).ToString.Trim)
                         fr.ItemConn = d
 
                         datalist.Add(fr)
@@ -867,7 +870,7 @@ Public Class AY5xACC
             ' fixed at 0.
             Dim s1 As String = "(y.jfje1 - y.dfje1"
             Dim s2 As String = "(y.jfsl1 - y.dfsl1"
-            For j As Integer = 1 To Me.CurrentRowItem.BegPeriod - 1
+            For j As Integer = 2 To Me.CurrentRowItem.BegPeriod - 1
                 s1 &= " + y.jfje" & j & " - y.dfje" & j
                 s2 &= " + y.jfsl" & j & " - y.dfsl" & j
             Next
@@ -1145,13 +1148,13 @@ Public Class AY5xACC
             ' Only the first period's query is sent without the True argument; every later period
             ' passes True.
             If i = Me.CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(str)
+                If Not Me.CurrentTransfer.TranData(str) Then Return False
             Else
-                Me.CurrentTransfer.TranData(str, True)
+                If Not Me.CurrentTransfer.TranData(str, True) Then Return False
             End If
         Next
-        ' TranData results inside the loop are not checked. This therefore returns True whenever
-        ' the loop finishes, including when BegPeriod is greater than EndPeriod.
+        ' This returns False as soon as a period's TranData fails, and True when the loop
+        ' finishes, including when BegPeriod is greater than EndPeriod.
         bln = True
         Return bln
     End Function
