@@ -67,13 +67,14 @@ Public Class AY6xSQL
         SProName = ""
         SPath = ""
         SPath = System.Environment.GetFolderPath(System.Environment.SpecialFolder.Programs)
-        If SPath <> "" Then SPath = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\安易WEB版企业管理系统V6\安易V6控制台.lnk"
+        If SPath <> "" Then SPath = SPath + "\安易WEB版企业管理系统V6\安易V6控制台.lnk"
         If System.IO.File.Exists(SPath) = True Then
             SPath = Lnkrder(SPath)
             ' The shortcut points at a file, so only its folder is kept as the install path.
             SPath = xGetPath(SPath)
         Else
             SPath = Replace(SPath, "\" + System.Environment.UserName + "\", "\All Users\")
+            If System.IO.File.Exists(SPath) = False Then SPath = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\安易WEB版企业管理系统V6\安易V6控制台.lnk"
             If System.IO.File.Exists(SPath) = True Then
                 SPath = Lnkrder(SPath)
                 SPath = xGetPath(SPath)
@@ -670,9 +671,9 @@ Public Class AY6xSQL
             ' The first period goes through the one-argument call and every later period through
             ' the call with True.
             If CurrentPeriod = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(cmdText)
+                If Not CurrentTransfer.TranData(cmdText) Then Return res
             Else
-                CurrentTransfer.TranData(cmdText, True)
+                If Not CurrentTransfer.TranData(cmdText, True) Then Return res
             End If
         Next
         res = True
