@@ -228,7 +228,7 @@ ExitLine:
         CurrentMainConfig.MainConn.CommandText = mySQL
         MyGet = CurrentMainConfig.MainConn.GetDataTable()
 
-        If MyGet.Rows(0).Item(0) = "" Then
+        If MyGet Is Nothing OrElse MyGet.Rows.Count = 0 OrElse IsDBNull(MyGet.Rows(0).Item(0)) OrElse MyGet.Rows(0).Item(0) = "" Then
             Exit Sub
         End If
 
@@ -500,9 +500,9 @@ ExitLine:
         Dim strdf As String = "("
         Dim strsljf As String = "("
         Dim strsldf As String = "("
-        ' When the first month is 1 the loop below would run zero times and leave each sum as a
+        ' When the first month is 1 or less the loop below would run zero times and leave each sum as a
         ' lone "(", which is not valid SQL, so zeros are written instead.
-        If Intbegper = 1 Then
+        If Intbegper <= 1 Then
             mySQL += vbCrLf & ",0 as LJ_JF"
             mySQL += vbCrLf & ",0 as LJ_DF"
             mySQL += vbCrLf & ",0 as LJ_JF_SL"
@@ -550,7 +550,7 @@ ExitLine:
 
         Dim strfangxiang1 As String = "("
         Dim strfangxiang2 As String = "("
-        If Intbegper = 1 Then
+        If Intbegper <= 1 Then
             mySQL += vbCrLf & ",0 as wb_jje"
             mySQL += vbCrLf & ",0 as wb_dje"
         Else
@@ -772,9 +772,9 @@ ExitLine:
             ' it, so BegPeriod must stay the first value the loop sends. When BegPeriod is greater
             ' than EndPeriod nothing is sent and True is still returned.
             If i = CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(mySQL)
+                If Not Me.CurrentTransfer.TranData(mySQL) Then Return False
             Else
-                Me.CurrentTransfer.TranData(mySQL, True)
+                If Not Me.CurrentTransfer.TranData(mySQL, True) Then Return False
             End If
 
         Next
@@ -825,9 +825,9 @@ ExitLine:
         mySQL += vbCrLf & " Inner Join a_pzBody b on m.pzh=b.pzh and m.yr=b.yr and m.mon = b.mon "
         mySQL += vbCrLf & " )left join a_wb w on w.wbdm = b.wbdm and w.yr = b.yr"
         mySQL += vbCrLf & " )left join a_km k on b.kmdm=k.kmdm and b.yr =k.yr"
-        mySQL += vbCrLf & "  and m.jz <> '' "
+        mySQL += vbCrLf & " WHERE m.jz <> '' "
         mySQL += vbCrLf & " and m.sts <> '作废'"
-        mySQL += vbCrLf & " WHERE m.yr=" & CurrentRowItem.Year
+        mySQL += vbCrLf & " and m.yr=" & CurrentRowItem.Year
         mySQL += vbCrLf & " and m.mon between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
         ' Ordering by date, voucher number and then seq keeps each voucher's entry lines together
         ' and in their entered order.
