@@ -61,20 +61,19 @@ Public Class AY8xSQL
         Dim str_Path As String = ""
         Dim str_data As String = ""
 
-        ' The Programs folder is only tested for being non-empty, and the fixed all-users shortcut
-        ' path replaces it.
+        ' The shortcut is first looked for under the current user's Programs folder.
         str_Path = Environment.GetFolderPath(Environment.SpecialFolder.Programs)
         If str_Path <> "" Then
-            str_Path = "C:\ProgramData\Microsoft\Windows\Start Menu\Programs\安易WEB版ERP系统V8\安易V8控制台.lnk"
+            str_Path = str_Path & "\安易WEB版ERP系统V8\安易V8控制台.lnk"
         End If
         If System.IO.File.Exists(str_Path) = True Then
             ' This resolves the shortcut to its target, then keeps only the target's folder.
             str_Path = Lnkrder(str_Path)
             str_Path = xGetPath(str_Path)
         Else
-            ' Second try: the same path with the current user's folder segment replaced by All
-            ' Users. If that shortcut is missing too, the function returns Nothing.
-            str_Path = Replace(str_Path, "\" & Environment.UserName & "\", "\All Users\")
+            ' Second try: the same shortcut under the all-users Programs folder. If that shortcut
+            ' is missing too, the function returns Nothing.
+            str_Path = Environment.GetFolderPath(Environment.SpecialFolder.CommonPrograms) & "\安易WEB版ERP系统V8\安易V8控制台.lnk"
             If System.IO.File.Exists(str_Path) = True Then
                 str_Path = Lnkrder(str_Path)
                 str_Path = xGetPath(str_Path)
@@ -223,9 +222,8 @@ Public Class AY8xSQL
 
                     '如果不为空
                     If Core.Common.CheckEmpty(dtb_Promary) = True Then
-                        ' An empty a_dw in any database ends the scan and returns Nothing, so sets
-                        ' already collected are not returned.
-                        Exit Function
+                        ' A database with an empty a_dw is skipped, and the scan goes on.
+                        Continue For
                     End If
                     itm = New Std.FinRowItem
                     Me.OnGetKingDeeOption( _
@@ -767,12 +765,15 @@ Public Class AY8xSQL
             ' Only the first period's call omits the second argument. Keep BegPeriod as the first
             ' pass if the loop is reordered.
             If u = Me.CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(str_SQL)
+                bll_rev = Me.CurrentTransfer.TranData(str_SQL)
             Else
-                Me.CurrentTransfer.TranData(str_SQL, True)
+                bll_rev = Me.CurrentTransfer.TranData(str_SQL, True)
+            End If
+            If Not bll_rev Then
+                Return False
             End If
         Next
-        ' Returns True whatever the TranData calls return.
+        ' Returns False as soon as a TranData call fails, otherwise True.
         bll_rev = True
         Return bll_rev
     End Function
