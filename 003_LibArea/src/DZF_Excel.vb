@@ -136,7 +136,7 @@ Public Class DZF_Excel
                     ' "余额表_" in the file name. Example: "…余额表_2017…" gives 2017. Non-digits there
                     ' make CType raise.
                     Dim sheetName As String = IO.Path.GetFileNameWithoutExtension(arr(i))
-                    If sheetName.IndexOf("余额表_") > -1 AndAlso sheetName.Length > 13 Then
+                    If sheetName.IndexOf("余额表_") > -1 AndAlso sheetName.Length >= sheetName.IndexOf("余额表_") + 8 Then
                         miPeriod = CType(sheetName.Substring(sheetName.IndexOf("余额表_") + 4, 4), Integer)
                     End If
                 End If
@@ -151,12 +151,13 @@ Public Class DZF_Excel
                     hasReadYearList.Add(tempStr & miPeriod)
                 End If
 
-                ' startP is one field shared by every company-year found. The month of the last
-                ' accepted sheet decides the first period for all of them.
+                ' The month is also kept in the item's ExpPara, so GetPeriods uses the month of
+                ' the company-year being processed.
                 Me.startP = miMonth
 
 
                 dr = New FinRowItem
+                dr.ExpPara.Add("StartPeriod", miMonth)
                 dr.Code = ""
                 dr.Name = tempStr
                 dr.CompanyName = tempStr
@@ -208,6 +209,7 @@ Public Class DZF_Excel
     '获取会计期间
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         GetPeriods = New List(Of Integer)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         ' startP stays 0 when no month was parsed. Example: startP 3 gives periods 3 to 12.
         If startP = 0 Then startP = 1
         For i As Integer = startP To 12
@@ -238,6 +240,7 @@ Public Class DZF_Excel
 
         ReadVch()
         ReadForeigncurrency()
+        ReadFA()
         '读科目表
         If CType(CurrentRowItem.ExpPara.Item(AccountList), List(Of Account)).Count = 0 Then
             Throw New Exception("选择文件中未发现科目表或格式有误！")
@@ -314,7 +317,7 @@ Public Class DZF_Excel
 
                 If iPeriod = 0 Then
                     Dim sheetName As String = IO.Path.GetFileNameWithoutExtension(arr(r))
-                    If sheetName.IndexOf("余额表_") > -1 AndAlso sheetName.Length > 13 Then
+                    If sheetName.IndexOf("余额表_") > -1 AndAlso sheetName.Length >= sheetName.IndexOf("余额表_") + 8 Then
                         iPeriod = CType(sheetName.Substring(sheetName.IndexOf("余额表_") + 4, 4), Integer)
                     End If
                 End If
@@ -379,13 +382,14 @@ Public Class DZF_Excel
                 Next
 
                 ' A missing column ends the whole read, so later sheets and files are not tried.
-                ' E_D and E_C are not checked here, although AddBalRow reads them unconditionally.
                 If dict.Item("AcctCode") = -1 Then Exit Sub
                 If dict.Item("AcctName") = -1 Then Exit Sub
                 If dict.Item("B_D") = -1 Then Exit Sub
                 If dict.Item("B_C") = -1 Then Exit Sub
                 If dict.Item("D") = -1 Then Exit Sub
                 If dict.Item("C") = -1 Then Exit Sub
+                If dict.Item("E_D") = -1 Then Exit Sub
+                If dict.Item("E_C") = -1 Then Exit Sub
                 If dict.Item("Y_D") = -1 Then Exit Sub
                 If dict.Item("Y_C") = -1 Then Exit Sub
 
@@ -589,9 +593,7 @@ Public Class DZF_Excel
                     Next
                 Next
 
-                ' FZHS, KMCC and WBBZ are not checked, but AddAccountRow reads them
-                ' unconditionally. The sheet therefore needs those headers as well, or indexing
-                ' with -1 raises.
+                ' FZHS, KMCC and WBBZ are optional; AddAccountRow reads them only when found.
                 If dict.Item("AcctCode") = -1 Then Continue For
                 If dict.Item("AcctName") = -1 Then Continue For
                 If dict.Item("AcctDC") = -1 Then Continue For
@@ -621,12 +623,12 @@ Public Class DZF_Excel
             .AcctName = CStr(Common.FormatValue(dr(dictIndex("AcctName"))))
             .AcctDC = Common.FormatValue(dr(dictIndex("AcctDC"))).ToString.Trim
             .AcctLB = CStr(Common.FormatValue(dr(dictIndex("AcctLB"))))
-            .fzhs = CStr(Common.FormatValue(dr(dictIndex("FZHS"))))
-            .wbMC = CStr(Common.FormatValue(dr(dictIndex("WBBZ"))))
+            If dictIndex.Item("FZHS") <> -1 Then .fzhs = CStr(Common.FormatValue(dr(dictIndex("FZHS")))) Else .fzhs = ""
+            If dictIndex.Item("WBBZ") <> -1 Then .wbMC = CStr(Common.FormatValue(dr(dictIndex("WBBZ")))) Else .wbMC = ""
             ' wbMC and wbDM both come from the 外汇核算币种 column. WBDM is never located by the header
             ' scan.
-            .wbDM = CStr(Common.FormatValue(dr(dictIndex("WBBZ"))))
-            .JC = CStr(Common.FormatValue(dr(dictIndex("KMCC"))))
+            If dictIndex.Item("WBBZ") <> -1 Then .wbDM = CStr(Common.FormatValue(dr(dictIndex("WBBZ")))) Else .wbDM = ""
+            If dictIndex.Item("KMCC") <> -1 Then .JC = CStr(Common.FormatValue(dr(dictIndex("KMCC")))) Else .JC = ""
 
             ' Only the exact text 是 marks quantity accounting.
             If Common.FormatValue(dr(dictIndex("isslhs"))) = "是" Then
@@ -786,6 +788,7 @@ Public Class DZF_Excel
                 If dict.Item("QCJFYB") = -1 Then Exit Sub
                 If dict.Item("BQJFYB") = -1 Then Exit Sub
                 If dict.Item("BNJFYBLJ") = -1 Then Exit Sub
+                If dict.Item("QMJFYB") = -1 Then Exit Sub
 
                 For iRow As Integer = 2 To curTArr2.Rows.Count - 1
                     AddReadForeigncurrencyRow(dict, miMonth, curTArr2.Rows(iRow))
@@ -840,7 +843,6 @@ Public Class DZF_Excel
                 .BNDFBNWLJ = CDbl(Common.FormatValue(dr(dictIndex("BNJFYBLJ") + 3), Enums.iDataFormat.iNumber))
             End If
 
-            ' QMJFYB is not among the required columns, but it is read unconditionally here.
             .QMJFYB = CDbl(Common.FormatValue(dr(dictIndex("QMJFYB")), Enums.iDataFormat.iNumber))
             .QMJFBWB = CDbl(Common.FormatValue(dr(dictIndex("QMJFYB") + 1), Enums.iDataFormat.iNumber))
             .QMDFYB = CDbl(Common.FormatValue(dr(dictIndex("QMJFYB") + 2), Enums.iDataFormat.iNumber))
@@ -1192,7 +1194,7 @@ Public Class DZF_Excel
             If dept Then
 
                 '----------
-                rowdata2 = New Balance(AcctFrom.iWB)
+                rowdata2 = New Balance(AcctFrom.iQty)
                 rowdata2.IntPeriod = 0
                 rowdata2.AcctCode = .KMDM
                 rowdata2.AcctName = .KMMC
@@ -1388,7 +1390,7 @@ Public Class DZF_Excel
             .AttachCount = 0
             .Summary = CStr(Common.FormatValue(dr(3)))
             ' 用于计算期间加载 
-            billMonth = CType(Common.FormatValue(.VchDate.Substring(6, 2), Enums.iDataFormat.iInteger), Integer)
+            billMonth = CType(Common.FormatValue(.VchDate.Substring(5, 2), Enums.iDataFormat.iInteger), Integer)
             '记录该单位最大的月份 结转最大月份+1			20160912
             CurrentRowItem.AcctInfo_CurrentMonth = IIf(billMonth > CurrentRowItem.AcctInfo_CurrentMonth, billMonth, CurrentRowItem.AcctInfo_CurrentMonth)
             .AcctCode = CStr(Common.FormatValue(dr(4)))
@@ -1710,7 +1712,7 @@ Public Class DZF_Excel
             ' balance. So filled slots must have no gaps.
             If vc.Item(i).ProjCode1 = "" Then Continue For
             ' Each project code is written once per type, even when many balances refer to it.
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode1).Contains(vc.Item(i).ProjCode1) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode1) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode1).Contains(vc.Item(i).ProjCode1) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode1
                 dr("ProjCode") = vc.Item(i).ProjCode1
@@ -1725,7 +1727,7 @@ Public Class DZF_Excel
 
 
             If vc.Item(i).ProjCode2 = "" Then Continue For
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode2).Contains(vc.Item(i).ProjCode2) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode2) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode2).Contains(vc.Item(i).ProjCode2) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode2
                 dr("ProjCode") = vc.Item(i).ProjCode2
@@ -1739,7 +1741,7 @@ Public Class DZF_Excel
             End If
 
             If vc.Item(i).ProjCode3 = "" Then Continue For
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode3).Contains(vc.Item(i).ProjCode3) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode3) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode3).Contains(vc.Item(i).ProjCode3) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode3
                 dr("ProjCode") = vc.Item(i).ProjCode3
@@ -1753,7 +1755,7 @@ Public Class DZF_Excel
             End If
 
             If vc.Item(i).ProjCode4 = "" Then Continue For
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode4).Contains(vc.Item(i).ProjCode4) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode4) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode4).Contains(vc.Item(i).ProjCode4) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode4
                 dr("ProjCode") = vc.Item(i).ProjCode4
@@ -1767,7 +1769,7 @@ Public Class DZF_Excel
             End If
 
             If vc.Item(i).ProjCode5 = "" Then Continue For
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode5).Contains(vc.Item(i).ProjCode5) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode5) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode5).Contains(vc.Item(i).ProjCode5) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode5
                 dr("ProjCode") = vc.Item(i).ProjCode5
@@ -1781,7 +1783,7 @@ Public Class DZF_Excel
             End If
 
             If vc.Item(i).ProjCode6 = "" Then Continue For
-            If Not projCodes.Item(vc.Item(i).ProjTypeCode6).Contains(vc.Item(i).ProjCode6) Then
+            If Not String.IsNullOrEmpty(vc.Item(i).ProjTypeCode6) AndAlso Not projCodes.Item(vc.Item(i).ProjTypeCode6).Contains(vc.Item(i).ProjCode6) Then
                 dr = dt.NewRow
                 dr("ProjTypeCode") = vc.Item(i).ProjTypeCode6
                 dr("ProjCode") = vc.Item(i).ProjCode6
