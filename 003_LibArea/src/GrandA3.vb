@@ -206,7 +206,7 @@ Public Class GrandA3
         Dim row As DataRow
         ' An empty path falls back to the configured database.
         If sFile = "" Then sFile = (Me.CurrentMainConfig.ConnectParamter.DataBase)
-        If UCase(sFile) = "NGSOFT" Then
+        If UCase(Split(sFile, "|")(0)) = "NGSOFT" Then
             OnLoadDataFile = OnLoadAcct()
             Exit Function
         End If
@@ -261,7 +261,7 @@ Public Class GrandA3
             If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.SQLServer Then
                 Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(DataProvider.DbCate.SQLServer, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
             Else 'sybase
-                Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(DataProvider.DbCate.SQLServer, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
+                Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(DataProvider.DbCate.Sybase, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
             End If
             sSQL = " Select name "
             sSQL &= " from sysdatabases "
@@ -288,6 +288,7 @@ Public Class GrandA3
             End If
         ElseIf Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
             Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(DataProvider.DbCate.Oracle, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
+            m_DBName = ""
 
             ' On Oracle, each owner that holds ACCPER counts as one account set.
             sSQL = " select distinct OWNER "
@@ -406,10 +407,14 @@ LoadDataFile:
     ''' <param name="sAliasName">别名</param>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' On Oracle the name is schema-qualified: fn_TBName("accper", "u") gives "NGSoft.accper u"
-        ' after OnLoadAcct, and "accper u" otherwise. The branch follows the main config's type,
-        ' not the row's DBType.
+        ' after OnLoadAcct, and uses the chosen owner in multi-account mode. The branch follows the
+        ' main config's type, not the row's DBType.
         If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
-            fn_TBName = m_DBName & "." & sTableName
+            If m_DBName = "" Then
+                fn_TBName = CurrentRowItem.Name & "." & sTableName
+            Else
+                fn_TBName = m_DBName & "." & sTableName
+            End If
         Else
             fn_TBName = sTableName
         End If
@@ -434,7 +439,7 @@ LoadDataFile:
         Dim tableYears As DataTable
         ' Style 102 renders the date as yyyy.mm.dd, so the first four characters are the year.
         ' Only gl_trn01 is read, so the years come from period-1 vouchers alone.
-        sSQL = "select distinct " & SQLOperator.GetSQLSubString(CInt(CurrentRowItem.ExpPara("DBType")), "convert(varchar(10),tr_date,102)", 1, 4) '这里为了考虑多库导入
+        sSQL = "select distinct " & SQLOperator.GetSQLSubString(CInt(CurrentRowItem.ExpPara("DBType")), CStr(IIf(CInt(CurrentRowItem.ExpPara("DBType")) = DataProvider.DbCate.Oracle, "to_char(tr_date,'yyyy.mm.dd')", "convert(varchar(10),tr_date,102)")), 1, 4) '这里为了考虑多库导入
         sSQL &= vbCrLf & " from " & fn_TBName("gl_trn01")
         sSQL &= vbCrLf & " order by 1"
         CurrentRowItem.ItemConn.CommandText = sSQL
@@ -478,7 +483,7 @@ LoadDataFile:
     Private Function A3_Option(sID As String) As String
         Dim sSQL As String
         Dim tableOption As DataTable
-        sSQL = "select title from gl_def where id = " & sID
+        sSQL = "select title from " & fn_TBName("gl_def") & " where id = " & sID
         CurrentRowItem.ItemConn.CommandText = sSQL
         tableOption = CurrentRowItem.ItemConn.GetDataTable
         ' Requires at least one gl_def row with this id; with none, Rows(0) throws. sID is
@@ -856,10 +861,9 @@ LoadDataFile:
             sMid = ""
             sClientDebitBalFieldName = ""
             sClientCreditBalFieldName = ""
-            ' Here the running movement starts at BegPeriod rather than period 1. For BegPeriod 3
-            ' and period 5 it adds columns 03 and 04; for the first period in the range it adds
-            ' nothing.
-            For i As Integer = CInt(CurrentRowItem.BegPeriod) To lngIntPeriod - 1
+            ' The running movement starts at period 1, as in TransferBalance. For period 5 it adds
+            ' columns 01 to 04; for period 1 it adds nothing.
+            For i As Integer = 1 To lngIntPeriod - 1
                 sMid &= " + " & N2Z("b.de_ap" & Format(i, "00")) & " - " & N2Z("b.cr_ap" & Format(i, "00"))
             Next
             ' Current-period movement reads the single column for this period, e.g. de_ap05 and
@@ -874,7 +878,7 @@ LoadDataFile:
             sMid = ""
             sClientDebitQtyFieldName = ""
             sClientCreditQtyFieldName = ""
-            For i As Integer = CInt(CurrentRowItem.BegPeriod) To lngIntPeriod - 1
+            For i As Integer = 1 To lngIntPeriod - 1
                 sMid &= " + " & N2Z("s.acp_ap" & Format(i, "00")) & " - " & N2Z("s.pay_ap" & Format(i, "00"))
             Next
             sClientDebitQtyFieldName = N2Z("s.acp_ap" & Format(lngIntPeriod, "00"))
@@ -903,7 +907,7 @@ LoadDataFile:
             sSQL &= vbCrLf & " Group by p.ac_code,p.ac_bala "
             sSQL &= vbCrLf & " Order by 1 "
 
-            CurrentTransfer.TranData(sSQL)
+            If Not CurrentTransfer.TranData(sSQL) Then Return False
         Next
         Return True
 
@@ -1154,12 +1158,6 @@ LoadDataFile:
         sSQL = sSQL & vbCrLf & ",b.lineid"
 
         sSQL = sSQL & vbCrLf & " FROM " & fn_TBName("billhead", "m")
-        sSQL = sSQL & vbCrLf & "," & fn_TBName("billbody", "b")
-        sSQL = sSQL & vbCrLf & "," & fn_TBName("itemdata", "i")
-        sSQL = sSQL & vbCrLf & "," & fn_TBName("enterprise", "c")
-
-        sSQL = sSQL & vbCrLf & " Where m.transid = b.transid"
-        sSQL = sSQL & vbCrLf & " and b.itemno = i.itemno"
 
         sSQL = sSQL & vbCrLf & " left join " & fn_TBName("billbody", "b") & " on m.transid = b.transid "
         sSQL = sSQL & vbCrLf & " left join " & fn_TBName("itemdata", "i") & " on b.itemno = i.itemno "
@@ -1189,6 +1187,7 @@ LoadDataFile:
 
     Protected Overrides Function TransferFA_Cate() As Boolean
         Dim sSQL As String = ""
+        Dim sCat As String = CStr(IIf(CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle, "||", "+"))
         sSQL = "select c.class_code" & AppendColName("FACode")
         sSQL &= vbCrLf & ",c.class_name" & AppendColName("FAName")
         ' The parent is the longest other class code that prefixes this one, which is also the
@@ -1196,18 +1195,18 @@ LoadDataFile:
         ' NULL.
         sSQL &= vbCrLf & ",(select max(class_code) "
         sSQL &= vbCrLf & " from " & fn_TBName("fa_class")
-        sSQL &= vbCrLf & " where c.class_code like class_code+'%'"
+        sSQL &= vbCrLf & " where c.class_code like class_code" & sCat & "'%'"
         sSQL &= vbCrLf & " and class_code <>c.class_code)" & AppendColName("FAParent")
         ' Level counts the classes whose code prefixes this one, itself included: 01 is 1, 0102 is
         ' 2, 010203 is 3.
         sSQL &= vbCrLf & ",(select count(*) "
         sSQL &= vbCrLf & " from " & fn_TBName("fa_class")
-        sSQL &= vbCrLf & " where c.class_code like class_code+'%')" & AppendColName("FALevel")
+        sSQL &= vbCrLf & " where c.class_code like class_code" & sCat & "'%')" & AppendColName("FALevel")
         ' A class is a detail only when no other class code starts with it. The count includes the
         ' class itself, hence > 1.
         sSQL &= vbCrLf & ",(select case when count(*) >1 then 0 else 1 end "
         sSQL &= vbCrLf & " from " & fn_TBName("fa_class")
-        sSQL &= vbCrLf & " where class_code like c.class_code+'%')" & AppendColName("FAIsDetail")
+        sSQL &= vbCrLf & " where class_code like c.class_code" & sCat & "'%')" & AppendColName("FAIsDetail")
         sSQL &= vbCrLf & " from " & fn_TBName("fa_class c")
         sSQL &= vbCrLf & " order by 1"
         Return CurrentTransfer.TranData(sSQL)
@@ -1242,8 +1241,8 @@ LoadDataFile:
         sSQL &= vbCrLf & ",fa_code" & AppendColName("FACardNo")
         sSQL &= vbCrLf & ",newcost" & AppendColName("FABegOrgValue")
         ' The rate is this period's depreciation over the depreciable amount; 120 / (10000 - 400)
-        ' = 0.0125. When newcost equals newremain the divisor is zero.
-        sSQL &= vbCrLf & ",newdepvalu/(newcost-newremain)" & AppendColName("FACurRate")
+        ' = 0.0125. When newcost equals newremain the rate is NULL.
+        sSQL &= vbCrLf & ",newdepvalu/nullif(newcost-newremain,0)" & AppendColName("FACurRate")
         sSQL &= vbCrLf & ",newdepvalu" & AppendColName("FACurDepr")
         sSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
         sSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
