@@ -193,7 +193,7 @@ Public Class GrandA3Anywhere
         End If
         ' "NGSOFT", compared case-insensitively, reads the company list from the server. Any other
         ' value is treated as the path of a single data file.
-        If UCase(sFile) = "NGSOFT" Then
+        If UCase(Split(sFile, "|")(0)) = "NGSOFT" Then
             aResult = OnLoadAcct()
         Else
             If System.IO.File.Exists(sFile) = True Then
@@ -924,10 +924,10 @@ Here:
             sDeAP = ""
             sDeCurAP = ""
             sCrAP = ""
-            ' The opening balance for period i adds movements from BegPeriod through i - 1 on top
-            ' of de_sum - cr_sum. For example, BegPeriod 2 and i 4 add periods 02 and 03. When i
-            ' equals BegPeriod, nothing is added.
-            For j = CurrentRowItem.BegPeriod To i - 1
+            ' The opening balance for period i adds movements from period 1 through i - 1 on top
+            ' of de_sum - cr_sum. For example, i 4 adds periods 01, 02 and 03. When i
+            ' is 1, nothing is added.
+            For j = 1 To i - 1
                 sDeAP = sDeAP & " + " & N2Z("b.de_ap" & Format(j, "00"), "0") & " - " & N2Z("b.cr_ap" & Format(j, "00"), "0")
 
             Next
@@ -951,7 +951,7 @@ Here:
             sDeAP = ""
             sDeQuAP = ""
             sCrQuAP = ""
-            For j = CurrentRowItem.BegPeriod To i - 1
+            For j = 1 To i - 1
                 sDeAP = sDeAP & " + " & N2Z("s.acp_ap" & Format(j, "00"), "0") & " - " & N2Z("s.pay_ap" & Format(j, "00"), "0")
             Next
 
@@ -991,7 +991,9 @@ Here:
             sSql = sSql & vbCrLf & " Group by p.ac_code,p.ac_bala "
             sSql = sSql & vbCrLf & " Order by 1 "
 
-            Me.CurrentTransfer.TranData(sSql)
+            If Not Me.CurrentTransfer.TranData(sSql) Then
+                Return bReturn
+            End If
         Next
         bReturn = True
         Return bReturn
@@ -1317,11 +1319,6 @@ Here:
         sSql = sSql & vbCrLf & ",m.filinpsn" & Me.AppendColName("ICMaker")
         sSql = sSql & vbCrLf & ",b.lineid"
         sSql = sSql & vbCrLf & " FROM " & fn_TBName("billhead", "m")
-        sSql = sSql & vbCrLf & "," & fn_TBName("billbody", "b")
-        sSql = sSql & vbCrLf & "," & fn_TBName("itemdata", "i")
-        sSql = sSql & vbCrLf & "," & fn_TBName("enterprise", "c")
-        sSql = sSql & vbCrLf & " Where m.transid = b.transid"
-        sSql = sSql & vbCrLf & " and b.itemno = i.itemno"
         sSql = sSql & vbCrLf & " left join " & fn_TBName("billbody", "b") & " on m.transid = b.transid "
         sSql = sSql & vbCrLf & " left join " & fn_TBName("itemdata", "i") & " on b.itemno = i.itemno "
         sSql = sSql & vbCrLf & " left join " & fn_TBName("enterprise", "c") & " on m.compno = c.compno "
@@ -1418,8 +1415,8 @@ Here:
         sSql = sSql & vbCrLf & ",fa_code" & Me.AppendColName("FACardNo")
         sSql = sSql & vbCrLf & ",newcost" & Me.AppendColName("FABegOrgValue")
         ' Example: newdepvalu 100, newcost 12000 and newremain 2000 give a rate of 100 / 10000 =
-        ' 0.01. A row where newcost equals newremain makes the divisor zero.
-        sSql = sSql & vbCrLf & ",newdepvalu/(newcost-newremain)" & Me.AppendColName("FACurRate")
+        ' 0.01. A row where newcost equals newremain gets a NULL rate.
+        sSql = sSql & vbCrLf & ",newdepvalu/nullif(newcost-newremain,0)" & Me.AppendColName("FACurRate")
         sSql = sSql & vbCrLf & ",newdepvalu" & Me.AppendColName("FACurDepr")
         sSql = sSql & vbCrLf & ",''" & Me.AppendColName("FAGroup")
         sSql = sSql & vbCrLf & ",''" & Me.AppendColName("FAGroupNum")
