@@ -346,6 +346,7 @@ Public Class GrandA3Oracle
         Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.ORACLE
 
         CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Core.DataProvider.DbCate.ORACLE, "master", CurrentMainConfig.ConnectParamter.Server, CurrentMainConfig.ConnectParamter.User, CurrentMainConfig.ConnectParamter.Password)
+        m_DBName = ""
         Dim sSQL As String = " select distinct OWNER "
         sSQL = sSQL + " from SYS.ALL_TABLES"
         ' upper() makes the table-name match independent of case; distinct keeps one row per
@@ -396,8 +397,8 @@ Public Class GrandA3Oracle
         Dim newAcctData As DataRow
 
         CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Core.DataProvider.DbCate.ORACLE, "NGSoft", CurrentMainConfig.ConnectParamter.Server, CurrentMainConfig.ConnectParamter.User, CurrentMainConfig.ConnectParamter.Password)
-        ' m_DBName is assigned only here and is the schema prefix fn_TBName puts on every table
-        ' name. It stays empty unless DataBaseType is ORACLE.
+        ' m_DBName is the schema prefix fn_TBName puts on every table name; OnLoadAcctMore clears
+        ' it, so that the chosen owner is used. It stays empty unless DataBaseType is ORACLE.
         m_DBName = IIf(CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.ORACLE, "NGSoft", "")
 
         Dim sSQL As String = "SELECT u.ucode"
@@ -472,10 +473,10 @@ Public Class GrandA3Oracle
 
     ''' <summary>
     ''' Builds "schema.table" plus an optional alias. With m_DBName "NGSoft", ("ngusers", "u") gives
-    ''' "NGSoft.ngusers u".
+    ''' "NGSoft.ngusers u". With m_DBName empty the schema is the chosen owner, CurrentRowItem.Name.
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        Dim sRet As String = m_DBName & "." & sTableName
+        Dim sRet As String = IIf(m_DBName = "", CurrentRowItem.Name, m_DBName) & "." & sTableName
 
         If sAliasName <> "" Then
             sRet = sRet & " " & sAliasName
@@ -496,9 +497,9 @@ Public Class GrandA3Oracle
         Dim lEndDate As Integer
         Dim retList As List(Of Integer) = New List(Of Integer)()
 
-        ' Takes the first four characters of each tr_date formatted with style 102, and reads only
+        ' Takes the first four characters of each tr_date formatted as yyyy.mm.dd, and reads only
         ' the period 01 voucher table.
-        Dim sSQL As String = "select distinct " + SQLOperator.GetSQLSubString(CurrentRowItem.ExpPara.Item("DBType"), "convert(varchar(10),tr_date,102)", 1, 4)
+        Dim sSQL As String = "select distinct " + SQLOperator.GetSQLSubString(CurrentRowItem.ExpPara.Item("DBType"), "to_char(tr_date,'yyyy.mm.dd')", 1, 4)
         sSQL = sSQL + vbCrLf + " from " + fn_TBName("gl_trn01")
         sSQL = sSQL + vbCrLf + " order by 1"
         CurrentRowItem.ItemConn.CommandText = sSQL
@@ -559,7 +560,7 @@ Public Class GrandA3Oracle
     ''' empty result raises an exception.
     ''' </summary>
     Private Function A3_Option(ByVal sID As String) As String
-        Dim sSQL As String = "select title from gl_def where id = " & sID
+        Dim sSQL As String = "select title from " & fn_TBName("gl_def") & " where id = " & sID
         CurrentRowItem.ItemConn.CommandText = sSQL
         Dim dt As DataTable = CurrentRowItem.ItemConn.GetDataTable
         Return dt.Rows(0)(0)
@@ -971,10 +972,10 @@ Public Class GrandA3Oracle
             sSQLTmp = ""
             sSQLD = ""
             sSQLJ = ""
-            ' The opening for period i adds only the movements from BegPeriod to i-1 on top of
-            ' bf_bala + de_sum - cr_sum. With BegPeriod 2 and i 4 it adds periods 02 and 03. When
-            ' i equals BegPeriod, nothing is added.
-            For j = CurrentRowItem.BegPeriod To i - 1
+            ' The opening for period i adds the movements of periods 01 to i-1 on top of
+            ' bf_bala + de_sum - cr_sum, as TransferBalance does. With i 4 it adds periods 01, 02
+            ' and 03. When i is 1, nothing is added.
+            For j = 1 To i - 1
                 sSQLTmp = sSQLTmp + " + " + N2Z("b.de_ap" + Format(j, "00")) + " - " + N2Z("b.cr_ap" + Format(j, "00"))
             Next
 
@@ -991,7 +992,7 @@ Public Class GrandA3Oracle
             sSQLTmp = ""
             sSQLQD = ""
             sSQLQJ = ""
-            For j = CurrentRowItem.BegPeriod To i - 1
+            For j = 1 To i - 1
                 sSQLTmp = sSQLTmp + " + " + N2Z("s.acp_ap" + Format(j, "00")) + " - " + N2Z("s.pay_ap" + Format(j, "00"))
             Next
 
@@ -1019,9 +1020,9 @@ Public Class GrandA3Oracle
             sSQL = sSQL + vbCrLf + " Group by p.ac_code,p.ac_bala "
             sSQL = sSQL + vbCrLf + " Order by 1 "
 
-            ' Each period goes to TranData as a separate batch. bRet is set to True after the loop
-            ' whatever those calls return.
-            CurrentTransfer.TranData(sSQL)
+            ' Each period goes to TranData as a separate batch. A failed batch returns False at
+            ' once; bRet is set to True after the loop only when every batch succeeded.
+            If Not CurrentTransfer.TranData(sSQL) Then Return False
 
         Next i
 
@@ -1368,12 +1369,6 @@ Public Class GrandA3Oracle
         sSQL = sSQL + vbCrLf + ",m.filinpsn" + AppendColName("ICMaker")
         sSQL = sSQL + vbCrLf + ",b.lineid"
         sSQL = sSQL + vbCrLf + " FROM " + fn_TBName("billhead", "m")
-        sSQL = sSQL + vbCrLf + "," + fn_TBName("billbody", "b")
-        sSQL = sSQL + vbCrLf + "," + fn_TBName("itemdata", "i")
-        sSQL = sSQL + vbCrLf + "," + fn_TBName("enterprise", "c")
-
-        sSQL = sSQL + vbCrLf + " Where m.transid = b.transid"
-        sSQL = sSQL + vbCrLf + " and b.itemno = i.itemno"
         sSQL = sSQL & vbCrLf & " left join " & fn_TBName("billbody", "b") & " on m.transid = b.transid "
         sSQL = sSQL & vbCrLf & " left join " & fn_TBName("itemdata", "i") & " on b.itemno = i.itemno "
         sSQL = sSQL & vbCrLf & " left join " & fn_TBName("enterprise", "c") & " on m.compno = c.compno "
@@ -1415,14 +1410,14 @@ Public Class GrandA3Oracle
         sSQL = sSQL + vbCrLf + ",c.class_name" + AppendColName("FAName")
         sSQL = sSQL + vbCrLf + ",(select max(class_code) "
         sSQL = sSQL + vbCrLf + " from " & fn_TBName("fa_class")
-        sSQL = sSQL + vbCrLf + " where c.class_code like class_code+'%'"
+        sSQL = sSQL + vbCrLf + " where c.class_code like class_code || '%'"
         sSQL = sSQL + vbCrLf + " and class_code <>c.class_code)" + AppendColName("FAParent")
         sSQL = sSQL + vbCrLf + ",(select count(*) "
         sSQL = sSQL + vbCrLf + " from " & fn_TBName("fa_class")
-        sSQL = sSQL + vbCrLf + " where c.class_code like class_code+'%')" + AppendColName("FALevel")
+        sSQL = sSQL + vbCrLf + " where c.class_code like class_code || '%')" + AppendColName("FALevel")
         sSQL = sSQL + vbCrLf + ",(select case when count(*) >1 then 0 else 1 end "
         sSQL = sSQL + vbCrLf + " from " & fn_TBName("fa_class")
-        sSQL = sSQL + vbCrLf + " where class_code like c.class_code+'%')" + AppendColName("FAIsDetail")
+        sSQL = sSQL + vbCrLf + " where class_code like c.class_code || '%')" + AppendColName("FAIsDetail")
         sSQL = sSQL + vbCrLf + " from " & fn_TBName("fa_class c")
         sSQL = sSQL + vbCrLf + " order by 1"
 
@@ -1468,9 +1463,8 @@ Public Class GrandA3Oracle
         sSQL = sSQL + vbCrLf + ",fa_code" + AppendColName("FACardNo")
         sSQL = sSQL + vbCrLf + ",newcost" + AppendColName("FABegOrgValue")
         ' FACurRate = newdepvalu / (newcost - newremain). newcost 1000, newremain 100 and
-        ' newdepvalu 9 give 0.01. When newcost equals newremain, Oracle stops the whole query with
-        ' a divide-by-zero error.
-        sSQL = sSQL + vbCrLf + ",newdepvalu/(newcost-newremain)" + AppendColName("FACurRate")
+        ' newdepvalu 9 give 0.01. When newcost equals newremain, FACurRate is NULL.
+        sSQL = sSQL + vbCrLf + ",newdepvalu/nullif(newcost-newremain,0)" + AppendColName("FACurRate")
         sSQL = sSQL + vbCrLf + ",newdepvalu" + AppendColName("FACurDepr")
         sSQL = sSQL + vbCrLf + ",''" + AppendColName("FAGroup")
         sSQL = sSQL + vbCrLf + ",''" + AppendColName("FAGroupNum")
