@@ -927,9 +927,9 @@ Public Class GrandA3SQL
             Dim DebitBal As String = ""
             Dim CreditBal As String = ""
 
-            ' Period i's opening adds movements from BegPeriod to i-1 only. With BegPeriod 3 and i
-            ' = 5, periods 03 and 04 are added; for i = BegPeriod nothing is added.
-            For k As Integer = MyBase.CurrentRowItem.BegPeriod To i - 1
+            ' Period i's opening adds movements from period 1 to i-1. With i = 5, periods 01 to
+            ' 04 are added; for i = 1 nothing is added.
+            For k As Integer = 1 To i - 1
                 QSTring = QSTring & " + " & N2Z("b.de_ap" & Format(k, "00")) & " - " & N2Z("b.cr_ap" & Format(k, "00"))
             Next
             ' Period i's own debit and credit are summed unsigned over the parent's subtree.
@@ -946,7 +946,7 @@ Public Class GrandA3SQL
             QSTring = ""
             Dim DebitQty As String = ""
             Dim CreditQty As String = ""
-            For k As Integer = MyBase.CurrentRowItem.BegPeriod To i - 1
+            For k As Integer = 1 To i - 1
                 QSTring = QSTring & " + " & N2Z("s.acp_ap" & Format(k, "00")) & " - " & N2Z("s.pay_ap" & Format(k, "00"))
             Next
             DebitQty = N2Z("s.acp_ap" & Format(i, "00"))
@@ -972,7 +972,7 @@ Public Class GrandA3SQL
             SqlString = SqlString & vbCrLf & " on b.ac_code Like p.ac_code + '%' "
             SqlString = SqlString & vbCrLf & " Group by p.ac_code,p.ac_bala "
             SqlString = SqlString & vbCrLf & " Order by 1 "
-            CurrentTransfer.TranData(SqlString)
+            If Not CurrentTransfer.TranData(SqlString) Then Return bResult
         Next i
         bResult = True
 
@@ -1385,10 +1385,9 @@ Public Class GrandA3SQL
         SQLString = SQLString & vbCrLf & ",enterdate" & AppendColName("FADate")
         SQLString = SQLString & vbCrLf & ",fa_code" & AppendColName("FACardNo")
         SQLString = SQLString & vbCrLf & ",newcost" & AppendColName("FABegOrgValue")
-        ' The rate is newdepvalu / (newcost - newremain); 50 / (10000 - 500) ≈ 0.00526. Every
-        ' selected row needs newcost different from newremain, since SQL Server rejects division
-        ' by zero.
-        SQLString = SQLString & vbCrLf & ",newdepvalu/(newcost-newremain)" & AppendColName("FACurRate")
+        ' The rate is newdepvalu / (newcost - newremain); 50 / (10000 - 500) ≈ 0.00526. A row
+        ' with newcost equal to newremain gets a NULL rate.
+        SQLString = SQLString & vbCrLf & ",newdepvalu/nullif(newcost-newremain,0)" & AppendColName("FACurRate")
         SQLString = SQLString & vbCrLf & ",newdepvalu" & AppendColName("FACurDepr")
         SQLString = SQLString & vbCrLf & ",''" & AppendColName("FAGroup")
         SQLString = SQLString & vbCrLf & ",''" & AppendColName("FAGroupNum")
