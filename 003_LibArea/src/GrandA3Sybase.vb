@@ -175,7 +175,7 @@ Public Class GrandA3Sybase
         ' An empty path falls back to the configured database.
         If sFile = "" Then sFile = CurrentMainConfig.ConnectParamter.DataBase
         If UCase(sFile) = "NGSOFT" Then
-            OnLoadAcct()
+            Return OnLoadAcct()
         Else
             If File.Exists(sFile) Then
                 Row = AcctTB.NewRow
@@ -771,9 +771,9 @@ Public Class GrandA3Sybase
             Dim sImp As String = ""
             Dim sIac As String = "", sOac As String = ""
 
-            ' Here the movements added before the current period start at BegPeriod, not at 1. For
-            ' example, BegPeriod 1 and iPER 3 add periods 1 and 2 to de_sum - cr_sum.
-            For i = CurrentRowItem.BegPeriod To iPER - 1
+            ' The movements added before the current period start at period 1, as in
+            ' TransferBalance. For example, iPER 3 adds periods 1 and 2 to de_sum - cr_sum.
+            For i = 1 To iPER - 1
                 sImp = sImp & " + " & N2Z("b.de_ap" & Format(i, "00")) & " - " & N2Z("b.cr_ap" & Format(i, "00"))
             Next
             sIac = N2Z("b.de_ap" & Format(iPER, "00"))
@@ -785,7 +785,7 @@ Public Class GrandA3Sybase
             sTmp = sTmp & vbCrLf & " * " & GetSQLCase(CInt(CurrentRowItem.ExpPara("DBType")), "p.ac_bala='1'", "1", "-1") & AppendColName("BegBal")
             sImp = ""
             Dim sIQAc As String = "", sOQAc As String = ""
-            For i = CurrentRowItem.BegPeriod To iPER - 1
+            For i = 1 To iPER - 1
                 sImp = sImp & " + " & N2Z("s.acp_ap" & Format(i, "00")) & " - " & N2Z("s.pay_ap" & Format(i, "00"))
             Next
             sIQAc = N2Z("s.acp_ap" & Format(iPER, "00"))
@@ -811,7 +811,7 @@ Public Class GrandA3Sybase
             sTmp = sTmp & vbCrLf & " Group by p.ac_code,p.ac_bala "
             sTmp = sTmp & vbCrLf & " Order by 1 "
             ' Each period is sent as a separate query rather than as one union.
-            CurrentTransfer.TranData(sTmp)
+            If Not CurrentTransfer.TranData(sTmp) Then Return Result
         Next
         Result = True
         Return Result
@@ -1075,11 +1075,6 @@ Public Class GrandA3Sybase
         sTmp = sTmp & vbCrLf & ",m.filinpsn" & AppendColName("ICMaker")
         sTmp = sTmp & vbCrLf & ",b.lineid"
         sTmp = sTmp & vbCrLf & " FROM " & fn_TBName("billhead", "m")
-        sTmp = sTmp & vbCrLf & "," & fn_TBName("billbody", "b")
-        sTmp = sTmp & vbCrLf & "," & fn_TBName("itemdata", "i")
-        sTmp = sTmp & vbCrLf & "," & fn_TBName("enterprise", "c")
-        sTmp = sTmp & vbCrLf & " Where m.transid = b.transid"
-        sTmp = sTmp & vbCrLf & " and b.itemno = i.itemno"
         sTmp = sTmp & vbCrLf & " left join " & fn_TBName("billbody", "b") & " on m.transid = b.transid "
         sTmp = sTmp & vbCrLf & " left join " & fn_TBName("itemdata", "i") & " on b.itemno = i.itemno "
         sTmp = sTmp & vbCrLf & " left join " & fn_TBName("enterprise", "c") & " on m.compno = c.compno "
@@ -1177,9 +1172,8 @@ Public Class GrandA3Sybase
         sTmp = sTmp & vbCrLf & ",fa_code" & AppendColName("FACardNo")
         sTmp = sTmp & vbCrLf & ",newcost" & AppendColName("FABegOrgValue")
         ' For example, newcost 1000, newremain 100 and newdepvalu 18 give a rate of 18 / 900 =
-        ' 0.02. Every selected row must have newcost different from newremain, or the division is
-        ' by zero.
-        sTmp = sTmp & vbCrLf & ",newdepvalu/(newcost-newremain)" & AppendColName("FACurRate")
+        ' 0.02. A row with newcost equal to newremain gets a NULL rate.
+        sTmp = sTmp & vbCrLf & ",newdepvalu/nullif(newcost-newremain,0)" & AppendColName("FACurRate")
         sTmp = sTmp & vbCrLf & ",newdepvalu" & AppendColName("FACurDepr")
         sTmp = sTmp & vbCrLf & ",''" & AppendColName("FAGroup")
         sTmp = sTmp & vbCrLf & ",''" & AppendColName("FAGroupNum")
