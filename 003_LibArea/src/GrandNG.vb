@@ -10,6 +10,11 @@ Public Class GrandNG
     Inherits LibFinCollect
 
     ''' <summary>
+    ''' Schema of the account set whose periods are being read while the account sets are loaded.
+    ''' </summary>
+    Dim sLoadDBName As String = ""
+
+    ''' <summary>
     ''' 
     ''' </summary>
     ''' <remarks></remarks>
@@ -139,7 +144,7 @@ Public Class GrandNG
         ' SQL Anywhere and Access sets come from a file, ddsGLData reads the unit and year list in
         ' PUBDATA, and everything else scans the server for user databases.
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Anywhere Or CurrentMainConfig.DataBaseType = DataProvider.DbCate.Access Then
-            dtTemp = OnLoadDataFile(CurrentSearchResult.Parameter)
+            dtTemp = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         ElseIf AccountLoadCate = Std.StdEnum.LoadCate.ddsGLData Then
             dtTemp = OnLoadAcct()
         Else
@@ -169,6 +174,7 @@ Public Class GrandNG
             ' and period fields of cItem by reference.
             vResultValue.Add(cItem)
             '因为金碟帐套中间可以调整启用期间，要处理一番
+            sLoadDBName = Common.FormatValue(dtTemp.Rows(ii)("Database"), Enums.iDataFormat.String, )
             Me.OnGetKingDeeOption(cRes, cItem.AcctInfo_UseYear, cItem.AcctInfo_UseMonth, cItem.AcctInfo_CurrentYear, cItem.AcctInfo_CurrentMonth, cItem.YearEnd)
         Next
         bResult = vResultValue
@@ -197,6 +203,8 @@ Public Class GrandNG
         FCurrPeriod = 0
         FYearEnd = 0
         Dim sSQL As String = ""
+        Dim sJZBZ As String = "z_jzbz"
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then sJZBZ = sLoadDBName & ".z_jzbz"
         ' yj01 to yj12 hold the closing date of each month. The UNION of twelve selects gives
         ' distinct values across all months.
         For ii As Integer = 1 To 12
@@ -209,7 +217,7 @@ Public Class GrandNG
             ' Convert style 102 gives yyyy.mm.dd, so characters 1 to 4 are the year: "2015.03.31"
             ' gives "2015".
             sSQL = sSQL & vbCrLf & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(ii, "00") & ",102)", 1, 4)
-            sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(ii, "00") & " is not null"
+            sSQL = sSQL & vbCrLf & " from " & sJZBZ & " where yj" & Format(ii, "00") & " is not null"
         Next
         ' With ascending order, the first row is the earliest closing year.
         sSQL = sSQL & vbCrLf & " order by 1"
@@ -231,7 +239,7 @@ Public Class GrandNG
             End If
             ' Characters 6 and 7 are the month; "2015.03.31" gives "03".
             sSQL = sSQL & vbCrLf & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(ii, "00") & ",102)", 6, 2)
-            sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(ii, "00") & " is not null"
+            sSQL = sSQL & vbCrLf & " from " & sJZBZ & " where yj" & Format(ii, "00") & " is not null"
         Next
         sSQL = sSQL & vbCrLf & " order by 1"
         dt = New DataTable
@@ -245,7 +253,7 @@ Public Class GrandNG
             FYearEnd = 1
             FCurrPeriod = 1
         Else
-            FCurrPeriod = Common.FormatValue(dt.Rows(0).Item(0), Enums.iDataFormat.Int, ) + 1
+            FCurrPeriod = Common.FormatValue(dt.Rows(dt.Rows.Count - 1).Item(0), Enums.iDataFormat.Int, ) + 1
         End If
     End Sub
 
@@ -448,8 +456,13 @@ Public Class GrandNG
         Else
             sTemp = sTemp & ",'USER'+u.dwdm+y.year"
         End If
-        sTemp = sTemp & " FROM " & fn_TBName("unit", "u")
-        sTemp = sTemp & "," & fn_TBName("year", "y")
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
+            sTemp = sTemp & " FROM PUBDATA.unit u"
+            sTemp = sTemp & ",PUBDATA.year y"
+        Else
+            sTemp = sTemp & " FROM " & fn_TBName("unit", "u")
+            sTemp = sTemp & "," & fn_TBName("year", "y")
+        End If
         sTemp = sTemp & " where u.dwdm=y.dwdm"
         sTemp = sTemp & " ORDER BY u.dwdm,y.dwdm,y.year"
         CurrentMainConfig.MainConn.CommandText = sTemp
@@ -524,6 +537,7 @@ Public Class GrandNG
             End If
             sSQL = sSQL & vbCrLf & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(ii, "00"))
         Next
+        sSQL = sSQL & vbCrLf & " order by 1"
         CurrentRowItem.ItemConn.CommandText = sSQL
         dtTemp = CurrentRowItem.ItemConn.GetDataTable
         ' When no vouchers exist, the years are taken from the closing dates in z_jzbz.
@@ -681,6 +695,7 @@ Public Class GrandNG
             'Z_Items-项目核算
             sSQL = sSQL & vbCrLf & " union all"
             sSQL = sSQL & vbCrLf & " SELECT distinct 'P','Project'"
+            sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_items")
         Else
             sSQL = sSQL & vbCrLf & " SELECT distinct 'C'" & MyBase.AppendColName("ProjTypeCode")
             sSQL = sSQL & vbCrLf & " ,'往来核算'" & MyBase.AppendColName("ProjTypeName")
@@ -1190,10 +1205,9 @@ L0:
 
             sSQL = sSQL & vbCrLf & vbCrLf & " Order By 1"
 
-            ' The TranData result is not checked.
-            Call CurrentTransfer.TranData(sSQL)
+            ' A failed period stops the loop and makes the method report failure.
+            If Not CurrentTransfer.TranData(sSQL) Then Return False
         Next
-        ' This method returns True whatever the individual calls returned.
         Return True
     End Function
 
@@ -1482,9 +1496,9 @@ L0:
                 Dim sKCJEASRDJ As String = "0"
                 Dim sKCJEASDCDJ As String = "0" '差额在此
 
-                ' Only sKCJEASRDJ and sKCJEASDCDJ of these sums reach the SELECT, and they run
-                ' over periods 1 to iPeriod inclusive.
-                For iCnt = 1 To iPeriod
+                ' Only sKCJEASRDJ and sKCJEASDCDJ of these sums reach the SELECT, and they cover
+                ' period iPeriod only, since the opening difference already covers earlier periods.
+                For iCnt = iPeriod To iPeriod
                     sKCJH = sKCJH & "+" & N2Z("ssl" & iCnt)
                     sKCSLJEASDCDJ = sKCSLJEASDCDJ & "+" & N2Z("fsl" & iCnt)
                     sKCJE = sKCJE & "+" & N2Z("jje" & iCnt)
@@ -1703,7 +1717,7 @@ L0:
                     For ii As Double = 0 To UBound(vCase) / 2 - 1
                         sSQL = sSQL & vbCrLf & "," & Val(Right(vCase(ii * 2 + 1), 2)) & "," & vCase(ii * 2 + 1)
                     Next
-                    sSQL = sSQL & vbCrLf & ",0)  '项目值" & MyBase.AppendColName("ItemValue")
+                    sSQL = sSQL & vbCrLf & ",0)" & MyBase.AppendColName("ItemValue") '项目值
                 Else
                     sSQL = sSQL & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), vCase) & MyBase.AppendColName("ItemValue")
                 End If
@@ -1779,7 +1793,6 @@ L0:
             Else
                 sSQL = sSQL & vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
             End If
-            sSQL = sSQL & vbCrLf & MyBase.AppendColName("FAIsDetail")
             sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_kp")
             ' In gd_kp, rows with islb=1 are read as categories here, and rows with islb=0 as
             ' cards in TransferFA_Card.
@@ -1789,6 +1802,7 @@ L0:
             Else
                 sSQL = sSQL & vbCrLf & " and dm like d.dm+'%')"
             End If
+            sSQL = sSQL & vbCrLf & MyBase.AppendColName("FAIsDetail")
             sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_kp", "d")
             sSQL = sSQL & vbCrLf & " where d.islb = 1"
             sSQL = sSQL & vbCrLf & " order by 1"
@@ -1842,9 +1856,9 @@ L0:
 
     Protected Overrides Function TransferFA_Depreciation() As Boolean
         Dim sSQL As String = ""
-        ' gd_mx is named without fn_TBName, so on Oracle it is not qualified with the account
-        ' set's schema.
-        If fn_Check("gd_mx", "*") Then
+        ' gd_mx is named through fn_TBName, so on Oracle it is qualified with the account set's
+        ' schema.
+        If fn_Check(fn_TBName("gd_mx"), "*") Then
             sSQL = "select MON" & MyBase.AppendColName("FAPeriod")
             sSQL = sSQL & vbCrLf & ",DT" & MyBase.AppendColName("FADate")      '将出现负期间
             sSQL = sSQL & vbCrLf & ",DM" & MyBase.AppendColName("FACardNo")
@@ -1853,7 +1867,7 @@ L0:
             sSQL = sSQL & vbCrLf & ",ZJ" & MyBase.AppendColName("FACurDepr")
             sSQL = sSQL & vbCrLf & ",''" & MyBase.AppendColName("FAGroup")
             sSQL = sSQL & vbCrLf & ",''" & MyBase.AppendColName("FAGroupNum")
-            sSQL = sSQL & vbCrLf & " from gd_mx"
+            sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_mx")
             sSQL = sSQL & vbCrLf & " where gdyy=11"
             ' MON is compared as a number, inclusive at both ends.
             sSQL = sSQL & vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
