@@ -39,6 +39,7 @@ Public Class GrandNGAcctBakTextCVS
 
 
         dt11 = OnLoadDataFile(CurrentMainConfig.ConnectParamter.DataBase)
+        If dt11 Is Nothing Then Return AccountsList
 
         Dim ai As FinRowItem
 
@@ -145,6 +146,7 @@ Public Class GrandNGAcctBakTextCVS
 
             GetDataSetting = Nothing
         Finally
+            If reader IsNot Nothing Then reader.Close()
             reader = Nothing
         End Try
     End Function
@@ -528,11 +530,11 @@ Public Class GrandNGAcctBakTextCVS
         If CurrentRowItem.ItemConn.ProviderType = DataProvider.DbCate.Cate_DBF Then
             ' Rows dated before the first day of the start month are summed, for example the first
             ' day of month 4 when BegPeriod is 4. Each provider needs its own date-literal syntax.
-            sSql += vbCrLf & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-mm-dd") & "','yyyy-mm-dd')"
+            sSql += vbCrLf & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "','yyyy-mm-dd')"
         ElseIf CurrentRowItem.ItemConn.ProviderType = DataProvider.DbCate.Cate_Access_41 Then
-            sSql += vbCrLf & " and d.pzrq < CDate('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-mm-dd") & "')"
+            sSql += vbCrLf & " and d.pzrq < CDate('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "')"
         Else
-            sSql += vbCrLf & " and d.pzrq < '" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-mm-dd") & "'"
+            sSql += vbCrLf & " and d.pzrq < '" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "'"
         End If
 
         sSql += vbCrLf & " and k.kmdm=d.kmdm"
@@ -794,6 +796,7 @@ Public Class GrandNGAcctBakTextCVS
                     sSql = sSql & vbCrLf & " on p.pzh=x.pzh"
                     sSql = sSql & vbCrLf & " and p.pzlx=x.pzlx"
                     sSql = sSql & vbCrLf & " and p.id2=x.id2"
+                    sSql = sSql & vbCrLf & " and x.mon=" & iCount
                 End If
             End If
 
