@@ -26,6 +26,10 @@ Public Class GrandNGAnyWhere
     ''' previous value, or "".
     ''' </summary>
     Private sLen As String = ""
+    ''' <summary>
+    ''' Schema of the account row being loaded, read by OnGetKingDeeOption on Oracle.
+    ''' </summary>
+    Private sLoadSchema As String = ""
 
 #Region "初始化标准核算对象"
 
@@ -152,7 +156,7 @@ Public Class GrandNGAnyWhere
         ' types list their sets either from the PUBDATA tables (Smart) or by scanning databases or
         ' schemas.
         If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.SQLAnyWhere Or Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSAccess Then
-            dtbAccount = OnLoadDataFile(CurrentSearchResult.Parameter)
+            dtbAccount = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         Else
 
             If MyBase.AccountLoadCate = Std.StdEnum.LoadCate.Smart Then
@@ -179,6 +183,7 @@ Public Class GrandNGAnyWhere
             rowItem.ItemConn = connItem
 
             resultData.Add(rowItem)
+            sLoadSchema = CStr(dtbAccount.Rows(i)("Database"))
             ' VB writes ByRef arguments back into the row's members when the call returns, so the
             ' row's year and period fields are filled here.
             OnGetKingDeeOption(connItem, rowItem.AcctInfo_UseYear, rowItem.AcctInfo_UseMonth, rowItem.AcctInfo_CurrentYear, rowItem.AcctInfo_CurrentMonth, rowItem.YearEnd)
@@ -199,6 +204,8 @@ Public Class GrandNGAnyWhere
         FCurrYear = 0
         FCurrPeriod = 0
         FYearEnd = 0
+        Dim sJzbz As String = "z_jzbz"
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSOracle Then sJzbz = sLoadSchema & "." & sJzbz
 
         sSQL = ""
         ' This builds one SELECT per column yj01 to yj12 of z_jzbz, joined with UNION. UNION
@@ -213,7 +220,7 @@ Public Class GrandNGAnyWhere
             ' With convert style 102 the date reads yyyy.mm.dd, so characters 1 to 4 are the year.
             ' For example, 2019.03.31 gives 2019.
             sSQL = sSQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 1, 4)
-            sSQL &= vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+            sSQL &= vbCrLf & " from " & sJzbz & " where yj" & Format(i, "00") & " is not null"
         Next
 
         ' The ascending sort makes row 0 the smallest value.
@@ -232,7 +239,7 @@ Public Class GrandNGAnyWhere
                 sSQL += vbCrLf & " select distinct "
             End If
             sSQL = sSQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 6, 2)
-            sSQL += vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+            sSQL += vbCrLf & " from " & sJzbz & " where yj" & Format(i, "00") & " is not null"
 
         Next
 
@@ -253,8 +260,8 @@ Public Class GrandNGAnyWhere
 
 
         Else
-            ' Otherwise the current period is one past the first month returned.
-            FCurrPeriod = FormatValue(arrData.Rows(0)(0), iDataFormat.Num) + 1
+            ' Otherwise the current period is one past the last month returned.
+            FCurrPeriod = FormatValue(arrData.Rows(arrData.Rows.Count - 1)(0), iDataFormat.Num) + 1
         End If
 
 
@@ -477,8 +484,13 @@ Public Class GrandNGAnyWhere
         Else
             sSQL &= ",'USER'+u.dwdm+y.year"
         End If
-        sSQL &= " FROM " & fn_TBName("unit", "u")
-        sSQL &= "," & fn_TBName("year", "y")
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSOracle Then
+            sSQL &= " FROM PUBDATA.unit u"
+            sSQL &= ",PUBDATA.year y"
+        Else
+            sSQL &= " FROM " & fn_TBName("unit", "u")
+            sSQL &= "," & fn_TBName("year", "y")
+        End If
         sSQL &= " where u.dwdm=y.dwdm"
         ' Rows are ordered by unit and then year, so a unit's years stay together.
         sSQL &= " ORDER BY u.dwdm,y.dwdm,y.year"
@@ -553,6 +565,7 @@ Public Class GrandNGAnyWhere
             sSQL = sSQL & vbCrLf & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(i, "00"))
 
         Next
+        sSQL &= vbCrLf & " order by 1"
 
         CurrentRowItem.ItemConn.CommandText = sSQL
         Dim rst As DataTable = CurrentRowItem.ItemConn.GetDataTable()
@@ -733,6 +746,7 @@ Public Class GrandNGAnyWhere
 
             arrSQL &= vbCrLf & " union all"
             arrSQL &= vbCrLf & " SELECT distinct 'P','Project'"
+            arrSQL &= vbCrLf & " from " & fn_TBName("z_items")
 
         Else
             arrSQL &= vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
@@ -1185,8 +1199,7 @@ L0:
 
     ''' <summary>
     ''' This sends one query per period, each with its own opening balance and that month's
-    ''' movement. The result of each TranData call is not collected, and the function returns True
-    ''' regardless.
+    ''' movement. The function returns False as soon as one TranData call fails.
     ''' </summary>
     Protected Overrides Function TransferBalanceFull() As Boolean
         Dim arrSQL As String = ""
@@ -1240,7 +1253,7 @@ L0:
 
             arrSQL &= vbCrLf & vbCrLf & " Order By 1"
 
-            Me.CurrentTransfer.TranData(arrSQL)
+            If Not Me.CurrentTransfer.TranData(arrSQL) Then Return False
         Next
         Return True
     End Function
@@ -1613,14 +1626,14 @@ L0:
                     arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
                     arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ",0)" & AppendColName("ICRecDiff")
                     arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ",0)" & AppendColName("ICSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & "+" & sQJJE & "-" & sQBSL & ",0)" & AppendColName("ICEndDiff")
+                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & "),0)" & AppendColName("ICEndDiff")
                 Else
                     arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE}) & AppendColName("ICBegDiff")
                     arrSQL &= vbCrLf & ",0" & AppendColName("ICSumRecDiff")
                     arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
                     arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0")}) & AppendColName("ICRecDiff")
                     arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0")}) & AppendColName("ICSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE & "+" & sQJJE & "-" & sQBSL}) & AppendColName("ICEndDiff")
+                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ")"}) & AppendColName("ICEndDiff")
 
                 End If
 
@@ -1797,7 +1810,7 @@ L0:
                     For i = 0 To iMax - 1
                         arrSQL &= vbCrLf & "," & Val(Right(vCase(i * 2 + 1), 2)) & "," & vCase(i * 2 + 1)
                     Next
-                    arrSQL &= vbCrLf & ",0)  '项目值" & AppendColName("ItemValue")
+                    arrSQL &= vbCrLf & ",0)" & AppendColName("ItemValue") '项目值
 
                 Else
                     ' GetSQLCase receives the whole vCase array. The trailing "0" is the value
@@ -1898,7 +1911,6 @@ L0:
             Else
                 arrSQL &= vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
             End If
-            arrSQL &= vbCrLf & AppendColName("FAIsDetail")
             arrSQL &= vbCrLf & " from " & fn_TBName("gd_kp")
             arrSQL &= vbCrLf & " where islb = 1"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
@@ -1906,6 +1918,7 @@ L0:
             Else
                 arrSQL &= vbCrLf & " and dm like d.dm+'%')"
             End If
+            arrSQL &= vbCrLf & AppendColName("FAIsDetail")
             arrSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "d")
             arrSQL &= vbCrLf & " where d.islb = 1"
 
@@ -1977,7 +1990,7 @@ L0:
     ''' </summary>
     Protected Overrides Function TransferFA_Depreciation() As Boolean
         Dim arrSQL As String = ""
-        If Me.fn_Check("gd_mx", "*") Then
+        If Me.fn_Check(fn_TBName("gd_mx"), "*") Then
             arrSQL = "select MON" & AppendColName("FAPeriod")
             arrSQL &= vbCrLf & ",DT" & AppendColName("FADate")
             arrSQL &= vbCrLf & ",DM" & AppendColName("FACardNo")
@@ -1986,7 +1999,7 @@ L0:
             arrSQL &= vbCrLf & ",ZJ" & AppendColName("FACurDepr")
             arrSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
             arrSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
-            arrSQL &= vbCrLf & " from gd_mx"
+            arrSQL &= vbCrLf & " from " & fn_TBName("gd_mx")
             arrSQL &= vbCrLf & " where gdyy=11"
             arrSQL &= vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
 
