@@ -25,6 +25,8 @@ Public Class GrandNGDBaseIII
     Dim iMaxLen As Integer
     Dim iMaxLevel As Integer
     Dim sLen As String = ""
+    '读取年度信息时使用的帐套数据库
+    Dim sOptionSchema As String = ""
 
 
     ''' <summary>
@@ -175,7 +177,7 @@ Public Class GrandNGDBaseIII
         If CurrentMainConfig.DataBaseType = DbCate.NetGroup Or CurrentMainConfig.DataBaseType = DbCate.dBase Then
             ' dBase folders and the ODBC data source are described by the parameter itself, so
             ' no server query is made.
-            oAcctData = OnLoadDataFile(CurrentSearchResult.Parameter)
+            oAcctData = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         Else
             '只能加载帐套
             '加载帐套加载年度
@@ -209,6 +211,7 @@ Public Class GrandNGDBaseIII
             ' The row is listed even when no closing data is found; its year and period values
             ' then stay 0.
             oNewRowCollection.Add(oNewRowItem)
+            sOptionSchema = FormatValue(oAcctData.Rows(X)("Database"), iDataFormat.StringType)
             '获取年度信息
             OnGetKingDeeOption(sConn1, oNewRowItem.AcctInfo_UseYear, oNewRowItem.AcctInfo_UseMonth, oNewRowItem.AcctInfo_CurrentYear, oNewRowItem.AcctInfo_CurrentMonth, oNewRowItem.YearEnd)
         Next
@@ -227,6 +230,8 @@ Public Class GrandNGDBaseIII
 
         Dim oDt As New System.Data.DataTable
         Dim sTmp As String
+        Dim sJzbz As String = "z_jzbz"
+        If CurrentMainConfig.DataBaseType = DbCate.Oracle Then sJzbz = sOptionSchema & ".z_jzbz"
 
         '起始年度	FStartYear
         '起始期间	FStartPeriod
@@ -252,7 +257,7 @@ Public Class GrandNGDBaseIII
                 sTmp &= ControlChars.NewLine & " select distinct "
             End If
             sTmp &= ControlChars.NewLine & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(X, "00") & ",102)", 1, 4)
-            sTmp &= ControlChars.NewLine & " from " & fn_TBName("z_jzbz") & " where yj" & Format(X, "00") & " is not null"
+            sTmp &= ControlChars.NewLine & " from " & sJzbz & " where yj" & Format(X, "00") & " is not null"
         Next
         sTmp &= ControlChars.NewLine & " order by 1"
         db.CommandText = sTmp
@@ -278,7 +283,7 @@ Public Class GrandNGDBaseIII
             ' Characters 6-7 of yyyy.mm.dd are the month, e.g. "03". The two-digit form keeps
             ' the text order numeric.
             sTmp &= ControlChars.NewLine & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(X, "00") & ",102)", 6, 2)
-            sTmp &= ControlChars.NewLine & " from " & fn_TBName("z_jzbz") & " where yj" & Format(X, "00") & " is not null"
+            sTmp &= ControlChars.NewLine & " from " & sJzbz & " where yj" & Format(X, "00") & " is not null"
         Next
         sTmp &= ControlChars.NewLine & " order by 1"
 
@@ -297,7 +302,7 @@ Public Class GrandNGDBaseIII
             FYearEnd = 1
             FCurrPeriod = 1
         Else
-            FCurrPeriod = FormatValue(oDt.Rows(0)(0), iDataFormat.IntegerType) + 1
+            FCurrPeriod = FormatValue(oDt.Rows(oDt.Rows.Count - 1)(0), iDataFormat.IntegerType) + 1
         End If
 
 
@@ -531,8 +536,13 @@ Public Class GrandNGDBaseIII
         Else
             sTmp &= ",'USER'+u.dwdm+y.year"
         End If
-        sTmp &= " FROM " & fn_TBName("unit", "u")
-        sTmp &= "," & fn_TBName("year", "y")
+        If CurrentMainConfig.DataBaseType = DbCate.Oracle Then
+            sTmp &= " FROM PUBDATA.unit u"
+            sTmp &= ",PUBDATA.year y"
+        Else
+            sTmp &= " FROM " & fn_TBName("unit", "u")
+            sTmp &= "," & fn_TBName("year", "y")
+        End If
         sTmp &= " where u.dwdm=y.dwdm"
 
 
@@ -620,6 +630,7 @@ Public Class GrandNGDBaseIII
             If X > 1 Then sTmp &= ControlChars.NewLine & " union "
             sTmp &= ControlChars.NewLine & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(X, "00"))
         Next
+        sTmp &= ControlChars.NewLine & " order by 1"
 
         CurrentRowItem.ItemConn.CommandText = sTmp
         oRs = CurrentRowItem.ItemConn.GetDataTable
@@ -802,6 +813,7 @@ Public Class GrandNGDBaseIII
             sSQL &= ControlChars.NewLine & " from " & fn_TBName("z_gr")
             sSQL &= ControlChars.NewLine & " union all"
             sSQL &= ControlChars.NewLine & " SELECT distinct " & "'P'" & ",'Project'"
+            sSQL &= ControlChars.NewLine & " from " & fn_TBName("z_items")
         Else
             sSQL &= ControlChars.NewLine & " SELECT distinct " & "'C'" & AppendColName("ProjTypeCode")
             sSQL &= ControlChars.NewLine & " ,'往来核算'" & AppendColName("ProjTypeName")
@@ -1278,7 +1290,7 @@ L0:
     '全年余额表
     Protected Overrides Function TransferBalanceFull() As Boolean
         ' Builds one statement per period from BegPeriod to EndPeriod and sends each on its
-        ' own. The result of each send is not checked, so this always returns True.
+        ' own. A failed send stops the loop and returns False.
         Dim sSQL As String = ""
         Dim sBebitBalField As String
         Dim sCreditBalField As String
@@ -1335,7 +1347,7 @@ L0:
             sSQL &= ControlChars.NewLine
             sSQL &= ControlChars.NewLine & " Order By 1"
 
-            CurrentTransfer.TranData(sSQL)
+            If Not CurrentTransfer.TranData(sSQL) Then Return False
         Next
 
         TransferBalanceFull = True
@@ -1691,7 +1703,7 @@ L0:
 
                     sSQL &= ControlChars.NewLine & ControlChars.NewLine & ",decode(ffid,1," & N2Z("jje" & X) & "-" & N2Z("jje_j" & X) & ",0)" & AppendColName("ICRecDiff")
                     sSQL &= ControlChars.NewLine & ControlChars.NewLine & ",decode(ffid,1," & N2Z("dje" & X) & "-" & N2Z("dje_j" & X) & ",0)" & AppendColName("ICSendDiff")
-                    sSQL &= ControlChars.NewLine & ControlChars.NewLine & ",decode(ffid,1," & sQCJE & "-" & sQCJH & "+" & sLJRKJH & "-" & sLJCKJH & ",0)" & AppendColName("ICEndDiff")
+                    sSQL &= ControlChars.NewLine & ControlChars.NewLine & ",decode(ffid,1," & sQCJE & "-" & sQCJH & "+(" & N2Z("jje" & X) & "-" & N2Z("jje_j" & X) & ")-(" & N2Z("dje" & X) & "-" & N2Z("dje_j" & X) & "),0)" & AppendColName("ICEndDiff")
                 Else
                     sSQL &= ControlChars.NewLine & ControlChars.NewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), {"ffid<>1", "0", sQCJE & "-" & sQCJH}) & AppendColName("ICBegDiff")
                     sSQL &= ControlChars.NewLine & ",0" & AppendColName("ICSumRecDiff")
@@ -1699,7 +1711,7 @@ L0:
 
                     sSQL &= ControlChars.NewLine & ControlChars.NewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), {"ffid<>1", "0", N2Z("jje" & X) & "-" & N2Z("jje_j" & X)}) & AppendColName("ICRecDiff")
                     sSQL &= ControlChars.NewLine & ControlChars.NewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), {"ffid<>1", "0", N2Z("dje" & X) & "-" & N2Z("dje_j" & X)}) & AppendColName("ICSendDiff")
-                    sSQL &= ControlChars.NewLine & ControlChars.NewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), {"ffid<>1", "0", sQCJE & "-" & sQCJH & "+" & sLJRKJH & "-" & sLJCKJH}) & AppendColName("ICEndDiff")
+                    sSQL &= ControlChars.NewLine & ControlChars.NewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), {"ffid<>1", "0", sQCJE & "-" & sQCJH & "+(" & N2Z("jje" & X) & "-" & N2Z("jje_j" & X) & ")-(" & N2Z("dje" & X) & "-" & N2Z("dje_j" & X) & ")"}) & AppendColName("ICEndDiff")
                 End If
 
                 sSQL &= ControlChars.NewLine
@@ -1951,7 +1963,6 @@ L0:
                 sSQL &= ControlChars.NewLine & ",(select case when count(*)>1 then 0 else 1 end "
             End If
 
-            sSQL &= ControlChars.NewLine & AppendColName("FAIsDetail")
             sSQL &= ControlChars.NewLine & " from " & fn_TBName("gd_kp")
             sSQL &= ControlChars.NewLine & " where islb = 1"
 
@@ -1960,6 +1971,7 @@ L0:
             Else
                 sSQL &= ControlChars.NewLine & " and dm like d.dm+'%')"
             End If
+            sSQL &= ControlChars.NewLine & AppendColName("FAIsDetail")
 
             sSQL &= ControlChars.NewLine & " from " & fn_TBName("gd_kp", "d")
             sSQL &= ControlChars.NewLine & " where d.islb = 1"
@@ -2031,7 +2043,7 @@ L0:
     Protected Overrides Function TransferFA_Depreciation() As Boolean
         Dim sSQL As String = ""
 
-        If fn_Check("gd_mx", "*") Then
+        If fn_Check(fn_TBName("gd_mx"), "*") Then
 
             sSQL = "select MON" & AppendColName("FAPeriod")
             sSQL &= ControlChars.NewLine & ",DT" & AppendColName("FADate")
@@ -2043,7 +2055,7 @@ L0:
             sSQL &= ControlChars.NewLine & ",''" & AppendColName("FAGroup")
             sSQL &= ControlChars.NewLine & ",''" & AppendColName("FAGroupNum")
 
-            sSQL &= ControlChars.NewLine & " from gd_mx"
+            sSQL &= ControlChars.NewLine & " from " & fn_TBName("gd_mx")
             sSQL &= ControlChars.NewLine & " where gdyy=11"
 
             sSQL &= ControlChars.NewLine & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
