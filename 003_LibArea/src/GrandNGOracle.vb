@@ -21,6 +21,7 @@ Public Class GrandNGOracle
     Private vCase() As String
     Private iMaxLen As Integer
     Private iMaxLevel As Integer
+    Private sAcctDBName As String = ""
     ''' <summary>
     ''' sLen is set only in TransferFA_Cate and read again by TransferFA_Card. Without an
     ''' earlier TransferFA_Cate run on this instance, cards are built with an empty level
@@ -169,7 +170,7 @@ Public Class GrandNGOracle
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.AnyWhere Or
             CurrentMainConfig.DataBaseType = DataProvider.DbCate.FlowGrid Then
 
-            dt = OnLoadDataFile(CurrentSearchResult.Parameter)
+            dt = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         Else
 
             If AccountLoadCate = LoadCate.First Then
@@ -209,6 +210,7 @@ Public Class GrandNGOracle
             ri.ItemConn = db
 
             lst.Add(ri)
+            sAcctDBName = Common.FormatValue(dt.Rows(i)("Database"))
 
             ' VB passes these properties ByRef by copy-in/copy-out, so the values read here
             ' land on ri after the call. ri is already in lst at that point.
@@ -245,7 +247,7 @@ Public Class GrandNGOracle
                 sSQL &= vbCrLf & " select distinct "
             End If
             sSQL &= vbCrLf & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 1, 4)
-            sSQL &= vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+            sSQL &= vbCrLf & " from " & fn_AcctTBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
 
         Next
 
@@ -270,7 +272,7 @@ Public Class GrandNGOracle
                 sSQL &= vbCrLf & " select distinct "
             End If
             sSQL &= vbCrLf & SQLOperator.GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 6, 2)
-            sSQL &= vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+            sSQL &= vbCrLf & " from " & fn_AcctTBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
 
         Next
 
@@ -290,9 +292,9 @@ Public Class GrandNGOracle
             ' 1.
             FCurrPeriod = 1
         Else
-            ' Otherwise the current period is the first row's month plus one. Example: months
-            ' 01,02,03 give row 0 = 1, so the period is 2.
-            FCurrPeriod = Common.FormatValue(dt.Rows(0)(0), iDataFormat.Int) + 1
+            ' Otherwise the current period is the last row's month plus one. Example: months
+            ' 01,02,03 give a last row of 3, so the period is 4.
+            FCurrPeriod = Common.FormatValue(dt.Rows(dt.Rows.Count - 1)(0), iDataFormat.Int) + 1
         End If
 
     End Sub
@@ -553,8 +555,13 @@ Public Class GrandNGOracle
         Else
             sSQL &= ",'USER'+u.dwdm+y.year"
         End If
-        sSQL &= " FROM " & fn_TBName("unit", "u")
-        sSQL &= "," & fn_TBName("year", "y")
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
+            sSQL &= " FROM PUBDATA.unit u"
+            sSQL &= ",PUBDATA.year y"
+        Else
+            sSQL &= " FROM " & fn_TBName("unit", "u")
+            sSQL &= "," & fn_TBName("year", "y")
+        End If
         sSQL &= " where u.dwdm=y.dwdm"
         sSQL &= " ORDER BY u.dwdm,y.dwdm,y.year"
 
@@ -631,6 +638,16 @@ Public Class GrandNGOracle
         Return sText
 
     End Function
+
+    Private Function fn_AcctTBName(sTableName As String) As String
+
+        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
+            Return sAcctDBName & "." & sTableName
+        End If
+
+        Return sTableName
+
+    End Function
 #End Region
 
 #Region "自定获取账套信息方法"
@@ -666,6 +683,7 @@ Public Class GrandNGOracle
             End If
             sSQL &= vbCrLf & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(i, "00"))
         Next
+        sSQL &= vbCrLf & " order by 1"
 
         CurrentRowItem.ItemConn.CommandText = sSQL
 
@@ -876,6 +894,7 @@ Public Class GrandNGOracle
             sSQL &= vbCrLf & " from " & fn_TBName("z_gr")
             sSQL &= vbCrLf & " union all"
             sSQL &= vbCrLf & " SELECT distinct 'P','Project'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_items")
 
         Else
 
@@ -1413,8 +1432,8 @@ Nothing_GW:
         Dim i, m As Integer
         Dim sqlJ, sqlD, sqlY, sqlF, sqlJY, sqlX As String
 
-        ' One query is built and sent per period, and the TranData results are not checked.
-        ' The function returns True whatever they were.
+        ' One query is built and sent per period. The function returns False as soon as one
+        ' TranData call fails.
         For m = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
 
             '1 计算期初
@@ -1470,7 +1489,7 @@ Nothing_GW:
 
             sSQL &= vbCrLf & vbCrLf & " Order By 1"
 
-            CurrentTransfer.TranData(sSQL)
+            If Not CurrentTransfer.TranData(sSQL) Then Return False
         Next
 
         Return True
@@ -1859,15 +1878,15 @@ Nothing_GW:
                 sqlJ = "0"
 
                 ' These sums run through month m itself, one month further than the opening
-                ' terms above.
+                ' terms above. The two difference sums take month m only.
                 For i = 1 To m
 
                     sqlH = sqlH & "+" & N2Z("ssl" & i, "0")
                     sqlJ = sqlJ & "+" & N2Z("fsl" & i, "0")
                     sqlX = sqlX & "+" & N2Z("jje" & i, "0")
                     sqlY = sqlY & "+" & N2Z("dje" & i, "0")
-                    sqlJY = sqlJY & "+" & N2Z("jje" & i, "0") & "-" & N2Z("jje_j" & i, "0")
-                    sqlJH = sqlJH & "+" & N2Z("dje" & i, "0") & "-" & N2Z("dje_j" & i, "0")
+                    If i = m Then sqlJY = sqlJY & "+" & N2Z("jje" & i, "0") & "-" & N2Z("jje_j" & i, "0")
+                    If i = m Then sqlJH = sqlJH & "+" & N2Z("dje" & i, "0") & "-" & N2Z("dje_j" & i, "0")
                 Next
 
                 sqlH = "(" & sqlH & ")"
@@ -2248,7 +2267,6 @@ Nothing_GW:
                 sSQL &= vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
             End If
 
-            sSQL &= vbCrLf & AppendColName("FAIsDetail")
             sSQL &= vbCrLf & " from " & fn_TBName("gd_kp")
             sSQL &= vbCrLf & " where islb = 1"
 
@@ -2261,6 +2279,7 @@ Nothing_GW:
 
             End If
 
+            sSQL &= vbCrLf & AppendColName("FAIsDetail")
             sSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "d")
             sSQL &= vbCrLf & " where d.islb = 1"
             sSQL &= vbCrLf & " order by 1"
@@ -2334,7 +2353,7 @@ Nothing_GW:
         Dim sSQL As String = ""
 
         '8.4.3 固定资产资产折旧
-        If fn_Check("gd_mx", "*") = True Then
+        If fn_Check(fn_TBName("gd_mx"), "*") = True Then
 
             ' Periods are compared as numbers, and the last pair of columns is left empty.
             sSQL = "select MON" & AppendColName("FAPeriod")
@@ -2346,9 +2365,8 @@ Nothing_GW:
             sSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
             sSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
 
-            ' gd_mx is named directly, not through fn_TBName, so it gets no owner prefix on
-            ' Oracle.
-            sSQL &= vbCrLf & " from gd_mx"
+            ' gd_mx is named through fn_TBName, so it gets the owner prefix on Oracle.
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_mx")
             sSQL &= vbCrLf & " where gdyy=11"
             sSQL &= vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
             sSQL &= vbCrLf & " order by 1,3"
