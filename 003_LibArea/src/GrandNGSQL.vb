@@ -18,6 +18,10 @@ Public Class GrandNGSQL
     ''' TransferFA_Card reads it, so categories must be transferred first.
     ''' </summary>
     Private sLen As String = ""
+    ''' <summary>
+    ''' Schema of the ledger whose periods are being read while the ledgers are loaded.
+    ''' </summary>
+    Private sLoadDBName As String = ""
 
     Protected Overrides Sub Initial()
         CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.SQLSERVER
@@ -130,7 +134,7 @@ Public Class GrandNGSQL
         If Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.AnyWhere Or _
              Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.FoxPro Then
             ' OnLoadDataFile falls back to ConnectParamter.DataBase when the parameter is empty.
-            ds = OnLoadDataFile(Me.CurrentSearchResult.Parameter)
+            ds = OnLoadDataFile(Split(Me.CurrentSearchResult.Parameter, "|")(0))
         Else
             If Me.AccountLoadCate = Std.StdEnum.LoadCate.Year Then
                 ds = OnLoadAcct()
@@ -157,6 +161,7 @@ Public Class GrandNGSQL
             FinRowItme.ExpPara.Add("mDBName", ds.Rows(iii)("Database"))
             FinRowItme.ItemConn = conn
             RowItems.Add(FinRowItme)
+            sLoadDBName = FormatValue(ds.Rows(iii)("Database"), iDataFormat.iString)
             ' VB copies properties passed ByRef back after the call, so the values set inside land
             ' on FinRowItme.
             Me.OnGetKingDeeOption(conn, FinRowItme.AcctInfo_UseYear, FinRowItme.AcctInfo_UseMonth, _
@@ -179,6 +184,8 @@ Public Class GrandNGSQL
         FCurrYear = 0
         FCurrPeriod = 0
         FYearEnd = 0
+        Dim sJZBZ As String = "z_jzbz"
+        If Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then sJZBZ = sLoadDBName & ".z_jzbz"
 
         SQL = ""
         '---
@@ -197,7 +204,7 @@ Public Class GrandNGSQL
             ' Style 102 text looks like '2015.03.31': characters 1 to 4 give the year, and
             ' characters 6 and 7 give the month.
             SQL = SQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(iPeriod, "00") & ",102)", 1, 4)
-            SQL = SQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(iPeriod, "00") & " is not null"
+            SQL = SQL & vbCrLf & " from " & sJZBZ & " where yj" & Format(iPeriod, "00") & " is not null"
         Next
         SQL = SQL & vbCrLf & " order by 1"
         db.CommandText = SQL
@@ -221,7 +228,7 @@ Public Class GrandNGSQL
             End If
 
             SQL = SQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(iPeriod, "00") & ",102)", 6, 2)
-            SQL = SQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(iPeriod, "00") & " is not null"
+            SQL = SQL & vbCrLf & " from " & sJZBZ & " where yj" & Format(iPeriod, "00") & " is not null"
         Next
         SQL = SQL & vbCrLf & " order by 1"
         ds = New DataTable
@@ -236,7 +243,7 @@ Public Class GrandNGSQL
             FYearEnd = 1
             FCurrPeriod = 1
         Else
-            FCurrPeriod = FormatValue(ds.Rows(0)(0), iDataFormat.iInteger) + 1
+            FCurrPeriod = FormatValue(ds.Rows(ds.Rows.Count - 1)(0), iDataFormat.iInteger) + 1
         End If
     End Sub
 
@@ -429,8 +436,13 @@ Public Class GrandNGSQL
             SQL = SQL & ",'USER'+u.dwdm+y.year"
         End If
 
-        SQL = SQL & " FROM " & fn_TBName("unit", "u")
-        SQL = SQL & "," & fn_TBName("year", "y")
+        If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
+            SQL = SQL & " FROM PUBDATA.unit u"
+            SQL = SQL & ",PUBDATA.year y"
+        Else
+            SQL = SQL & " FROM " & fn_TBName("unit", "u")
+            SQL = SQL & "," & fn_TBName("year", "y")
+        End If
         SQL = SQL & " where u.dwdm=y.dwdm"
         SQL = SQL & " ORDER BY u.dwdm,y.dwdm,y.year"
 
@@ -506,6 +518,7 @@ Public Class GrandNGSQL
             If iYear > 1 Then SQL = SQL & vbCrLf & " union "
             SQL = SQL & vbCrLf & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(iYear, "00"))
         Next
+        SQL = SQL & vbCrLf & " order by 1"
 
         CurrentRowItem.ItemConn.CommandText = SQL
         Dim ds As DataTable = CurrentRowItem.ItemConn.GetDataTable
@@ -666,8 +679,8 @@ Public Class GrandNGSQL
 
             SQL = SQL & vbCrLf & " from " & fn_TBName("z_gr")
             SQL = SQL & vbCrLf & " union all"
-            ' This last select has no FROM, so the 'P' row does not depend on z_items.
             SQL = SQL & vbCrLf & " SELECT distinct 'P','Project'"
+            SQL = SQL & vbCrLf & " from " & fn_TBName("z_items")
         Else
             SQL = SQL & vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
             SQL = SQL & vbCrLf & " ,'往来核算'" & AppendColName("ProjTypeName")
@@ -1131,7 +1144,7 @@ Err_:
             SQL = SQL & vbCrLf & ") left join " & fn_TBName("slhz", "s") & " on k.kmdm=s.kmdm"
 
             SQL = SQL & vbCrLf & vbCrLf & " Order By 1"
-            CurrentTransfer.TranData(SQL)
+            If Not CurrentTransfer.TranData(SQL) Then Return False
         Next
         Return True
     End Function
@@ -1402,8 +1415,8 @@ Err_:
                     SQLM4 = SQLM4 & "+" & N2Z("fsl" & kiii)
                     SQLM2 = SQLM2 & "+" & N2Z("jje" & kiii)
                     SQLM5 = SQLM5 & "+" & N2Z("dje" & kiii)
-                    SQLM3 = SQLM3 & "+" & N2Z("jje" & kiii) & "-" & N2Z("jje_j" & kiii)
-                    SQLM6 = SQLM6 & "+" & N2Z("dje" & kiii) & "-" & N2Z("dje_j" & kiii)
+                    If kiii = kii Then SQLM3 = SQLM3 & "+" & N2Z("jje" & kiii) & "-" & N2Z("jje_j" & kiii)
+                    If kiii = kii Then SQLM6 = SQLM6 & "+" & N2Z("dje" & kiii) & "-" & N2Z("dje_j" & kiii)
                 Next
                 SQLM1 = "(" & SQLM1 & ")"
                 SQLM2 = "(" & SQLM2 & ")"
@@ -1649,7 +1662,6 @@ Err_:
             Else
                 SQL = SQL & vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
             End If
-            SQL = SQL & vbCrLf & AppendColName("FAIsDetail")
             SQL = SQL & vbCrLf & " from " & fn_TBName("gd_kp")
             SQL = SQL & vbCrLf & " where islb = 1"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle Then '大概这是ORACLE类型锁遇到的语法
@@ -1657,6 +1669,7 @@ Err_:
             Else
                 SQL = SQL & vbCrLf & " and dm like d.dm+'%')"
             End If
+            SQL = SQL & vbCrLf & AppendColName("FAIsDetail")
 
             SQL = SQL & vbCrLf & " from " & fn_TBName("gd_kp", "d")
             SQL = SQL & vbCrLf & " where d.islb = 1"
@@ -1715,7 +1728,7 @@ Err_:
         Dim SQL As String
         SQL = ""
 
-        If fn_Check("gd_mx", "*") Then
+        If fn_Check(fn_TBName("gd_mx"), "*") Then
 
             SQL = "select MON" & AppendColName("FAPeriod")
             SQL = SQL & vbCrLf & ",DT" & AppendColName("FADate")
@@ -1725,7 +1738,7 @@ Err_:
             SQL = SQL & vbCrLf & ",ZJ" & AppendColName("FACurDepr")
             SQL = SQL & vbCrLf & ",''" & AppendColName("FAGroup")
             SQL = SQL & vbCrLf & ",''" & AppendColName("FAGroupNum")
-            SQL = SQL & vbCrLf & " from gd_mx"
+            SQL = SQL & vbCrLf & " from " & fn_TBName("gd_mx")
             SQL = SQL & vbCrLf & " where gdyy=11"
             SQL = SQL & vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
             SQL = SQL & vbCrLf & " order by 1,3"
