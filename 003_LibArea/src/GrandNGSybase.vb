@@ -32,6 +32,7 @@ Public Class GrandNGSybase
 	''' has run on this instance.
 	''' </summary>
 	Private sLen As String = ""	'代码级别组合
+	Private sAcctOwner As String = ""	'当前读取的账套库
 
 	''' <summary>
 	''' Sybase is only the starting type. AutoGet and the search result can replace it. The checkers
@@ -166,7 +167,7 @@ Public Class GrandNGSybase
 
 		If Me.CurrentMainConfig.DataBaseType = objProvider.DbCate.AnyWhere _
 		Or Me.CurrentMainConfig.DataBaseType = objProvider.DbCate.FoxPro Then
-			oAcctData = OnLoadDataFile(CurrentSearchResult.Parameter)
+			oAcctData = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
 		ElseIf Me.AccountLoadCate = Std.StdEnum.LoadCate.All Then
 			oAcctData = OnLoadAcct()
 		Else
@@ -199,6 +200,7 @@ Public Class GrandNGSybase
 			' Properties passed ByRef are copied back by VB after the call, so the row item
 			' already in the list receives the start and current year and period. All five stay 0
 			' when no closing dates are found.
+			sAcctOwner = FormatValue(oAcctData.Rows(i)("Database"))
 			OnGetKingDeeOption(oConn, oRowItem.AcctInfo_UseYear, oRowItem.AcctInfo_UseMonth, oRowItem.AcctInfo_CurrentYear, oRowItem.AcctInfo_CurrentMonth, oRowItem.YearEnd)
 		Next
 
@@ -231,9 +233,8 @@ Public Class GrandNGSybase
 			End If
 
 			sSQL = sSQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 1, 4)
-			' On Oracle fn_TBName qualifies the table by CurrentRowItem, not by the db passed in,
-			' so the schema comes from whichever row item is current.
-			sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+			' On Oracle the table is qualified by the schema of the account set being loaded.
+			sSQL = sSQL & vbCrLf & " from " & IIf(CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle, sAcctOwner & ".z_jzbz", "z_jzbz") & " where yj" & Format(i, "00") & " is not null"
 		Next i
 
 		sSQL = sSQL & vbCrLf & " order by 1"
@@ -258,7 +259,7 @@ Public Class GrandNGSybase
 			End If
 
 			sSQL = sSQL & vbCrLf & GetSQLSubString(db.ProviderType, "convert(varchar(10),yj" & Format(i, "00") & ",102)", 6, 2)
-			sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_jzbz") & " where yj" & Format(i, "00") & " is not null"
+			sSQL = sSQL & vbCrLf & " from " & IIf(CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle, sAcctOwner & ".z_jzbz", "z_jzbz") & " where yj" & Format(i, "00") & " is not null"
 		Next i
 
 		sSQL = sSQL & vbCrLf & " order by 1"
@@ -271,13 +272,13 @@ Public Class GrandNGSybase
 		Else
 			FStartPeriod = CInt(FormatValue(oTB.Rows(0).Item(0), iDataFormat.iInt))
 			' When the largest closed month is 12, YearEnd is set and the current period restarts
-			' at 1. Otherwise the current period is the smallest closed month plus one: months 03,
-			' 04, 05 give 4.
+			' at 1. Otherwise the current period is the largest closed month plus one: months 03,
+			' 04, 05 give 6.
 			If FormatValue(oTB.Rows(oTB.Rows.Count - 1).Item(0), iDataFormat.iInt) = 12 Then
 				FYearEnd = 1
 				FCurrPeriod = 1
 			Else
-				FCurrPeriod = FormatValue(oTB.Rows(0).Item(0), iDataFormat.iInt) + 1
+				FCurrPeriod = FormatValue(oTB.Rows(oTB.Rows.Count - 1).Item(0), iDataFormat.iInt) + 1
 			End If
 		End If
 	End Sub
@@ -494,8 +495,13 @@ Public Class GrandNGSybase
 			sSQL = sSQL & ",'USER'+u.dwdm+y.year"
 		End If
 
-		sSQL = sSQL & " FROM " & fn_TBName("unit", "u")
-		sSQL = sSQL & "," & fn_TBName("year", "y")
+		If CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
+			sSQL = sSQL & " FROM PUBDATA.unit u"
+			sSQL = sSQL & ",PUBDATA.year y"
+		Else
+			sSQL = sSQL & " FROM " & fn_TBName("unit", "u")
+			sSQL = sSQL & "," & fn_TBName("year", "y")
+		End If
 		sSQL = sSQL & " where u.dwdm=y.dwdm"
 		sSQL = sSQL & " ORDER BY u.dwdm,y.dwdm,y.year"
 
@@ -584,6 +590,7 @@ Public Class GrandNGSybase
 			End If
 			sSQL = sSQL & vbCrLf & " select distinct year(pzrq) from " & fn_TBName("z_pz" & Format(i, "00"))
 		Next i
+		sSQL = sSQL & vbCrLf & " order by 1"
 
 		CurrentRowItem.ItemConn.CommandText = sSQL
 		dt = CurrentRowItem.ItemConn.GetDataTable
@@ -734,7 +741,7 @@ Public Class GrandNGSybase
 
 		sSQL = ""
 		' A type row appears only when its source table has rows, because each select reads from
-		' that table with DISTINCT. The AnyWhere 'P' row has no FROM.
+		' that table with DISTINCT.
 		If CurrentRowItem.ExpPara("DBType") = objProvider.DbCate.AnyWhere Then
 			sSQL = sSQL & vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
 			sSQL = sSQL & vbCrLf & " ,'Customer'" & AppendColName("ProjTypeName")
@@ -750,6 +757,7 @@ Public Class GrandNGSybase
 
 			sSQL = sSQL & vbCrLf & " union all"
 			sSQL = sSQL & vbCrLf & " SELECT distinct 'P','Project'"
+			sSQL = sSQL & vbCrLf & " from " & fn_TBName("z_items")
 		Else
 			sSQL = sSQL & vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
 			sSQL = sSQL & vbCrLf & " ,'往来核算'" & AppendColName("ProjTypeName")
@@ -1181,8 +1189,8 @@ errLine:
 	End Function
 
 	''' <summary>
-	''' Sends one result set per period from BegPeriod to EndPeriod. The result of each TranData
-	''' call is not checked and True is returned.
+	''' Sends one result set per period from BegPeriod to EndPeriod. False is returned as soon as
+	''' a TranData call fails, otherwise True.
 	''' </summary>
 	Protected Overrides Function TransferBalanceFull() As Boolean
 		Dim sSQL As String = ""
@@ -1227,7 +1235,7 @@ errLine:
 
 			sSQL = sSQL & vbCrLf & vbCrLf & " Order By 1"
 
-			CurrentTransfer.TranData(sSQL)
+			If Not CurrentTransfer.TranData(sSQL) Then Return False
 		Next
 
 		Return True
@@ -1494,7 +1502,7 @@ errLine:
 				sNCJE = "(" & sNCJE & ")"
 				sNCJEJ = "(" & sNCJEJ & ")"
 
-				' sSSLJ and sFSLJ add up, for months 1 to p, the gap between actual and
+				' sSSLJ and sFSLJ take, for month p only, the gap between actual and
 				' jje_j/dje_j amounts. They feed ICEndDiff.
 				Dim sSSL As String = "0", sFSL As String = "0", sJJE As String = "0", sDJE As String = "0", sSSLJ As String = "0", sFSLJ As String = "0"
 				For i As Integer = 1 To iPeriod
@@ -1502,8 +1510,8 @@ errLine:
 					sFSL = sFSL & "+" & N2Z("fsl" & i)
 					sJJE = sJJE & "+" & N2Z("jje" & i)
 					sDJE = sDJE & "+" & N2Z("dje" & i)
-					sSSLJ = sSSLJ & "+" & N2Z("jje" & i) & "-" & N2Z("jje_j" & i)
-					sFSLJ = sFSLJ & "+" & N2Z("dje" & i) & "-" & N2Z("dje_j" & i)
+					If i = iPeriod Then sSSLJ = sSSLJ & "+" & N2Z("jje" & i) & "-" & N2Z("jje_j" & i)
+					If i = iPeriod Then sFSLJ = sFSLJ & "+" & N2Z("dje" & i) & "-" & N2Z("dje_j" & i)
 				Next
 				sSSL = "(" & sSSL & ")"
 				sFSL = "(" & sFSL & ")"
@@ -1758,7 +1766,6 @@ errLine:
 			Else
 				sSQL = sSQL & vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
 			End If
-			sSQL = sSQL & vbCrLf & AppendColName("FAIsDetail")
 			sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_kp")
 			sSQL = sSQL & vbCrLf & " where islb = 1"
 			If CurrentRowItem.ExpPara("DBType") = objProvider.DbCate.Oracle Then
@@ -1766,6 +1773,7 @@ errLine:
 			Else
 				sSQL = sSQL & vbCrLf & " and dm like d.dm+'%')"
 			End If
+			sSQL = sSQL & vbCrLf & AppendColName("FAIsDetail")
 			sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_kp", "d")
 			sSQL = sSQL & vbCrLf & " where d.islb = 1"
 			sSQL = sSQL & vbCrLf & " order by 1"
@@ -1824,8 +1832,8 @@ errLine:
 	Protected Overrides Function TransferFA_Depreciation() As Boolean
 		Dim sSQL As String = ""
 
-		' The table name is not passed through fn_TBName, so no Oracle schema is added here.
-		If fn_Check("gd_mx", "*") Then
+		' The table name is passed through fn_TBName, so Oracle gets the account schema.
+		If fn_Check(fn_TBName("gd_mx"), "*") Then
 			sSQL = "select MON" & AppendColName("FAPeriod")
 			sSQL = sSQL & vbCrLf & ",DT" & AppendColName("FADate")
 			sSQL = sSQL & vbCrLf & ",DM" & AppendColName("FACardNo")
@@ -1834,7 +1842,7 @@ errLine:
 			sSQL = sSQL & vbCrLf & ",ZJ" & AppendColName("FACurDepr")
 			sSQL = sSQL & vbCrLf & ",''" & AppendColName("FAGroup")
 			sSQL = sSQL & vbCrLf & ",''" & AppendColName("FAGroupNum")
-			sSQL = sSQL & vbCrLf & " from gd_mx"
+			sSQL = sSQL & vbCrLf & " from " & fn_TBName("gd_mx")
 			sSQL = sSQL & vbCrLf & " where gdyy=11"
 			sSQL = sSQL & vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
 			sSQL = sSQL & vbCrLf & " order by 1,3"
