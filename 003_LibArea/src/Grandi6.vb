@@ -156,9 +156,9 @@ Public Class Grandi6
 
         '区分数据库装入
         If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
-            ' For I6 (ASA) the Parameter, NGSOFT or a file path, is passed straight to
+            ' For I6 (ASA) the part of the Parameter before '|', NGSOFT or a file path, is passed to
             ' OnLoadDataFile.
-            tmpTable = OnLoadDataFile(CurrentSearchResult.Parameter)
+            tmpTable = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         Else
             If Me.AccountLoadCate = StdEnum.LoadCate.Normal Then   '正常装账套
                 tmpTable = OnLoadAcct()
@@ -178,6 +178,7 @@ Public Class Grandi6
             ' DBType is stored per account set. Every SQL helper later reads it from ExpPara to
             ' choose the dialect for CASE, ISNULL and substring expressions.
             tmITem.ExpPara.Add("DBType", tmpTable.Rows(LoopCounter).Item("DBType"))
+            tmITem.ExpPara.Add("Database", tmpTable.Rows(LoopCounter).Item("Database"))
 
             '建立"ItemConn"
             tmITem.ItemConn = ConnectService.Instance.CreateProvider(tmpTable.Rows(LoopCounter).Item("DBType"), _
@@ -213,9 +214,9 @@ Public Class Grandi6
             sFile = CurrentMainConfig.ConnectParamter.DataBase
         End If
 
-        ' For the NGSOFT marker the catalogue loader is run, and this function returns Nothing.
+        ' For the NGSOFT marker the catalogue loader is run, and its table is returned.
         If UCase(sFile) = "NGSOFT" Then         'ngsoft与对象不存在
-            OnLoadAcct()
+            OnLoadDataFile = OnLoadAcct()
         Else
             ' An existing file is named by its file name without extension. A missing path is kept
             ' as written in every column, so it can still be opened as a server-side name.
@@ -342,20 +343,21 @@ Public Class Grandi6
         End If
 
         ' m_DBName is set only here: "NGSoft" on Oracle and empty elsewhere. fn_TBName reads it to
-        ' prefix table names with the schema.
+        ' prefix the catalogue table names with the schema.
         m_DBName = IIf(CurrentMainConfig.DataBaseType = DataProvider.DbCate.ORACLE, "NGSoft", "")       '2013-2-26 增加字段“DBName”
         Dim sSql As String
-        sSql = "SELECT u.ucode"
+        sSql = "SELECT distinct u.ucode"
         sSql += ",u.uname"
         sSql += ",u.dbname"
         sSql += " FROM " & fn_TBName("ngusers", "u")
         sSql += "," & fn_TBName("ngyeardb", "y")
         sSql += " WHERE u.ucode = y.ucode "
-        ' The join with ngyeardb yields one row per user code and year. A code with several years
-        ' therefore appears once for each year in the result.
-        sSql += " ORDER BY u.ucode,y.uyear"
+        ' The join with ngyeardb yields one row per user code and year. DISTINCT lists a code
+        ' with several years only once.
+        sSql += " ORDER BY u.ucode"
         CurrentMainConfig.MainConn.CommandText = sSql
         deData = CurrentMainConfig.MainConn.GetDataTable
+        m_DBName = ""
 
         '生成返回值
         Dim dtSys As New DataTable
@@ -401,9 +403,14 @@ Public Class Grandi6
     '获取数据库名
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         ' On Oracle tables are qualified with the schema, so fn_TBName("ngusers", "u") gives
-        ' "NGSoft.ngusers u". Elsewhere it gives "ngusers u".
+        ' "NGSoft.ngusers u" in the catalogue query, and the account set's database is the schema
+        ' of its own tables. Elsewhere it gives "ngusers u".
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.ORACLE Then
-            fn_TBName = m_DBName & "." & sTableName
+            If m_DBName = "" Then
+                fn_TBName = CStr(CurrentRowItem.ExpPara.Item("Database")) & "." & sTableName
+            Else
+                fn_TBName = m_DBName & "." & sTableName
+            End If
         Else
             fn_TBName = sTableName
         End If
@@ -429,9 +436,13 @@ Public Class Grandi6
         Dim Years As New List(Of Integer)
         Dim sSQL As String = "select distinct uyear "
         sSQL += vbNewLine & " from " & fn_TBName("accper")
-        ' Rows with an empty year are skipped. The rows come back sorted, so the first is the
-        ' lowest year and the last the highest.
-        sSQL += vbNewLine & " where uyear<>''"
+        ' Rows with an empty year are skipped; Oracle reads '' as NULL. The rows come back
+        ' sorted, so the first is the lowest year and the last the highest.
+        If CurrentRowItem.ExpPara.Item("DBType") = DataProvider.DbCate.ORACLE Then
+            sSQL += vbNewLine & " where uyear is not null"
+        Else
+            sSQL += vbNewLine & " where uyear<>''"
+        End If
         sSQL += vbNewLine & " order by 1"
 
         '2014-01-27 modify for oracle 
@@ -459,8 +470,8 @@ Public Class Grandi6
         '获取会计期间列表
         sSQL = "select accper "
         sSQL += " from " & fn_TBName("accper")
-        ' Periods are read for BegYear, and the year is inserted unquoted.
-        sSQL += " where uyear= " & CurrentRowItem.BegYear
+        ' Periods are read for BegYear, and the year is quoted, as the transfer methods quote it.
+        sSQL += " where uyear= '" & CurrentRowItem.BegYear & "'"
         sSQL += " order by accper"
         CurrentRowItem.ItemConn.CommandText = sSQL
         dt = CurrentRowItem.ItemConn.GetDataTable
@@ -702,9 +713,9 @@ Public Class Grandi6
         sSql += vbNewLine & " From " & fn_TBName("fg_acco", "g")
         sSql += vbNewLine & " left join " & fn_TBName("gl_acco", "b")
         sSql += vbNewLine & " on b.ocode = g.ocode "
-        ' This is a prefix match, so a parent account also sums its children: g.ac_code '1001'
-        ' collects b rows '1001' and '100101'. The string is joined with '+'.
-        sSql += vbNewLine & " and b.ac_code like g.ac_code + '%' "
+        ' This is an exact match, so each account takes only its own balance rows, as in
+        ' TransferBalanceFull.
+        sSql += vbNewLine & " and b.ac_code = g.ac_code "
 
         sSql += vbNewLine & " where b.uyear = '" & CurrentRowItem.Year & "'"
         sSql += vbNewLine & " and g.ocode = '" & SqlQuote(CurrentRowItem.Code) & "'"
@@ -861,8 +872,8 @@ Public Class Grandi6
         Dim sBalSql As String
         Dim sDebitBal As String, sCreditBal As String
 
-        ' One query is sent per period, each passed to TranData separately, and the result of
-        ' TranData is not checked. The function returns True whatever those calls return.
+        ' One query is sent per period, each passed to TranData separately. The function returns
+        ' False as soon as one of those calls fails.
         For nPeriod As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             sSql = "SELECT b.ac_code " & AppendColName("Code")
             sSql += vbNewLine & "," & nPeriod & AppendColName("IntPeriod")
@@ -870,10 +881,10 @@ Public Class Grandi6
             sBalSql = ""
             sDebitBal = ""
             sCreditBal = ""
-            ' The opening balance of a period adds every earlier period starting at BegPeriod.
-            ' With BegPeriod 1 and nPeriod 3, periods 01 and 02 are added. For nPeriod = BegPeriod
+            ' The opening balance of a period adds every earlier period starting at period 1.
+            ' With nPeriod 3, periods 01 and 02 are added. For nPeriod = 1
             ' the loop adds nothing.
-            For nPeriod2 As Integer = CurrentRowItem.BegPeriod To nPeriod - 1
+            For nPeriod2 As Integer = 1 To nPeriod - 1
                 sBalSql += " + " & N2Z("b.de_ap" & Format(nPeriod2, "00")) & " - " & N2Z("b.cr_ap" & Format(nPeriod2, "00"))
             Next
             sDebitBal = N2Z("b.de_ap" & Format(nPeriod, "00"))
@@ -898,7 +909,9 @@ Public Class Grandi6
 
             sSql += vbNewLine & " Order by 1 "
 
-            CurrentTransfer.TranData(sSql)
+            If Not CurrentTransfer.TranData(sSql) Then
+                Exit Function
+            End If
         Next
         TransferBalanceFull = True
     End Function
@@ -928,11 +941,11 @@ Public Class Grandi6
             ' case the base line amount is used. The credit column below follows the same rule.
             sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.tr_de=0", "a.tr_de", "p.tr_de")) & AppendColName("DebitBal")
             sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.tr_cr=0", "a.tr_cr", "p.tr_cr")) & AppendColName("CreditBal")
-            ' Quantity is 0 only when the side's amount is NULL, not when it is 0. Both quantity
-            ' columns read the same quantity field, so a line with both debit and credit non-NULL
-            ' reports that quantity on both sides.
-            sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_de is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
-            sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_cr is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
+            ' Quantity is 0 when the side's amount is NULL or 0. Both quantity columns read the
+            ' same quantity field, so a line with both debit and credit non-zero reports that
+            ' quantity on both sides.
+            sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_de is null or a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
+            sSql += vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "a.tr_cr is null or a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara.Item("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
             sSql += vbNewLine & ",a.producer" & AppendColName("MakeUser")
 
             ' a.id and p.id have no alias but must stay the 19th and 20th columns, because the
