@@ -124,7 +124,7 @@ Public Class Grandi6AnyWhere
         Dim alResults As New List(Of FinRowItem)
         Dim dt As DataTable = Nothing
         If Me.CurrentMainConfig.DataBaseType = DbCate.I6 Then
-            dt = OnLoadDataFile(Me.CurrentSearchResult.Parameter)
+            dt = OnLoadDataFile(Split(Me.CurrentSearchResult.Parameter, "|")(0))
         End If
         ' Exits with Nothing, not an empty list, when CheckEmpty reports no rows. dt is still
         ' Nothing here when the type is not I6.
@@ -275,15 +275,14 @@ Public Class Grandi6AnyWhere
         ' non-Oracle types it is "".
         m_DBName = IIf(Me.CurrentMainConfig.DataBaseType = DbCate.Oracle, "NGSoft", "")
 
-        sFilter = "SELECT u.ucode"
+        sFilter = "SELECT distinct u.ucode"
         sFilter = sFilter & ",u.uname"
         sFilter = sFilter & ",u.dbname"
         sFilter = sFilter & " FROM " & fn_TBName("ngusers", "u")
         sFilter = sFilter & "," & fn_TBName("ngyeardb", "y")
-        ' No DISTINCT: an account set with several ngyeardb rows appears once per year, each time
-        ' with the same ZtBh.
+        ' DISTINCT: an account set with several ngyeardb rows appears once, not once per year.
         sFilter = sFilter & " WHERE u.ucode = y.ucode "
-        sFilter = sFilter & " ORDER BY u.ucode,y.uyear"
+        sFilter = sFilter & " ORDER BY u.ucode"
         Me.CurrentMainConfig.MainConn.CommandText = sFilter
         dt = Me.CurrentMainConfig.MainConn.GetDataTable
 
@@ -601,10 +600,9 @@ Public Class Grandi6AnyWhere
         sSql += ControlChars.NewLine & " From " & fn_TBName("fg_acco", "g")
         sSql += ControlChars.NewLine & " left join " & fn_TBName("gl_acco", "b")
         sSql += ControlChars.NewLine & " on b.ocode = g.ocode "
-        ' Prefix match: each fg_acco code collects every gl_acco row whose code starts with it, so
-        ' a parent account's balance is its own rows plus all its sub-accounts. Example: parent
-        ' 1002 gathers 1002, 100201 and 100202.
-        sSql += ControlChars.NewLine & " and b.ac_code like g.ac_code + '%' "
+        ' Exact match: each fg_acco code takes only its own gl_acco rows, as in
+        ' TransferBalanceFull.
+        sSql += ControlChars.NewLine & " and b.ac_code = g.ac_code "
         sSql += ControlChars.NewLine & " where b.uyear = '" & CurrentRowItem.Year & "'"
         sSql += ControlChars.NewLine & " and g.ocode = '" & SqlCode() & "'"
         ' g.ac_bala has to stay in the GROUP BY because the direction CASE is applied outside
@@ -757,8 +755,8 @@ Public Class Grandi6AnyWhere
 
     ''' <summary>
     ''' Sends one query per period from BegPeriod to EndPeriod, each through its own TranData call.
-    ''' The TranData results are not checked: the function returns True once the loop ends, and also
-    ''' when EndPeriod is below BegPeriod and nothing is sent.
+    ''' The function returns False as soon as one TranData call fails, and True once the loop ends,
+    ''' also when EndPeriod is below BegPeriod and nothing is sent.
     ''' </summary>
     Protected Overrides Function TransferBalanceFull() As Boolean
         TransferBalanceFull = False
@@ -770,10 +768,10 @@ Public Class Grandi6AnyWhere
             sSql += ControlChars.NewLine & "," & i & AppendColName("IntPeriod")
             Dim sBegBal, sCarryBal, sDeCarryBal As String
             sBegBal = "" : sCarryBal = "" : sDeCarryBal = ""
-            ' This running sum starts at BegPeriod, not at period 1, so for i = BegPeriod only
-            ' bf_bala + de_sum - cr_sum is used. Example: BegPeriod 2 and i 4 add periods 02 and
+            ' This running sum starts at period 1, so for i = 1 only bf_bala + de_sum - cr_sum is
+            ' used. Example: BegPeriod 2 and i 4 add periods 01, 02 and
             ' 03.
-            For j As Integer = CurrentRowItem.BegPeriod To i - 1
+            For j As Integer = 1 To i - 1
                 sBegBal &= " + " & N2Z("b.de_ap" & Format(j, "00")) & " - " & N2Z("b.cr_ap" & Format(j, "00"))
             Next
 
@@ -799,7 +797,7 @@ Public Class Grandi6AnyWhere
             sSql &= ControlChars.NewLine & " and b.ac_code = g.ac_code"
             sSql &= ControlChars.NewLine & " Order by 1 "
 
-            CurrentTransfer.TranData(sSql)
+            If Not CurrentTransfer.TranData(sSql) Then Return False
         Next
 
 
@@ -837,11 +835,11 @@ Public Class Grandi6AnyWhere
             ' follows the same rule.
             sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de=0", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_de=0", "a.tr_de", "p.tr_de")) & AppendColName("DebitBal")
             sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr=0", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_cr=0", "a.tr_cr", "p.tr_cr")) & AppendColName("CreditBal")
-            ' Quantity is 0 only when the line's amount on that side is NULL. Otherwise it is the
+            ' Quantity is 0 only when the line's amount on that side is NULL or 0. Otherwise it is the
             ' split quantity, or the line quantity when there is no split or the split quantity is
             ' 0.
-            sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
-            sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
+            sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null or a.tr_de=0", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
+            sSql += ControlChars.NewLine & "," & GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null or a.tr_cr=0", "0", GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
             sSql += ControlChars.NewLine & ",a.producer" & AppendColName("MakeUser")     '制单人
             ' a.id and p.id are columns 19 and 20, and the ORDER BY below refers to them by
             ' position. Any column added above them shifts those ordinals.
