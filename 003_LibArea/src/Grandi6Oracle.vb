@@ -154,7 +154,7 @@ Public Class Grandi6Oracle
         Dim accTable As DataTable = Nothing
         ''Categray parameter=DBNO|DBType
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
-            accTable = OnLoadDataFile(CurrentSearchResult.Parameter)
+            accTable = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         ElseIf AccountLoadCate = StdEnum.LoadCate.OnlySearchMasterDB Then
             accTable = OnLoadAcct()
         Else
@@ -175,6 +175,7 @@ Public Class Grandi6Oracle
             ' DBType is kept per ledger because every SQL helper (N2Z, GetSQLCase,
             ' GetSQLSubString) reads it back from ExpPara.
             item.ExpPara.Add("DBType", accTable.Rows(i).Item("DBType"))
+            item.ExpPara.Add("Database", accTable.Rows(i).Item("Database"))
             ' Argument order is type, database, server, user, password. All three loaders fill the
             ' same eight columns so this loop can read them by name.
             item.ItemConn = ConnectService.Instance.CreateProvider(accTable.Rows(i).Item("DBType"), accTable.Rows(i).Item("Database"), _
@@ -204,7 +205,7 @@ Public Class Grandi6Oracle
         If sFile = "" Then sFile = CurrentMainConfig.ConnectParamter.DataBase
         If UCase(sFile) = "NGSOFT" Then
             ' OnLoadAcct here also sets MainConn and m_DBName.
-            OnLoadAcct()
+            OnLoadDataFile = OnLoadAcct()
             Exit Function
         Else
             ' For an existing file, its name without extension becomes the ledger code and name.
@@ -330,20 +331,21 @@ Public Class Grandi6Oracle
         Else
             CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(CurrentMainConfig.DataBaseType, "NGSoft", CurrentMainConfig.ConnectParamter.Server, CurrentMainConfig.ConnectParamter.User, CurrentMainConfig.ConnectParamter.Password)
         End If
-        ' Must run before any fn_TBName call. On Oracle every table is read as "NGSoft.<table>";
-        ' elsewhere there is no prefix. m_DBName is assigned nowhere else.
+        ' Must run before any fn_TBName call. On Oracle the catalogue tables are read as
+        ' "NGSoft.<table>"; elsewhere there is no prefix. m_DBName is assigned nowhere else.
         m_DBName = IIf(CurrentMainConfig.DataBaseType = DataProvider.DbCate.oracle, "NGSoft", "")
-        strSQL = "SELECT u.ucode"
+        strSQL = "SELECT distinct u.ucode"
         strSQL = strSQL + ",u.uname"
         strSQL = strSQL + ",u.dbname"
         strSQL = strSQL + " FROM " + fn_TBName("ngusers", "u")
         strSQL = strSQL + "," + fn_TBName("ngyeardb", "y")
-        ' One row per ledger per year in ngyeardb, so a ledger appears once for each year it has.
-        ' These duplicates are not removed here.
+        ' The join gives one row per ledger per year in ngyeardb, so a ledger would appear once for
+        ' each year it has. DISTINCT removes these duplicates.
         strSQL = strSQL + " WHERE u.ucode = y.ucode "
-        strSQL = strSQL + " ORDER BY u.ucode,y.uyear"
+        strSQL = strSQL + " ORDER BY u.ucode"
         CurrentMainConfig.MainConn.CommandText = strSQL
         dTable = CurrentMainConfig.MainConn.GetDataTable()
+        m_DBName = ""
 
         xCorpTable.TableName = "CorpData"
         xCorpTable.Columns.Add("ZtBh")
@@ -388,10 +390,15 @@ Public Class Grandi6Oracle
     ''' <param name="sAliasName">别名</param>
     ''' <returns>查询语句中的表名子句</returns>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        ' Oracle example: fn_TBName("ngusers", "u") gives "NGSoft.ngusers u". On other databases
-        ' it gives "ngusers u".
+        ' Oracle example: fn_TBName("ngusers", "u") gives "NGSoft.ngusers u" in the catalogue
+        ' query; a ledger's tables take its database as the schema. On other databases it gives
+        ' "ngusers u".
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.oracle Then
-            fn_TBName = m_DBName + "." + sTableName
+            If m_DBName = "" Then
+                fn_TBName = CStr(CurrentRowItem.ExpPara("Database")) + "." + sTableName
+            Else
+                fn_TBName = m_DBName + "." + sTableName
+            End If
         Else
             fn_TBName = sTableName
         End If
@@ -413,8 +420,12 @@ Public Class Grandi6Oracle
         sqlstr = "select distinct uyear "
         sqlstr = sqlstr + vbCrLf + " from " + fn_TBName("accper", "")
         ' Years are read as the range from the smallest to the largest stored year, gaps included.
-        ' For example, 2019 and 2021 give 2019, 2020 and 2021.
-        sqlstr = sqlstr + vbCrLf + " where uyear<>''"
+        ' For example, 2019 and 2021 give 2019, 2020 and 2021. Oracle reads '' as NULL.
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.oracle Then
+            sqlstr = sqlstr + vbCrLf + " where uyear is not null"
+        Else
+            sqlstr = sqlstr + vbCrLf + " where uyear<>''"
+        End If
         sqlstr = sqlstr + vbCrLf + " order by 1"
         CurrentRowItem.ItemConn.CommandText = sqlstr
         dt = CurrentRowItem.ItemConn.GetDataTable()
@@ -437,7 +448,7 @@ Public Class Grandi6Oracle
         sqlstr = "select accper "
         sqlstr = sqlstr + " from " + fn_TBName("accper", "")
         ' Periods are taken as stored for BegYear, with no gaps filled. No rows gives Nothing.
-        sqlstr = sqlstr + " where uyear= " & CurrentRowItem.BegYear
+        sqlstr = sqlstr + " where uyear= '" & CurrentRowItem.BegYear & "'"
         sqlstr = sqlstr + " order by accper"
         CurrentRowItem.ItemConn.CommandText = sqlstr
         dt = CurrentRowItem.ItemConn.GetDataTable()
@@ -646,10 +657,9 @@ Public Class Grandi6Oracle
 
         sqlstr = sqlstr + vbCrLf + " left join " + fn_TBName("gl_acco", "b")
         sqlstr = sqlstr + vbCrLf + " on b.ocode = g.ocode "
-        ' Prefix match: each fg_acco account sums the gl_acco rows of itself and every code that
-        ' starts with it, so a parent account carries its sub-accounts' totals. The "+" joins
-        ' strings here.
-        sqlstr = sqlstr + vbCrLf + " and b.ac_code like g.ac_code + '%' "
+        ' Exact match: each fg_acco account takes only its own gl_acco rows, as in
+        ' TransferBalanceFull.
+        sqlstr = sqlstr + vbCrLf + " and b.ac_code = g.ac_code "
         sqlstr = sqlstr + vbCrLf + " where b.uyear = '" & CurrentRowItem.Year & "'"
         sqlstr = sqlstr + vbCrLf + " and g.ocode = '" + CurrentRowItem.Code + "'"
         sqlstr = sqlstr + vbCrLf + " group by g.ac_code,g.ac_bala"
@@ -829,7 +839,7 @@ Public Class Grandi6Oracle
             strSQL = strSQL + vbCrLf + " and b.ac_code = g.ac_code"
             strSQL = strSQL + vbCrLf + " Order by 1 "
             ' Each period is sent as its own statement, not as one union.
-            CurrentTransfer.TranData(strSQL)
+            If Not CurrentTransfer.TranData(strSQL) Then Return False
         Next
         theReaults = True
         Return theReaults
@@ -863,10 +873,10 @@ Public Class Grandi6Oracle
             ' rule.
             sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de=0", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_de=0", "a.tr_de", "p.tr_de")) + AppendColName("DebitBal")
             sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr=0", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_cr=0", "a.tr_cr", "p.tr_cr")) + AppendColName("CreditBal")
-            ' Quantity goes to a side whenever that side's amount is not NULL. It comes from the
+            ' Quantity goes to a side whenever that side's amount is neither NULL nor 0. It comes from the
             ' split row unless none exists or its quantity is 0.
-            sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("DebitQty")
-            sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("CreditQty")
+            sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null or a.tr_de=0", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("DebitQty")
+            sqlstr = sqlstr + vbCrLf + "," + Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null or a.tr_cr=0", "0", Core.SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("CreditQty")
             sqlstr = sqlstr + vbCrLf + ",a.producer" + AppendColName("MakeUser")
             ' a.id and p.id have no column names and are read by position; see the ORDER BY built
             ' after the loop.
