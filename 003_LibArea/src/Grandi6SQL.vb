@@ -146,7 +146,7 @@ Public Class Grandi6SQL
         ' I6 (ASA) reads a single file or the marker. Other databases list either the current
         ' install's sets or every database that looks like one.
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.I6 Then
-            db = OnLoadDataFile(CurrentSearchResult.Parameter)
+            db = OnLoadDataFile(Split(CurrentSearchResult.Parameter, "|")(0))
         Else
             If (MyBase.AccountLoadCate = StdEnum.LoadCate.OnlyCurrent) Then
                 db = OnLoadAcct()
@@ -163,6 +163,7 @@ Public Class Grandi6SQL
             RowItem.CompanyName = db.Rows(i).Item("DispName")
             ' DBType is kept per set because the later queries choose their SQL dialect from it.
             RowItem.ExpPara.Add("DBType", db.Rows(i).Item("DBType"))
+            RowItem.ExpPara.Add("Database", db.Rows(i).Item("Database"))
             ' These column names must match the tables built by OnLoadDataFile, OnLoadAcct and
             ' OnLoadAcctMore.
             RowItem.ItemConn = ConnectService.Instance.CreateProvider(db.Rows(i).Item("DBType"), _
@@ -197,7 +198,7 @@ Public Class Grandi6SQL
         End If
         ' "NGSOFT" is the marker InstallResults sets for ASA installs.
         If UCase(sFile) = "NGSOFT" Then   '单帐套账套，帐套文件为"NGSOFT"
-            Call OnLoadAcct()
+            OnLoadDataFile = OnLoadAcct()
             Return OnLoadDataFile
         End If
         ' For an existing file, the name without extension becomes the code and the name.
@@ -327,17 +328,18 @@ Public Class Grandi6SQL
         ' m_DBName is set before fn_TBName is called below, so Oracle table names come out as
         ' NGSoft.ngusers and NGSoft.ngyeardb.
         m_DBName = IIf(CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle, "NGSoft", "")
-        StrBuf = "SELECT u.ucode"
+        StrBuf = "SELECT distinct u.ucode"
         StrBuf = StrBuf & ",u.uname"
         StrBuf = StrBuf & ",u.dbname"
-        ' Each ngyeardb row produces a row, so a set code is repeated once for every year entry it
-        ' has.
+        ' Each ngyeardb row produces a row, so DISTINCT lists a set code once whatever the number
+        ' of year entries it has.
         StrBuf = StrBuf & " FROM " & fn_TBName("ngusers", "u")
         StrBuf = StrBuf & "," & fn_TBName("ngyeardb", "y")
         StrBuf = StrBuf & " WHERE u.ucode = y.ucode "
-        StrBuf = StrBuf & " ORDER BY u.ucode,y.uyear"
+        StrBuf = StrBuf & " ORDER BY u.ucode"
         CurrentMainConfig.MainConn.CommandText = StrBuf
         rs = CurrentMainConfig.MainConn.GetDataTable
+        m_DBName = ""
         dtBE = New DataTable
         dtBE.TableName = "CorpData"
         dtBE.Columns.Add("ZtBh")
@@ -377,12 +379,17 @@ Public Class Grandi6SQL
     ''' <summary>
     ''' On Oracle the schema prefix in m_DBName is put in front of the table name, and the alias
     ''' follows after a space. With m_DBName "NGSoft", ("ngusers", "u") gives "NGSoft.ngusers u".
+    ''' Outside the catalogue query m_DBName is empty and the set's database is the schema.
     ''' Other databases give "ngusers u".
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         fn_TBName = ""
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
-            fn_TBName = m_DBName & "." & sTableName
+            If m_DBName = "" Then
+                fn_TBName = CStr(CurrentRowItem.ExpPara("Database")) & "." & sTableName
+            Else
+                fn_TBName = m_DBName & "." & sTableName
+            End If
         Else
             fn_TBName = sTableName
         End If
@@ -400,8 +407,12 @@ Public Class Grandi6SQL
         '取最小和最大年度
         Dim strsql As String = "select distinct uyear "
         strsql += vbCrLf & " from " & fn_TBName("accper", "")
-        ' Rows with a blank year are excluded.
-        strsql += vbCrLf & " where uyear<>''"
+        ' Rows with a blank year are excluded; Oracle reads '' as NULL.
+        If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle Then
+            strsql += vbCrLf & " where uyear is not null"
+        Else
+            strsql += vbCrLf & " where uyear<>''"
+        End If
         strsql += vbCrLf & " order by 1"
         CurrentRowItem.ItemConn.CommandText = strsql
         Dim rs As DataTable = CurrentRowItem.ItemConn.GetDataTable()
@@ -428,8 +439,8 @@ Public Class Grandi6SQL
         Dim List As New List(Of Integer)
         Str = "select accper "
         Str = Str & " from " & fn_TBName("accper", "")
-        ' Periods are read for BegYear only.
-        Str = Str & " where uyear= " & CurrentRowItem.BegYear
+        ' Periods are read for BegYear only. The year is quoted, as the transfer methods quote it.
+        Str = Str & " where uyear= '" & CurrentRowItem.BegYear & "'"
         Str = Str & " order by accper"
         CurrentRowItem.ItemConn.CommandText = Str
         rs = CurrentRowItem.ItemConn.GetDataTable()
@@ -636,9 +647,8 @@ Public Class Grandi6SQL
         Str = Str & vbCrLf & " From " & fn_TBName("fg_acco", "g")
         Str = Str & vbCrLf & " left join " & fn_TBName("gl_acco", "b")
         Str = Str & vbCrLf & " on b.ocode = g.ocode "
-        ' The prefix match rolls every child account into its parent, so account 1001 also sums
-        ' the rows of 100101 and 100102. That is why the sum and the group by are needed.
-        Str = Str & vbCrLf & " and b.ac_code like g.ac_code + '%' "
+        ' The exact match gives each account only its own rows, as in TransferBalanceFull.
+        Str = Str & vbCrLf & " and b.ac_code = g.ac_code "
         Str = Str & vbCrLf & " where b.uyear = '" & CurrentRowItem.Year & "'"
         Str = Str & vbCrLf & " and g.ocode = '" & CurrentRowItem.Code & "'"
         ' ac_bala has to be in the group by because the sign expression uses it outside the sum.
@@ -785,9 +795,9 @@ Public Class Grandi6SQL
             bufapdebit = ""
             bufapbj = ""
             bufapbd = ""
-            ' Only periods from BegPeriod up to J-1 are added. For J = BegPeriod nothing is added,
+            ' Periods from 1 up to J-1 are added. For J = 1 nothing is added,
             ' and the opening is the stored base figure alone.
-            For I = CurrentRowItem.BegPeriod To J - 1    '期初余额
+            For I = 1 To J - 1    '期初余额
                 bufapdebit = bufapdebit + " + " + N2Z("b.de_ap" + Format(I, "00"), "0") + " - " + N2Z("b.cr_ap" + Format(I, "00"), "0")
             Next
             ' The period's own movement is taken unsigned from the de_apJJ and cr_apJJ columns.
@@ -808,7 +818,7 @@ Public Class Grandi6SQL
             Str = Str & vbCrLf & " and g.ocode = '" & CurrentRowItem.Code & "'"
             Str = Str & vbCrLf & " and b.ac_code = g.ac_code"
             Str = Str & vbCrLf & " Order by 1 "
-            CurrentTransfer.TranData(Str)
+            If Not CurrentTransfer.TranData(Str) Then Return False
         Next
         bReturn = True
         Return bReturn
@@ -844,10 +854,10 @@ Public Class Grandi6SQL
             ' unless there is no split or the split amount is zero.
             Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_de=0", "a.tr_de", "p.tr_de")) + AppendColName("DebitBal")
             Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_cr=0", "a.tr_cr", "p.tr_cr")) + AppendColName("CreditBal")
-            ' The quantity goes to a side only when that side's amount is not null. Both sides
-            ' take the same split quantity, falling back to the line quantity.
-            Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("DebitQty")
-            Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("CreditQty")
+            ' The quantity goes to a side only when that side's amount is neither null nor zero.
+            ' Both sides take the same split quantity, falling back to the line quantity.
+            Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null or a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("DebitQty")
+            Str = Str & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null or a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) + AppendColName("CreditQty")
 
             Str = Str & vbCrLf & ",a.producer" + AppendColName("MakeUser")
             ' These two unaliased ids are columns 19 and 20. The ORDER BY refers to them by
