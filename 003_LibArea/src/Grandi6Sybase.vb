@@ -177,7 +177,7 @@ Public Class Grandi6Sybase
         ' server. All three loaders return the same eight columns, which are read by name below.
         If Me.CurrentMainConfig.DataBaseType = 6 Then
             '数据文件定义
-            Tbl = Me.OnLoadDataFile(Me.CurrentSearchResult.Parameter)
+            Tbl = Me.OnLoadDataFile(Split(Me.CurrentSearchResult.Parameter, "|")(0))
         ElseIf Me.AccountLoadCate = StdEnum.LoadCate.Simple Then
             Tbl = Me.OnLoadAcct()
         Else
@@ -199,6 +199,7 @@ Public Class Grandi6Sybase
                 ' DBType is kept per ledger because every SQL builder picks its dialect from
                 ' ExpPara("DBType").
                 InRow.ExpPara.Add("DBType", Tbl.Rows(I)("DBType"))
+                InRow.ExpPara.Add("Database", Tbl.Rows(I)("Database"))
 
                 '创建用于动态连接的实体类
                 InRow.ItemConn = Core.ConnectService.Instance.CreateProvider(CInt(Tbl.Rows(I)("DBType")), Tbl.Rows(I)("Database"), Tbl.Rows(I)("ServerName"), Tbl.Rows(I)("UID"), Tbl.Rows(I)("PWD"))
@@ -399,21 +400,23 @@ Public Class Grandi6Sybase
         End If
 
         ' Catalogue tables get the NGSoft prefix only for Oracle; other types resolve them in the
-        ' connection's database. fn_TBName relies on m_DBName, which only this method assigns.
+        ' connection's database. fn_TBName uses m_DBName, which only this method assigns, for the
+        ' catalogue query.
         m_DBName = IIf(CurrentMainConfig.DataBaseType = 2, "NGSoft", "")
 
-        cSql = "SELECT u.ucode"
+        cSql = "SELECT DISTINCT u.ucode"
         cSql &= ",u.uname"
         cSql &= ",u.dbname"
         cSql &= " FROM " & fn_TBName("ngusers", "u")
         cSql &= "," & fn_TBName("ngyeardb", "y")
         cSql &= " WHERE u.ucode = y.ucode "
-        ' Joining ngyeardb gives one row per user code and year. A code with several years is
-        ' therefore listed several times, each time with the same database name.
-        cSql &= " ORDER BY u.ucode,y.uyear"
+        ' Joining ngyeardb gives one row per user code and year. DISTINCT lists a code with
+        ' several years only once, with its database name.
+        cSql &= " ORDER BY u.ucode"
 
         Me.CurrentMainConfig.MainConn.CommandText = cSql
         SDT = Me.CurrentMainConfig.MainConn.GetDataTable()
+        m_DBName = ""
 
         'Ngsoft.dbo.ngyeardb ' id ucode zhcode uyear dbname Marked
         'Ngsoft.dbo.ngusers ' id ucode uname pswd fixdate opening FixNullPro Marked Modifydate
@@ -464,7 +467,11 @@ Public Class Grandi6Sybase
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
         If CurrentMainConfig.DataBaseType = 2 Then
-            fn_TBName = m_DBName & "." & sTableName
+            If m_DBName = "" Then
+                fn_TBName = CStr(CurrentRowItem.ExpPara("Database")) & "." & sTableName
+            Else
+                fn_TBName = m_DBName & "." & sTableName
+            End If
         Else
             fn_TBName = sTableName
         End If
@@ -499,7 +506,11 @@ Public Class Grandi6Sybase
         Dim PeriodSql As String = "select distinct uyear "
 
         PeriodSql &= vbNewLine & " from " & Me.fn_TBName("accper")
-        PeriodSql &= vbNewLine & " where uyear<>''"
+        If CurrentRowItem.ExpPara("DBType") = 2 Then
+            PeriodSql &= vbNewLine & " where uyear is not null"
+        Else
+            PeriodSql &= vbNewLine & " where uyear<>''"
+        End If
         PeriodSql &= vbNewLine & " order by 1"
 
         Me.CurrentRowItem.ItemConn.CommandText = PeriodSql
@@ -534,8 +545,8 @@ Public Class Grandi6Sybase
 
         SQL = "select accper "
         SQL &= " from " & Me.fn_TBName("accper")
-        ' BegYear goes into the SQL unquoted, while the transfer methods quote the year.
-        SQL &= " where uyear= " & CurrentRowItem.BegYear
+        ' BegYear is quoted, as the transfer methods quote the year.
+        SQL &= " where uyear= '" & CurrentRowItem.BegYear & "'"
 
         SQL &= " order by accper"
         Me.CurrentRowItem.ItemConn.CommandText = SQL
@@ -753,9 +764,9 @@ Public Class Grandi6Sybase
         StSql &= vbNewLine & " From " & fn_TBName("fg_acco", "g")
         StSql &= vbNewLine & " left join " & fn_TBName("gl_acco", "b")
         StSql &= vbNewLine & " on b.ocode = g.ocode "
-        ' The prefix match on the code rolls every sub-account into its parent. For g.ac_code
-        ' 1001, the gl_acco rows 1001, 100101 and 100102 are all summed into one BegBal.
-        StSql &= vbNewLine & " and b.ac_code like g.ac_code + '%' "
+        ' The exact match on the code gives each account only its own gl_acco rows, as in
+        ' TransferBalanceFull.
+        StSql &= vbNewLine & " and b.ac_code = g.ac_code "
         StSql &= vbNewLine & " where b.uyear = '" & CurrentRowItem.Year & "'"
         StSql &= vbNewLine & " and g.ocode = '" & SqlText(CurrentRowItem.Code) & "'"
         StSql &= vbNewLine & " group by g.ac_code,g.ac_bala"
@@ -905,10 +916,9 @@ Public Class Grandi6Sybase
             dbTempAccXBal = ""
             dbTempAccYBal = ""
 
-            ' Unlike TransferBalance, movement is accumulated from BegPeriod rather than from
-            ' period 1, up to the period before k. With BegPeriod 3 and k = 5 this adds periods 03
-            ' and 04. When k equals BegPeriod nothing is added.
-            For I As Integer = CurrentRowItem.BegPeriod To k - 1
+            ' Movement is accumulated from period 1 up to the period before k. With k = 5 this
+            ' adds periods 01 to 04. When k is 1 nothing is added.
+            For I As Integer = 1 To k - 1
                 dbTempAccBal &= " + " & N2Z("b.de_ap" & Format(I, "00"), "0") & " - " & N2Z("b.cr_ap" & Format(I, "00"), "0")
             Next
 
@@ -933,8 +943,8 @@ Public Class Grandi6Sybase
             StSql &= vbNewLine & " Order by 1 "
 
             ' Each period is sent as its own statement instead of one UNION ALL. The method
-            ' returns True once the loop ends, whatever each TranData call returned.
-            CurrentTransfer.TranData(StSql)
+            ' returns False as soon as one TranData call fails.
+            If Not CurrentTransfer.TranData(StSql) Then Return False
         Next
 
         ValueResult = True
@@ -970,10 +980,10 @@ Public Class Grandi6Sybase
             ' used, unless there is no detail row or its amount is 0.
             cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_de=0", "a.tr_de", "p.tr_de")) & AppendColName("DebitBal")
             cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.tr_cr=0", "a.tr_cr", "p.tr_cr")) & AppendColName("CreditBal")
-            ' A quantity is filled whenever the matching amount on the voucher line is non-null.
-            ' The same quantity can therefore appear under both debit and credit.
-            cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
-            cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
+            ' A quantity is filled only when the matching amount on the voucher line is neither
+            ' null nor 0.
+            cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_de is null or a.tr_de=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("DebitQty")
+            cSql &= vbNewLine & "," & SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "a.tr_cr is null or a.tr_cr=0", "0", SQLOperator.GetSQLCase(CurrentRowItem.ExpPara("DBType"), "p.trn_id is null or p.quantity=0", "a.quantity", "p.quantity")) & AppendColName("CreditQty")
             cSql &= vbNewLine & ",a.producer" & AppendColName("MakeUser")
             cSql &= vbNewLine & ",a.id,p.id "
             ' Vouchers are stored one table per period, named gl_trn plus the two-digit period,
