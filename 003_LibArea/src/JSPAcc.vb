@@ -180,7 +180,7 @@ Public Class JSPAcc
             If CheckFile(sFileNames(i)) = False Then Continue For
             db = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Access, sFileNames(i))
             objRowItem = New FinRowItem
-            objRowItem.Code = String.Format("000", i)
+            objRowItem.Code = String.Format("{0:000}", i)
             objRowItem.Name = Common.FormatValue(FileOperator.GetFileNameWOExt(sFileNames(i)), iDataFormat.String, Nothing, -1)
             objRowItem.CompanyName = Common.FormatValue(OnGetGasOption(db, "strUserName"), iDataFormat.String, Nothing, -1)
             objRowItem.ItemConn = db
@@ -372,7 +372,6 @@ Public Class JSPAcc
         sSQL &= vbCrLf & " SELECT distinct 'D'"
         sSQL &= vbCrLf & ",'部门核算'"
         sSQL &= vbCrLf & " from Department"
-        sSQL &= vbCrLf & " order by 1"
         sSQL &= vbCrLf & vbCrLf & " Union All " & vbCrLf
 
         sSQL &= vbCrLf & " SELECT distinct 'E'"
@@ -1179,7 +1178,7 @@ Public Class JSPAcc
         sSQL &= vbCrLf & ",b.dblCalcAmount" & AppendColName("FABegOrgValue")
         ' The rate is this period's depreciation over the calculation base: 50 on 10000 gives
         ' 0.005.
-        sSQL &= vbCrLf & ",b.dblDeprection/b.dblCalcAmount" & AppendColName("FACurRate")
+        sSQL &= vbCrLf & ",iif(b.dblCalcAmount=0 ,0 ,b.dblDeprection/b.dblCalcAmount)" & AppendColName("FACurRate")
         sSQL &= vbCrLf & ",b.dblDeprection" & AppendColName("FACurDepr")
         sSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
         sSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
