@@ -46,7 +46,13 @@ Public Class JSPDJAcc
             KeyNames = regKey.GetSubKeyNames()
             For i As Integer = 0 To KeyNames.Length - 1
                 strname = KeyNames(i)
+                If myreg IsNot Nothing Then
+                    myreg.Close()
+                End If
                 myreg = regKey.OpenSubKey(strname)
+                If myreg Is Nothing Then
+                    Continue For
+                End If
                 strtemp = ""
                 strtemp = CStr(myreg.GetValue("DisplayName"))
                 ' LikeName is a Like wildcard pattern; an entry with no DisplayName compares
@@ -55,9 +61,9 @@ Public Class JSPDJAcc
                     Continue For
                 End If
                 DisplayName = strtemp
-                ' A matched entry without DisplayVersion throws here, and the empty Catch ends
-                ' the scan with DisplayName already set.
-                DisplayVersion = myreg.GetValue("DisplayVersion").ToString().Trim()
+                ' A matched entry without DisplayVersion gives an empty version and the scan
+                ' goes on.
+                DisplayVersion = Convert.ToString(myreg.GetValue("DisplayVersion")).Trim()
                 If DisplayVersion <> "" Then
                     '显示名称中包含版本号时，将版本号从名称中去掉
                     If DisplayName.Contains(DisplayVersion) Then
@@ -75,6 +81,9 @@ Public Class JSPDJAcc
         Catch
 
         Finally
+            If myreg IsNot Nothing Then
+                myreg.Close()
+            End If
             If regKey IsNot Nothing Then
                 regKey.Close()
             End If
