@@ -46,7 +46,13 @@ Public Class JSPERPBAcc
             KeyNames = regKey.GetSubKeyNames()
             For i As Integer = 0 To KeyNames.Length - 1
                 strname = KeyNames(i)
+                If myreg IsNot Nothing Then
+                    myreg.Close()
+                End If
                 myreg = regKey.OpenSubKey(strname)
+                If myreg Is Nothing Then
+                    Continue For
+                End If
                 strtemp = ""
                 strtemp = CStr(myreg.GetValue("DisplayName"))
                 ' Subkeys are checked in registry order; the first match that has a non-empty
@@ -55,7 +61,7 @@ Public Class JSPERPBAcc
                     Continue For
                 End If
                 DisplayName = strtemp
-                DisplayVersion = myreg.GetValue("DisplayVersion").ToString().Trim()
+                DisplayVersion = Convert.ToString(myreg.GetValue("DisplayVersion")).Trim()
                 ' A match with an empty version keeps scanning, so a later match overwrites
                 ' DisplayName.
                 If DisplayVersion <> "" Then
@@ -77,6 +83,9 @@ Public Class JSPERPBAcc
         Finally
             ' Runs on every exit, including one caused by an exception the empty Catch
             ' swallowed.
+            If myreg IsNot Nothing Then
+                myreg.Close()
+            End If
             If regKey IsNot Nothing Then
                 regKey.Close()
             End If
