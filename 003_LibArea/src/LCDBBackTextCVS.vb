@@ -19,7 +19,7 @@ Public Class LCDBBackTextCVS
         CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(105, "ZWKMZD"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(106, "ZWPZFL"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(106, "ZWPZK"))
-        CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(106, "ZWPZLK"))
+        CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(106, "ZWPZLX"))
     End Sub
 
     Protected Overrides Function AutoGet() As Boolean
@@ -56,9 +56,9 @@ Public Class LCDBBackTextCVS
             vConn1 = ConnectService.Instance.CreateProvider( _
                                                      dTable.Rows(x).Item("DBType"), _
                                                      dTable.Rows(x).Item("Database"), _
-                                                     dTable.Rows(x).Item("ServerName"), _
-                                                     dTable.Rows(x).Item("UID"), _
-                                                     dTable.Rows(x).Item("PWD"))
+                                                     "", _
+                                                     "", _
+                                                     "")
 
             Account.Code = dTable.Rows(x).Item("ZtBh")
             Account.Name = dTable.Rows(x).Item("ZtName")
@@ -170,7 +170,7 @@ Public Class LCDBBackTextCVS
         ' the list, and field 4 holds the column definitions. The last split element is whatever
         ' follows the final line break, so it is skipped.
         For j = 0 To UBound(m_Table) - 1
-            If ((InStr(Split(m_Table(j), vbTab)(0).Trim(), sFlg) And InStr(Split(m_Table(j), vbTab)(1), sTable)) <> 0) Then
+            If (InStr(Split(m_Table(j), vbTab)(0).Trim(), sFlg) <> 0) AndAlso (InStr(Split(m_Table(j), vbTab)(1), sTable) <> 0) Then
                 ReDim Preserve sFileArray(k)
                 sFileArray(k) = Split(m_Table(j), vbTab)(2)
                 ' Only the first matching row supplies the header. Later rows only add data files,
@@ -272,7 +272,7 @@ Ex:
 
         Dim sr As New StreamReader(sFile, System.Text.Encoding.Default)
         With sr
-            OnGetData = .ReadToEnd.Split(ControlChars.CrLf)
+            OnGetData = .ReadToEnd.Split(New String() {ControlChars.CrLf}, StringSplitOptions.None)
             .Close()
         End With
     End Function
@@ -289,7 +289,8 @@ Ex:
         GetYears = Nothing
         Dim sYears = New List(Of Integer)
         sSQLCmd = "Select Distinct ZWPZK_KJND " & _
-                  " from " & fn_TBName("ZWPZK")
+                  " from " & fn_TBName("ZWPZK") & _
+                  " Order By 1"
         Me.CurrentRowItem.ItemConn.CommandText = sSQLCmd
         dTable = Me.CurrentRowItem.ItemConn.GetDataTable()
         If CheckEmpty(dTable) Then Exit Function
