@@ -196,6 +196,7 @@ Public Class LCGSOracle
         CurrentRowItem.ItemConn.CommandText = strSql
         Dim tblData As DataTable = CurrentRowItem.ItemConn.GetDataTable()
         If CheckEmpty(tblData) Then Exit Function
+        If IsDBNull(tblData.Rows(0)(0)) OrElse IsDBNull(tblData.Rows(0)(1)) Then Exit Function
         ' A minimum of 3 and a maximum of 5 give 3, 4 and 5. Years in between with no rows are
         ' still listed.
         iBegYear = CInt(tblData.Rows(0)(0))
@@ -260,9 +261,12 @@ Public Class LCGSOracle
         CurrentRowItem.ItemConn.CommandText = strSql
         tbl = CurrentRowItem.ItemConn.GetDataTable()
         If CheckEmpty(tbl) Then Exit Function
+        bResult = New List(Of Integer)
         For iValue = 0 To tbl.Rows.Count - 1
             vKJQJ.Add(tbl.Rows(iValue)(0))
+            bResult.Add(CInt(tbl.Rows(iValue)(0)))
         Next
+        Return bResult
 
 
     End Function
@@ -361,7 +365,7 @@ Public Class LCGSOracle
         strSql += ",1" & AppendColName("ProjIsDetail")
         strSql += " FROM  " & fn_TBName(CurrentRowItem.ExpPara("DBname"), "LSWLDW")
         ' Rows with no owning company (NULL or ' ') are shared and included for every company.
-        strSql += " Where (LSWLDW_DWBH='" & fn_SQLStr(CurrentRowItem.Code) & "' or " & SQLOperator.GetSQLIsNull(CurrentRowItem.ItemConn.ProviderType, "LSWLDW_CJDW", "' '") & " = ' ')"
+        strSql += " Where (LSWLDW_DWBH='" & fn_SQLStr(CurrentRowItem.Code) & "' or " & SQLOperator.GetSQLIsNull(CurrentRowItem.ItemConn.ProviderType, "LSWLDW_DWBH", "' '") & " = ' ')"
         strSql += vbCrLf & " union all " & vbCrLf
         strSql += " SELECT 'D'"
         strSql += ",LSBMZD_BMBH"
@@ -564,7 +568,7 @@ Public Class LCGSOracle
         ' the columns the second branch adds below.
         For iValue = 1 To CurrentRowItem.ExpPara("iMaxCount") + 4
             strSql += ",' '"
-            strSql += AppendColName("ProjCode1".Replace("1", iValue + 1))
+            strSql += AppendColName("ProjCode1".Replace("1", iValue))
         Next
         ' Signed balance is DQYE - JFFS + DFFS, kept when ZWKMZD_YEFX is '1' and negated
         ' otherwise. DQYE 500, JFFS 200, DFFS 50 gives 350, or -350. Quantities follow the
