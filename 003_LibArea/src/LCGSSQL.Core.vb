@@ -170,6 +170,9 @@ Partial Public Class LCGSSQL
         If Common.CheckEmpty(rsTmp) Then
             Exit Function
         End If
+        If IsDBNull(rsTmp.Rows(0)(0)) OrElse IsDBNull(rsTmp.Rows(0)(1)) Then
+            Exit Function
+        End If
         iBegYear = rsTmp.Rows(0)(0)
         iEndYear = rsTmp.Rows(0)(1)
         If iBegYear > iEndYear Then
@@ -231,8 +234,10 @@ Partial Public Class LCGSSQL
         If Common.CheckEmpty(rsTmp) Then
             Exit Function
         End If
+        m_Ret = New List(Of Integer)
         For n As Integer = 0 To rsTmp.Rows.Count - 1
             vQJ.Add(rsTmp.Rows(n)(0))
+            m_Ret.Add(CInt(rsTmp.Rows(n)(0)))
         Next
         Return m_Ret
     End Function
