@@ -66,7 +66,7 @@ Partial Public Class LCGSSQL
         sSql = sSql & " FROM  " & fn_TBName(CurrentRowItem.ExpPara("DBname"), "LSWLDW", 0)
         ' Rows whose owner column is null are mapped to ' ' before the comparison, so they are
         ' included for every company.
-        sSql = sSql & " Where (LSWLDW_DWBH='" & SqlText(CurrentRowItem.Code) & "' or " & SQLOperator.GetSQLIsNull(CurrentRowItem.ItemConn.ProviderType, "LSWLDW_CJDW", "' '") & " = ' ')"
+        sSql = sSql & " Where (LSWLDW_DWBH='" & SqlText(CurrentRowItem.Code) & "' or " & SQLOperator.GetSQLIsNull(CurrentRowItem.ItemConn.ProviderType, "LSWLDW_DWBH", "' '") & " = ' ')"
         sSql = sSql & vbCrLf & " union all " & vbCrLf
         sSql = sSql & " SELECT 'D'"
         sSql = sSql & ",LSBMZD_BMBH"
@@ -258,7 +258,7 @@ Partial Public Class LCGSSQL
         ' 7 columns of ' '.
         For n As Object = 1 To CurrentRowItem.ExpPara("iMaxCount") + 4
             sSql = sSql & ",' '"
-            sSql = sSql & AppendColName("ProjCode1".Replace("1", CStr(n + 1)))
+            sSql = sSql & AppendColName("ProjCode1".Replace("1", CStr(n)))
         Next
         ' The period-end balance less the period's debits plus its credits gives the opening
         ' balance, signed by the account's balance direction. For example, 500 - 200 + 50 = 350,
