@@ -128,6 +128,9 @@ Public Class LCPSSQL
             tNames = rootkey.GetSubKeyNames()
             For i As Integer = 0 To tNames.Length - 1
                 SubKeyName = tNames(i)
+                If childkey IsNot Nothing Then
+                    childkey.Close()
+                End If
                 childkey = rootkey.OpenSubKey(SubKeyName)
                 DisName = ""
 
@@ -166,6 +169,9 @@ Public Class LCPSSQL
         Catch
 
         Finally
+            If childkey IsNot Nothing Then
+                childkey.Close()
+            End If
             If rootkey IsNot Nothing Then
                 rootkey.Close()
             End If
@@ -818,6 +824,8 @@ Public Class LCPSSQL
 
         sql = sql & vbCrLf & " left join " & fn_TBName(CurrentRowItem.ExpPara("owner"), "ZWFZSL") & " s"
         sql = sql & vbCrLf & "on f.ZWFZJE_KMBH =s.ZWFZSL_KMBH and f.ZWFZJE_KJND=s.ZWFZSL_KJND and f.ZWFZJE_KJQJ=s.ZWFZSL_KJQJ "
+        sql = sql & vbCrLf & " and isnull(f.ZWFZJE_ZGBH,'')=isnull(s.ZWFZSL_ZGBH,'') and isnull(f.ZWFZJE_DWBH,'')=isnull(s.ZWFZSL_DWBH,'') and isnull(f.ZWFZJE_BMBH,'')=isnull(s.ZWFZSL_BMBH,'')"
+        sql = sql & vbCrLf & " and isnull(f.ZWFZJE_XM01,'')=isnull(s.ZWFZSL_XM01,'') and isnull(f.ZWFZJE_XM02,'')=isnull(s.ZWFZSL_XM02,'') and isnull(f.ZWFZJE_XM03,'')=isnull(s.ZWFZSL_XM03,'')"
 
         '期间
         If CurrentRowItem.BegPeriod = 1 Then
@@ -865,11 +873,13 @@ Public Class LCPSSQL
             ' column prefixes.
             sql = sql & vbCrLf & " where a.ZWKMJE_KJND ='" & Format(CurrentRowItem.Year, "0000") & "' and ZWKMJE_KJQJ='" & Format(i, "00") & "'"
             sql = sql & vbCrLf & " Order By a.ZWKMJE_KJQJ, a.ZWKMJE_KMBH"
-            CurrentTransfer.TranData(sql, Not (i = CurrentRowItem.BegPeriod))
+            If Not CurrentTransfer.TranData(sql, Not (i = CurrentRowItem.BegPeriod)) Then
+                Return False
+            End If
         Next
 
-        ' TranData results are not checked here; the method returns True once every period has
-        ' been sent.
+        ' The method returns False as soon as a period fails to transfer, and True once every
+        ' period has been sent.
         Return True
 
     End Function
@@ -903,13 +913,13 @@ Public Class LCPSSQL
         sql = sql & vbCrLf & ",k.ZWPZK_ZDR" & AppendColName("MakeUser")
 
         '判断是否包含结转损益凭证
-        sql = sql & vbCrLf & " ,case when p.ZWPZFL_PZNM in ( select distinct p.ZWPZFL_PZNM from"
+        sql = sql & vbCrLf & " ,case when p.ZWPZFL_PZNM in ( select distinct pp.ZWPZFL_PZNM from"
         sql = sql & vbCrLf & fn_TBName(CurrentRowItem.ExpPara("owner"), "ZWPZFL") & " pp"
         sql = sql & vbCrLf & " Left join " & fn_TBName(CurrentRowItem.ExpPara("owner"), "ZWPZK") & " kk"
         sql = sql & vbCrLf & " on pp.ZWPZFL_PZNM = kk.ZWPZK_PZNM"
         sql = sql & vbCrLf & " Left join " & fn_TBName(CurrentRowItem.ExpPara("owner"), "ZWKMZD") & " dd"
         sql = sql & vbCrLf & " on pp.ZWPZFL_KMBH = dd.ZWKMZD_KMBH"
-        sql = sql & vbCrLf & " where d.ZWKMZD_SX = 6 and ( p.ZWPZFL_ZY like '%损益%' or p.ZWPZFL_ZY like '%结转%')) then 1 else 0 end " & AppendColName("FX_VchState")
+        sql = sql & vbCrLf & " where dd.ZWKMZD_SX = 6 and ( pp.ZWPZFL_ZY like '%损益%' or pp.ZWPZFL_ZY like '%结转%')) then 1 else 0 end " & AppendColName("FX_VchState")
 
         sql = sql & vbCrLf & ",d.ZWKMZD_WBBH" & AppendColName("FX_CurNO")
         sql = sql & vbCrLf & ",w.LSWBZD_BM" & AppendColName("FX_CurName")
