@@ -126,7 +126,7 @@ Public Class LCStdSQL
             m_sSQL = "select u.name "
             m_sSQL &= " from sysusers u "
             m_sSQL &= " inner join sysobjects o on u.uid=o.uid"
-            m_sSQL &= " where upper(o.name) = 'A0Orgn' "
+            m_sSQL &= " where upper(o.name) = 'A0ORGN' "
             m_sSQL &= " and o.type ='U'"
             CurrentMainConfig.MainConn.CommandText = m_sSQL
 
@@ -167,6 +167,7 @@ Public Class LCStdSQL
         CurrentRowItem.ItemConn.CommandText = m_sSQL
         Dim mReader As DataTable = CurrentRowItem.ItemConn.GetDataTable()
         If Common.CheckEmpty(mReader) Then Exit Function
+        If IsDBNull(mReader.Rows(0)(0)) OrElse IsDBNull(mReader.Rows(0)(1)) Then Exit Function
 
         begYear = mReader.Rows(0)(0)
         endYear = mReader.Rows(0)(1)
