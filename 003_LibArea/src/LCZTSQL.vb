@@ -150,7 +150,7 @@ NextLoop:
             Dim strSQL As String = "select u.name "
             strSQL = strSQL & " from sysusers u "
             strSQL = strSQL & " inner join sysobjects o on u.uid=o.uid"
-            strSQL = strSQL & " where upper(o.name) = 'A0Orgn' "
+            strSQL = strSQL & " where upper(o.name) = 'A0ORGN' "
             strSQL = strSQL & " and o.type ='U'"
             Me.CurrentMainConfig.MainConn.CommandText = strSQL
             OwnerName = Me.CurrentMainConfig.MainConn.GetValue
@@ -189,6 +189,7 @@ NextLoop:
         CurrentRowItem.ItemConn.CommandText = mSQL
         tYears = CurrentRowItem.ItemConn.GetDataTable
         If Common.CheckEmpty(tYears) Then Return Nothing
+        If IsDBNull(tYears.Rows(0)(0)) OrElse IsDBNull(tYears.Rows(0)(1)) Then Return Nothing
         m_iyear = tYears.Rows(0)(0)
         m_ifiscalyear = tYears.Rows(0)(1)
         If m_iyear > m_ifiscalyear Then Exit Function
