@@ -246,7 +246,7 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
         sSql = sSql & vbNewLine & " order by 1"
         CurrentRowItem.ItemConn.CommandText = sSql
         voTable = CurrentRowItem.ItemConn.GetDataTable
-        If CheckEmpty(voTable) Then
+        If CheckEmpty(voTable) OrElse IsDBNull(voTable.Rows(0)(0)) OrElse IsDBNull(voTable.Rows(0)(1)) Then
             Exit Function
         End If
         PersonnelList = CreateList(CInt(voTable.Rows(0)(0)), CInt(voTable.Rows(0)(1)), 1)
@@ -771,9 +771,9 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
         ' Lines come out grouped by period, then by journal header, in line order within each
         ' header.
         sSql = sSql & vbNewLine & " ORDER BY GPS.PERIOD_NUM, GH.JE_HEADER_ID, GL.JE_LINE_NUM"
-        ' Unlike the other transfers, the TranData result does not decide the return value; True
-        ' is returned once the drop statement has been executed.
-        CurrentTransfer.TranData(sSql)
+        ' As in the other transfers, the TranData result is the return value; the drop statement
+        ' is executed either way.
+        TransferVoucher = CurrentTransfer.TranData(sSql)
 
         ' Once the view is dropped, sBD_Accsubj names a view that no longer exists until
         ' TransferDefine runs again. TransferBalance and TransferBalanceFull therefore have to run
@@ -781,7 +781,6 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
         sSql = "drop view " & sBD_Accsubj
         CurrentRowItem.ItemConn.CommandText = sSql
         CurrentRowItem.ItemConn.Execute()
-        TransferVoucher = True
     End Function
 
 #End Region
@@ -941,7 +940,7 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
         Dim sviewname As String
         fn_create_gl_code = ""
 
-        sviewname = "SS_mm_gl_code" & Format$(Now(), "yyyymmddhhmmss")
+        sviewname = "SS_mm_gl_code" & Format$(Now(), "yyyyMMddHHmmssfff")
 
         sSql = " create or replace view " & sviewname & " as"
         sSql = sSql & vbNewLine & " select gcc.code_combination_id,gcc.SUMMARY_FLAG ,gcc.chart_of_accounts_id,"
