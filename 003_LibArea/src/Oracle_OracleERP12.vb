@@ -275,7 +275,7 @@ Public Class Oracle_OracleERP12
         CurrentRowItem.ItemConn.CommandText = ssql
         m_dt_Year = CurrentRowItem.ItemConn.GetDataTable
 
-        If CheckEmpty(m_dt_Year) Then
+        If CheckEmpty(m_dt_Year) OrElse IsDBNull(m_dt_Year.Rows(0).Item(0)) OrElse IsDBNull(m_dt_Year.Rows(0).Item(1)) Then
             Exit Function
         End If
         __result = CreateList(m_dt_Year.Rows(0).Item(0), m_dt_Year.Rows(0).Item(1), 1)
@@ -857,16 +857,16 @@ Public Class Oracle_OracleERP12
 
         sSql = sSql & vbCrLf & " ORDER BY GPS.PERIOD_NUM, GH.JE_HEADER_ID, GL.JE_LINE_NUM"
 
-        ' The result of TranData is not checked. The view is dropped either way, and the method
-        ' returns True unless the drop throws.
-        CurrentTransfer.TranData(sSql)
+        ' The view is dropped either way, and the method returns the result of TranData unless
+        ' the drop throws.
+        Dim bResult As Boolean = CurrentTransfer.TranData(sSql)
 
         ' After this drop, a later TransferBalance, TransferBalanceFull or TransferVoucher for the
         ' item needs TransferDefine to build the view again.
         sSql = "drop view " & sBD_Accsubj
         CurrentRowItem.ItemConn.CommandText = sSql
         CurrentRowItem.ItemConn.Execute()
-        Return True
+        Return bResult
     End Function
 
     Protected Overrides Function TransferICCate() As Boolean
@@ -950,7 +950,7 @@ Public Class Oracle_OracleERP12
         ' The returned name is kept in sBD_Accsubj, and TransferVoucher drops the view by that
         ' name. Because of "create or replace", a view that already has the same name is replaced
         ' rather than raising an error.
-        m_view = "SS_mm_gl_code" & Format(Now(), "yyyymmddhhmmss")
+        m_view = "SS_mm_gl_code" & Format(Now(), "yyyyMMddHHmmssfff")
         ssql = " create or replace view " & m_view & " as"
         ssql = ssql & vbCrLf & " select gcc.code_combination_id,gcc.SUMMARY_FLAG ,gcc.chart_of_accounts_id,"
         ssql = ssql & vbCrLf & " gcc.account_type,"
