@@ -123,7 +123,7 @@ Public Class QMX_Excel
 
                     If year = 0 Then
                         Dim kn As String = System.IO.Path.GetFileNameWithoutExtension(list(fIndex))
-                        If kn.IndexOf("余额表_") > -1 AndAlso kn.Length > 13 Then
+                        If kn.IndexOf("余额表_") > -1 AndAlso kn.Length >= kn.IndexOf("余额表_") + 8 Then
                             ' This falls back to the file name and takes the four characters after
                             ' "余额表_" (three characters plus the underscore) as the year, so
                             ' "科目余额表_2019" gives 2019. The text is converted to Integer
@@ -144,10 +144,11 @@ Public Class QMX_Excel
                     End If
                     companyList.Add(company & year)
 
-                    ' startP is a class field, so it keeps the month of the last company/year
-                    ' added here, and GetPeriods uses that value for whichever row is processed.
+                    ' The month is also kept in the row's ExpPara, so GetPeriods uses the month
+                    ' of the row being processed.
                     startP = iMonth
                     row = New Std.FinRowItem
+                    row.ExpPara.Add("StartPeriod", iMonth)
                     row.Code = ""
                     row.Name = company
 
@@ -188,6 +189,7 @@ Public Class QMX_Excel
     End Function
     Protected Overrides Function GetPeriods() As List(Of Integer)
         GetPeriods = New List(Of Integer)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         ' A month of 0 (no date cell parsed) means the list starts from period 1. Example: startP
         ' 4 gives periods 4 through 12.
         If startP = 0 Then startP = 1
@@ -275,7 +277,7 @@ Public Class QMX_Excel
                 If periodCompany = "" Then Continue For
                 If iYear = 0 Then
                     Dim kn As String = System.IO.Path.GetFileNameWithoutExtension(list(fIndex))
-                    If kn.IndexOf("余额表_") > -1 AndAlso kn.Length > 13 Then
+                    If kn.IndexOf("余额表_") > -1 AndAlso kn.Length >= kn.IndexOf("余额表_") + 8 Then
                         iYear = kn.Substring(kn.IndexOf("余额表_") + 4, 4)
                     End If
                 End If
@@ -324,6 +326,8 @@ Public Class QMX_Excel
                 If dictIndex("B_C") = -1 Then Return
                 If dictIndex("D") = -1 Then Return
                 If dictIndex("C") = -1 Then Return
+                If dictIndex("E_D") = -1 Then Return
+                If dictIndex("E_C") = -1 Then Return
                 If dictIndex("Y_D") = -1 Then Return
                 If dictIndex("Y_C") = -1 Then Return
                 For rIndex = 2 To dt.Rows.Count - 1
@@ -531,9 +535,9 @@ Public Class QMX_Excel
             .AcctCode = Core.Common.FormatValue(dr.Item(dictIndex("AcctCode")), iDataFormat.iString)
             .AcctName = Core.Common.FormatValue(dr.Item(dictIndex("AcctName")), iDataFormat.iString)
             .AcctDC = Core.Common.FormatValue(dr.Item(dictIndex("AcctDC")), iDataFormat.iString)
-            .fzhs = Core.Common.FormatValue(dr.Item(dictIndex("FZHS")), iDataFormat.iString)
-            .wb = Core.Common.FormatValue(dr.Item(dictIndex("WB")), iDataFormat.iString)
-            .sldw = Core.Common.FormatValue(dr.Item(dictIndex("SLDW")), iDataFormat.iString)
+            If dictIndex("FZHS") <> -1 Then .fzhs = Core.Common.FormatValue(dr.Item(dictIndex("FZHS")), iDataFormat.iString) Else .fzhs = ""
+            If dictIndex("WB") <> -1 Then .wb = Core.Common.FormatValue(dr.Item(dictIndex("WB")), iDataFormat.iString) Else .wb = ""
+            If dictIndex("SLDW") <> -1 Then .sldw = Core.Common.FormatValue(dr.Item(dictIndex("SLDW")), iDataFormat.iString) Else .sldw = ""
             .AcctLB = Core.Common.FormatValue(dr.Item(dictIndex("AcctLB")), iDataFormat.iString)
             .listcode = New List(Of String)
 
@@ -633,7 +637,7 @@ _CONTINUE:
                     If periodCompany = "" Then Continue For
                     If iYear = 0 Then
                         Dim kn As String = System.IO.Path.GetFileNameWithoutExtension(list(fIndex))
-                        If kn.IndexOf("外币余额表_") > -1 AndAlso kn.Length > 13 Then
+                        If kn.IndexOf("外币余额表_") > -1 AndAlso kn.Length >= kn.IndexOf("外币余额表_") + 10 Then
                             ' The offset 6 is the length of "外币余额表_", so "外币余额表_2019" gives 2019.
                             iYear = kn.Substring(kn.IndexOf("外币余额表_") + 6, 4)
                         End If
@@ -676,6 +680,7 @@ _CONTINUE:
                     If dictIndex("QCJFYB") = -1 Then Return
                     If dictIndex("BQJFYB") = -1 Then Return
                     If dictIndex("BNJFYBLJ") = -1 Then Return
+                    If dictIndex("QMJFYB") = -1 Then Return
                     For rIndex = 2 To dt.Rows.Count - 1
                         AddReadForeigncurrencyRow(dictIndex, iPeriod, dt.Rows(rIndex))
                     Next
@@ -924,6 +929,7 @@ _CONTINUE:
                     If dictIndex("BQDF") = -1 Then Return
                     If dictIndex("BNLJJF") = -1 Then Return
                     If dictIndex("BNLJDF") = -1 Then Return
+                    If dictIndex("QMSL") = -1 Then Return
                     For rIndex = 3 To dt.Rows.Count - 1
                         AddReadQtyBallRow(dictIndex, iPeriod, dt.Rows(rIndex))
                     Next
@@ -1001,7 +1007,7 @@ _CONTINUE:
                 ' A new Balance takes its opening amount from the direction column and its opening
                 ' quantity from QCSL. It is marked as quantity-tracked, with the unit taken from
                 ' the sheet.
-                existBalance = New Balance(AcctFrom.iWB)
+                existBalance = New Balance(AcctFrom.iQty)
                 existBalance.IntPeriod = 0
                 existBalance.AcctCode = .KMDM
                 existBalance.AcctName = .KMMC
@@ -1357,7 +1363,7 @@ _CONTINUE:
                     For cIndex = 0 To dt.Columns.Count - 1
                         cellValue = Core.Common.FormatValue(dt.Rows(rIndex).Item(cIndex), iDataFormat.iString)
                         If periodCompany = "" AndAlso cellValue.IndexOf("编制单位") > -1 Then
-                            periodCompany = cellValue.Replace("编制单位：", "")
+                            periodCompany = cellValue.Replace("编制单位：", "").Trim
                         End If
                         If cellValue = "资产编码" Then hasZCBM = True
                     Next
