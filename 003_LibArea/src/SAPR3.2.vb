@@ -81,7 +81,7 @@ Partial Public Class SAPR3
         ' With DISTINCT over constants, each branch gives one row when the client and company code
         ' has any KNB1 or LFB1 rows, and none when it has none.
         strSQL = "SELECT distinct 'C'" & Me.AppendColName("ProjTypeCode")
-        strSQL &= vbCrLf & ",'KH'  as kh" & Me.AppendColName("ProjTypeName")
+        strSQL &= vbCrLf & ",'KH'" & Me.AppendColName("ProjTypeName")
         strSQL &= vbCrLf & " FROM  " & GetTbName("KNB1", CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
         strSQL &= vbCrLf & " where MANDT = '" & m_MANDT & "'"
         strSQL &= vbCrLf & " and BUKRS = '" & m_BUKRS & "'"
@@ -236,7 +236,7 @@ Partial Public Class SAPR3
             strSQL &= vbCrLf & " and BUKRS='" & m_BUKRS & "'"
             strSQL &= vbCrLf & " and RRCTY='0'"
             strSQL &= vbCrLf & " and ryear='" & CurrentRowItem.Year & "'"
-            strSQL &= vbCrLf & " group by RACCT,2"
+            strSQL &= vbCrLf & " group by RACCT"
 
             strSQL &= vbCrLf & " Union all"
 
@@ -247,8 +247,8 @@ Partial Public Class SAPR3
             strSQL &= vbCrLf & " ,0 QCSL"
             ' Debit takes HSLnn from DRCRK 'S' rows. Credit takes the absolute HSLnn of 'H' rows,
             ' e.g. -250 becomes 250.
-            strSQL &= vbCrLf & " ,decode(DRCRK,'S', HSL" & Format(iPeriod, "00") & ",0) JFFS"
-            strSQL &= vbCrLf & " ,decode(DRCRK,'H', abs(HSL" & Format(iPeriod, "00") & "),0) DFFS"
+            strSQL &= vbCrLf & " ,case when DRCRK='S' then HSL" & Format(iPeriod, "00") & " else 0 end JFFS"
+            strSQL &= vbCrLf & " ,case when DRCRK='H' then abs(HSL" & Format(iPeriod, "00") & ") else 0 end DFFS"
             strSQL &= vbCrLf & " ,0 JFSL"
             strSQL &= vbCrLf & " ,0 DFSL"
             strSQL &= vbCrLf & " From " & GetTbName("GLT0", CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
@@ -264,7 +264,9 @@ Partial Public Class SAPR3
 
             strSQL &= vbCrLf & " Order By 1,2"
             ' The flag is False for the first period and True for every later one.
-            Me.CurrentTransfer.TranData(strSQL, iPeriod <> CurrentRowItem.BegPeriod)
+            If Not Me.CurrentTransfer.TranData(strSQL, iPeriod <> CurrentRowItem.BegPeriod) Then
+                Return False
+            End If
         Next
 
         Return True
@@ -301,7 +303,7 @@ Partial Public Class SAPR3
         strSQL &= vbCrLf & "," & fn_Right("hkont", m_SAKLN) & Me.AppendColName("AcctCode")
         ' DWLNR is the customer or supplier number from BSAD/BSID/BSAK/BSIK, and blank from
         ' BSAS/BSIS.
-        strSQL &= vbCrLf & ",max(DWLNR)" & Me.AppendColName("ProjCode1")
+        strSQL &= vbCrLf & "," & If(cboExportType.SelectIndex = 0, "max(DWLNR)", "DWLNR") & Me.AppendColName("ProjCode1")
         For i As Integer = 2 To 2
             strSQL &= vbCrLf & ",''" & Me.AppendColName("ProjCode2")
         Next
