@@ -122,8 +122,8 @@ Public Class SD1000SQL
     End Function
 
     ''' <summary>
-    ''' Set by GetYears and read by GetPeriods, TransferBalanceFull and TransferVoucher, so GetYears
-    ''' must run first for the current book.
+    ''' Set by GetYears and read by GetPeriods and TransferVoucher, so GetYears must run first for
+    ''' the current book.
     ''' </summary>
     Private BegPeriod As Integer
 
@@ -258,6 +258,7 @@ Public Class SD1000SQL
 
     Protected Overrides Function TransferBalanceFull() As Boolean
         Dim Sql As String = ""
+        Dim Result As Boolean = True
         ' One query per period from BegPeriod to EndPeriod, each tagged with its period number in
         ' IntPeriod.
         For ii As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
@@ -277,17 +278,17 @@ Public Class SD1000SQL
             Sql &= vbCrLf & " where b.yearmon = '" & Format(CurrentRowItem.Year, "0000") & Format(ii, "00") & "'"
             Sql &= vbCrLf & " group by s.subcode"
             Sql &= vbCrLf & " order by 1"
-            ' Only the period equal to the start month (BegPeriod from GetYears) is sent without
-            ' the flag; every other period passes True.
-            If ii = BegPeriod Then
-                CurrentTransfer.TranData(Sql)
+            ' Only the first period of the row is sent without the flag; every other period
+            ' passes True.
+            If ii = CurrentRowItem.BegPeriod Then
+                If Not CurrentTransfer.TranData(Sql) Then Result = False
             Else
-                CurrentTransfer.TranData(Sql, True)
+                If Not CurrentTransfer.TranData(Sql, True) Then Result = False
             End If
 
         Next
-        ' Returns True whatever the individual TranData calls returned.
-        Return True
+        ' Returns False if any of the individual TranData calls returned False.
+        Return Result
 
     End Function
     Protected Overrides Function TransferVoucher() As Boolean
@@ -310,8 +311,10 @@ Public Class SD1000SQL
         Sql &= vbCrLf & ",m.billmaker" & AppendColName("MakeUser")
         Sql &= vbCrLf & " From credence m inner join creditem b on m.credid = b.credid"
         Sql &= vbCrLf & " left join credtype t on m.credtypeid = t.id"
-        ' The range starts at BegPeriod of the current year and ends at CurrentRowItem.EndPeriod.
-        Sql &= vbCrLf & " where (m.creddate between '" & GetBegDate(CurrentRowItem.Year, BegPeriod, 0) & "' and  '" & GetEndDate(CurrentRowItem.Year, CurrentRowItem.EndPeriod, 0) & "')"
+        ' The range starts at BegPeriod in the book's first year (period 1 in later years) and ends at CurrentRowItem.EndPeriod.
+        Dim VchBegPeriod As Integer = 1
+        If CurrentRowItem.Year = FormatValue(SD_Option("STARTYEAR"), iDataFormat.iInteger, Nothing, -1) Then VchBegPeriod = BegPeriod
+        Sql &= vbCrLf & " where (m.creddate between '" & GetBegDate(CurrentRowItem.Year, VchBegPeriod, 0) & "' and  '" & GetEndDate(CurrentRowItem.Year, CurrentRowItem.EndPeriod, 0) & "')"
         Return CurrentTransfer.TranData(Sql)
     End Function
 
