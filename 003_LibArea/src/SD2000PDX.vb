@@ -92,9 +92,9 @@ Public Class SD2000PDX
             currentItem.Name = dt.Rows(i)(1)
             currentItem.CompanyName = dt.Rows(i)(2)
 
-            ' Each set gets its own provider, built from the directory of the path column of
-            ' its row.
-            dbItemX = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.DATAFILE, Path.GetDirectoryName(CStr(dt.Rows(i)(3))))
+            ' Each set gets its own provider, built from the path column of its row in ACCT
+            ' mode, or from the directory of that column otherwise.
+            dbItemX = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.DATAFILE, If(Me.AccountLoadCate = Std.StdEnum.LoadCate.ACCT, CStr(dt.Rows(i)(3)), Path.GetDirectoryName(CStr(dt.Rows(i)(3)))))
             currentItem.ItemConn = dbItemX
 
             ' The four year and period fields of the item are filled ByRef from that set's
@@ -210,6 +210,7 @@ Public Class SD2000PDX
             lstTmp.Add(i)
         Next
 
+        lst = lstTmp
         Return lst
     End Function
 
@@ -323,14 +324,14 @@ Public Class SD2000PDX
             ' The second TranData argument is False only for the first period and True for the
             ' later ones, so the loop must start at BegPeriod.
             If i = Me.CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(strSQL, False)
+                If Not Me.CurrentTransfer.TranData(strSQL, False) Then Return False
             Else
-                Me.CurrentTransfer.TranData(strSQL, True)
+                If Not Me.CurrentTransfer.TranData(strSQL, True) Then Return False
             End If
 
         Next
 
-        ' This returns True whatever the TranData calls return.
+        ' This returns False as soon as a TranData call fails, otherwise True.
         Return True
     End Function
 
