@@ -6,6 +6,7 @@ Imports Std
 Public Class SD3000Int : Inherits LibFinCollect
     Public BegPeriod As Integer
     Private m_SD_Ver As String
+    Private m_BegYear As Integer
     Protected Overrides Sub Initial()
         '-----------------------------------------------------------------
         '-选择的数据库类型
@@ -68,6 +69,7 @@ Public Class SD3000Int : Inherits LibFinCollect
         Dim ColList As New Hashtable
         Dim PubKeys As New System.Collections.ArrayList
         Dim DataPath As String = ""
+        Dim FoundKey As String = ""
         ' Installs are found under HKLM Software\SuperData. Key names containing 3000 or the
         ' property edition name are recognised.
         Dim iKeys() As String = RegistryHelper.EnumKeys(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData")
@@ -75,6 +77,7 @@ Public Class SD3000Int : Inherits LibFinCollect
             Key = FormatValue(iKeys(i), iDataFormat.dfText, Nothing, -1)
             If Key Like "*3000*" Then
                 'SuperData 3000
+                FoundKey = Key
                 Dim subKeys() As String = RegistryHelper.EnumKeys(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\" & iKeys(i))
                 If subKeys.Length > 0 Then
                     ' This is a text comparison, character by character, not a numeric one.
@@ -99,14 +102,15 @@ Public Class SD3000Int : Inherits LibFinCollect
                 End If
             ElseIf Key Like "*速达物业*" Then
                 'SuperData 物业
+                FoundKey = Key
                 DataPath = RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\SuperData\速达物业管理\net", "RemoteDBDir")
                 ' The property edition ends the scan at once, so later keys are not examined.
                 Exit For
             End If
         Next
-        ' Only the key left after the loop is tested, so the result holds at most one entry,
+        ' Only the last matching key is kept, so the result holds at most one entry,
         ' paired with whatever DataPath was last read.
-        If Key Like "*3000*" Or Key Like "*速达物业*" Then KeyCol.Add(New SearchParameter(Key, DataPath))
+        If FoundKey Like "*3000*" Or FoundKey Like "*速达物业*" Then KeyCol.Add(New SearchParameter(FoundKey, DataPath))
         Result = KeyCol
         Return Result
     End Function
@@ -243,6 +247,7 @@ Public Class SD3000Int : Inherits LibFinCollect
         Else
             begYear = Year(FormatValue(oTable.Rows(0).Item("startdate"), iDataFormat.dfDATE, Nothing, -1))
         End If
+        m_BegYear = begYear
         DefaultYear = FormatValue(oTable.Rows(0).Item("curryear"), iDataFormat.dfNumber, Nothing, -1)
         ' BegPeriod is the start month. GetPeriods and TransferBalance depend on it.
         BegPeriod = Month(oTable.Rows(0).Item("startdate"))
@@ -257,13 +262,13 @@ Public Class SD3000Int : Inherits LibFinCollect
     End Function
 
     ''' <summary>
-    ''' Periods start at BegPeriod, which GetYears sets. Before GetYears has run it is 0, so the
-    ''' list would be 0 through 12.
+    ''' Periods of the start year begin at BegPeriod, which GetYears sets; other years run
+    ''' 1 through 12.
     ''' </summary>
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         Dim Result As System.Collections.Generic.List(Of Integer) = Nothing
         Dim Period As New List(Of Integer)
-        If CurrentRowItem.Year = CurrentRowItem.Year Then
+        If CurrentRowItem.Year = m_BegYear Then
             For i As Integer = BegPeriod To 12
                 Period.Add(i)
             Next
@@ -327,16 +332,17 @@ Public Class SD3000Int : Inherits LibFinCollect
             Sql = Sql & vbCrLf & " where 1=1 "
         End If
         ' yearmon is matched as YYYYMM text. For example, year 2020 with BegPeriod 4 gives
-        ' '202004'. Only that month's row is used as the opening balance.
-        Sql = Sql & vbCrLf & " and  b.yearmon = '" & Format(CurrentRowItem.Year, "0000") & Format(BegPeriod, "00") & "'"
+        ' '202004'; years after the start year use period 1. Only that month's row is used as
+        ' the opening balance.
+        Sql = Sql & vbCrLf & " and  b.yearmon = '" & Format(CurrentRowItem.Year, "0000") & Format(CInt(IIf(CurrentRowItem.Year = m_BegYear, BegPeriod, 1)), "00") & "'"
         Sql = Sql & vbCrLf & " ORDER BY 1,2"
         Return CurrentTransfer.TranData(Sql)
     End Function
 
     Protected Overrides Function TransferBalanceFull() As Boolean
         Dim Sql As String = ""
-        ' One query is sent per period. The first period calls TranData with one argument and
-        ' later periods pass True, so the first call must stay distinct.
+        ' One query is sent per period. The first period passes False to TranData and later
+        ' periods pass True, so the first call must stay distinct.
         For p As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             Sql = "SELECT k.subid" & AppendColName("Code")
             ' The period number is written into the query as a literal column value.
@@ -354,9 +360,9 @@ Public Class SD3000Int : Inherits LibFinCollect
                 Sql = Sql & vbCrLf & " and b.moneyid=99"
             End If
             Sql = Sql & vbCrLf & " order by 1,2"
-            If p = CurrentRowItem.BegPeriod Then CurrentTransfer.TranData(Sql) Else CurrentTransfer.TranData(Sql, True)
+            If Not CurrentTransfer.TranData(Sql, p <> CurrentRowItem.BegPeriod) Then Return False
         Next
-        ' Results of the individual TranData calls are not checked, and this returns True.
+        ' This returns False as soon as a TranData call fails, otherwise True.
         Return True
     End Function
     Protected Overrides Function TransferVoucher() As Boolean
