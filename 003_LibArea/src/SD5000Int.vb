@@ -92,10 +92,12 @@ Public Class SD5000Int
         Dim list As New List(Of Std.SearchParameter)
         Dim sCode As String = ""
         Dim sPath As String = ""
+        Dim sFound As String = ""
         Dim sSD() As String = RegistryHelper.EnumKeys(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData")
         For i = 0 To sSD.Length - 1
             sCode = FormatValue(sSD(i))
             If sCode Like "*5000*" Then
+                sFound = sCode
                 Dim sVer() As String = RegistryHelper.EnumKeys(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\" & sSD(i))
                 If sVer.Length = 0 OrElse sVer(0) < "2.8" Then
                     If sVer.Length > 0 Then
@@ -120,9 +122,9 @@ Public Class SD5000Int
                 End If
             End If
         Next
-        ' A search parameter is added only when the code left in sCode contains 5000.
-        If sCode Like "*5000*" Then
-            list.Add(New Std.SearchParameter(sCode, sPath))
+        ' A search parameter is added only when a code containing 5000 was found.
+        If sFound <> "" Then
+            list.Add(New Std.SearchParameter(sFound, sPath))
         End If
         rList = list
         Return rList
@@ -185,7 +187,7 @@ Public Class SD5000Int
 
         ' The server name comes from the registry. When that is empty, the local host name is
         ' used.
-        sServer = RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\SuperData\SD3000\net", "SDServer")
+        sServer = RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "SOFTWARE\SuperData\SD5000\net", "SDServer")
         If sServer = "" Then
             sServer = Net.Dns.GetHostName()
         End If
@@ -268,10 +270,10 @@ L0:
         CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.DataBase, sServer)
 
         ' Each value comes from AM_SYSPARAM by parameter name. See SD_Option.
-        iBegYear = SD_Option("StartYear")
-        iEndYear = SD_Option("CurrAccYear")
-        iBegPeriod = SD_Option("StartMonth")
-        iEndPeriod = SD_Option("CurrAccMonth")
+        iBegYear = CInt(Val(SD_Option("StartYear")))
+        iEndYear = CInt(Val(SD_Option("CurrAccYear")))
+        iBegPeriod = CInt(Val(SD_Option("StartMonth")))
+        iEndPeriod = CInt(Val(SD_Option("CurrAccMonth")))
 
         ' When either year is missing or not positive, the result stays Nothing and no years are
         ' offered.
@@ -339,8 +341,8 @@ L0:
         SqlText &= vbCrLf & "," & SD_Cast("NAME") & AppendColName("ProjName")
         SqlText &= vbCrLf & ",''" & AppendColName("ProjParentCode")
         ' Every dimension item is flat: level 1, a detail item, and no parent.
-        SqlText &= vbCrLf & ",1," & AppendColName("ProjLevel")
-        SqlText &= vbCrLf & "1" & AppendColName("ProjIsDetail")
+        SqlText &= vbCrLf & ",1" & AppendColName("ProjLevel")
+        SqlText &= vbCrLf & ",1" & AppendColName("ProjIsDetail")
         SqlText &= vbCrLf & " From L_TRADER  "
 
         SqlText &= vbCrLf & vbCrLf & " union all" & vbCrLf
@@ -528,6 +530,7 @@ L0:
         Dim sView As String
         Dim arr As New ArrayList
         Dim i As Integer
+        Dim bResult As Boolean = True
 
         ' Builds one view per period from the first to the last period, and sends the totals of
         ' each.
@@ -548,20 +551,27 @@ L0:
             sText &= vbCrLf & " order By 1, 2"
 
             If i = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sText)
+                bResult = CurrentTransfer.TranData(sText) AndAlso bResult
             Else
-                CurrentTransfer.TranData(sText, True)
+                bResult = CurrentTransfer.TranData(sText, True) AndAlso bResult
             End If
         Next
 
-        Return CurrentTransfer.TranData(sText)
+        For Each sView In arr
+            If sView <> "" Then
+                CurrentRowItem.ItemConn.CommandText = "drop view " & sView
+                CurrentRowItem.ItemConn.Execute()
+            End If
+        Next
+
+        Return bResult
     End Function
 
     Private Function fn_Get_BD_Accsubj(ByVal i As Long) As String
         Dim sView As String = ""
         Dim sql As String
-        ' Each call creates a new view, named from the current time down to tenths of a second.
-        Dim sViewName As String = "v_p8_" & Format(Now, "yyyyMMddhhmmssf")
+        ' Each call creates a new view, named from the current time down to tenths of a second and the period.
+        Dim sViewName As String = "v_p8_" & Format(Now, "yyyyMMddHHmmssf") & "_" & i
         ' One row set per period. qcje and qcsl are the opening amount and quantity, and jffs and
         ' dffs are the period's debit and credit. jfsl and dfsl are always 0.00.
         sql = "create view " & sViewName & "(km ,qj ,qcje,qcsl,jffs,dffs,jfsl,dfsl ) as "
