@@ -214,7 +214,7 @@ Public Class SDCWBasSQL
                     ' The name is placed inside a string literal, so each single quote is
                     ' doubled.
                     strsql &= vbCrLf & "Select '" & Replace(dt1.rows(i).item(0).ToString, "'", "''")
-                    strsql += vbCrLf + "',(select DATAVALUE "
+                    strsql += "',(select DATAVALUE "
                     ' The name is placed inside a bracketed identifier, so each "]" is
                     ' doubled.
                     strsql &= vbCrLf & " from [" & Replace(dt1.rows(i).item(0).ToString, "]", "]]") & "]..AM_SYSPARAM"
@@ -250,17 +250,20 @@ Public Class SDCWBasSQL
         ' rows.
         FStartYear = 0 : FStartPeriod = 0
         FCurrYear = 0 : FCurrPeriod = 0
-        db.CommandText = "Select DATAVALUE from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'" _
-        + "or upper(NAME)='StartMonth' or upper(NAME)='CurrAccYear' or upper(NAME)='CurrAccMonth' "
+        db.CommandText = "Select DATAVALUE, upper(NAME) from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'" _
+        + " or upper(NAME)='STARTMONTH' or upper(NAME)='CURRACCYEAR' or upper(NAME)='CURRACCMONTH' "
         Dim dt As DataTable = db.GetDataTable
         If CheckEmpty(dt) Then Exit Sub
-        ' Values are taken by row position: row 0 start year, row 1 start month, row 2 current
-        ' year, row 3 current month. The mapping therefore depends on the order in which the
-        ' rows come back.
-        FStartYear = CInt(FormatValue(dt.Rows(0).Item(0), iDataFormat.iAutoFormat, Nothing, -1))
-        FStartPeriod = CInt(FormatValue(dt.Rows(1).Item(0), iDataFormat.iAutoFormat, Nothing, -1))
-        FCurrYear = CInt(FormatValue(dt.Rows(2).Item(0), iDataFormat.iAutoFormat, Nothing, -1))
-        FCurrPeriod = CInt(FormatValue(dt.Rows(3).Item(0), iDataFormat.iAutoFormat, Nothing, -1))
+        ' Values are matched to the outputs by parameter name, so row order does not matter and
+        ' a missing row leaves its output at zero.
+        For Each dr As DataRow In dt.Rows
+            Select Case CStr(FormatValue(dr.Item(1), iDataFormat.iString, Nothing, -1))
+                Case "STARTYEAR" : FStartYear = CInt(FormatValue(dr.Item(0), iDataFormat.iAutoFormat, Nothing, -1))
+                Case "STARTMONTH" : FStartPeriod = CInt(FormatValue(dr.Item(0), iDataFormat.iAutoFormat, Nothing, -1))
+                Case "CURRACCYEAR" : FCurrYear = CInt(FormatValue(dr.Item(0), iDataFormat.iAutoFormat, Nothing, -1))
+                Case "CURRACCMONTH" : FCurrPeriod = CInt(FormatValue(dr.Item(0), iDataFormat.iAutoFormat, Nothing, -1))
+            End Select
+        Next
     End Sub
     ''' <summary>
     ''' The company name is set per account in GetAccounts, so nothing is returned here.
@@ -518,7 +521,8 @@ Public Class SDCWBasSQL
         Dim strsql As String = ""
 
         ' One query is built per period. The first passes no second argument to TranData and
-        ' later ones pass True. The method returns True whatever TranData returns.
+        ' later ones pass True. The method returns False as soon as a TranData call fails,
+        ' otherwise True.
         For i As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             strsql = "select p.subCode" + AppendColName("Code")
             strsql += vbCrLf + ", " + CStr(i) + AppendColName("IntPeriod")
@@ -543,9 +547,9 @@ Public Class SDCWBasSQL
             strsql += vbCrLf + " and s.subCode like p.subCode + '%'"
             strsql += vbCrLf + " Group By p.subCode"
             If i = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(strsql)
+                If Not CurrentTransfer.TranData(strsql) Then Return False
             Else
-                CurrentTransfer.TranData(strsql, True)
+                If Not CurrentTransfer.TranData(strsql, True) Then Return False
             End If
         Next
         Return True
@@ -622,7 +626,7 @@ Public Class SDCWBasSQL
         ' MainVer 3 stores units and prices per goods unit in l_goodsunit (base unit, unittype
         ' 0). Other versions read the unit from l_unit and the prices from l_goods. Both joins
         ' are inner, so goods without a matching unit row are left out.
-        If SD_Option("MainVer") = 3 Then
+        If Val(SD_Option("MainVer")) = 3 Then
             strsql = "SELECT code" + AppendColName("ICItemCode")
             strsql += vbCrLf + ",name" + AppendColName("ICItemName")
             strsql += vbCrLf + ",(select code from l_goodstype where gdtypeid = o.gdtypeid)" + AppendColName("ICCateCode")
@@ -732,7 +736,7 @@ Public Class SDCWBasSQL
         strsql += vbCrLf + ",billtype" + AppendColName("ICTypeCode")
         strsql += vbCrLf + ",billcode" + AppendColName("ICListNo")
         strsql += vbCrLf + ",billdate" + AppendColName("ICListDate")
-        strsql += vbCrLf + ",(select code from l_Store where storeid=b.storeid)" + AppendColName("ICStockCode")
+        strsql += vbCrLf + ",b.storeid" + AppendColName("ICStockCode")
 
         strsql += vbCrLf + ",''" + AppendColName("ICSendStockCode")
         strsql += vbCrLf + ",''" + AppendColName("ICCustomName")
@@ -768,7 +772,7 @@ Public Class SDCWBasSQL
         strsql += vbCrLf + ",1" + AppendColName("ICExchangeRate")
         strsql += vbCrLf + ",(select code from l_goods where goodsid=b.goodsid)" + AppendColName("ICItemCode")
         strsql += vbCrLf + ",b.quantity " + AppendColName("ICQty")
-        strsql += vbCrLf + ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
+        strsql += vbCrLf + ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
         ' taxrate is a percentage. Price 100 at taxrate 13 gives 113 tax-inclusive. A null
         ' rate counts as 0 here, but ICTaxRate below stays null.
         strsql += vbCrLf + ",(b.price*(1+isnull(b.taxrate,0)/100))" + AppendColName("ICPrice")
@@ -802,7 +806,7 @@ Public Class SDCWBasSQL
         strsql += vbCrLf + ",1" + AppendColName("ICExchangeRate")
         strsql += vbCrLf + ",(select code from l_goods where goodsid=b.goodsid)" + AppendColName("ICItemCode")
         strsql += vbCrLf + ",b.quantity " + AppendColName("ICQty")
-        strsql += vbCrLf + ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
+        strsql += vbCrLf + ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
         strsql += vbCrLf + ",(b.price*(1+isnull(b.taxrate,0)/100))" + AppendColName("ICPrice")
         strsql += vbCrLf + ",b.amount" + AppendColName("ICAmount")
         strsql += vbCrLf + ",1" + AppendColName("ICHasTax")
