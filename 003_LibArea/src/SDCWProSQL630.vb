@@ -231,7 +231,7 @@ Public Class SDCWProSQL630
                         sSQL += vbCrLf + " union all "
                     End If
                     sSQL &= vbCrLf + "Select '" & FormatValue(vData.rows(i).item(0), iString, Nothing, -1)
-                    sSQL += vbCrLf + "',(select DATAVALUE "
+                    sSQL += "',(select DATAVALUE "
                     ' The brackets allow database names with unusual characters as a qualifier.
                     sSQL &= vbCrLf + " from [" & FormatValue(vData.rows(i).item(0), iString, Nothing, -1) & "]..AM_SYSPARAM"
                     ' The company name is a scalar subquery, so it is NULL when AM_SYSPARAM has no
@@ -281,7 +281,7 @@ Public Class SDCWProSQL630
 
     ''' <summary>
     ''' All four outputs are reset to 0 first, so an empty result leaves the set with zero years and
-    ''' months. Values are then read by row position, rows 0 to 3 in that order.
+    ''' months. Values are then matched to the outputs by parameter name.
     ''' </summary>
     Private Sub OnGetKingDeeOption(ByVal db As DataProvider, _
     ByRef FStartYear As Integer, ByRef FStartPeriod As Integer, ByRef FCurrYear As Integer, ByRef FCurrPeriod As Integer)
@@ -290,14 +290,18 @@ Public Class SDCWProSQL630
         FCurrYear = 0
         FCurrPeriod = 0
         Dim dt As DataTable
-        db.CommandText = "Select DATAVALUE from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'" _
-        + "or upper(NAME)='StartMonth' or upper(NAME)='CurrAccYear' or upper(NAME)='CurrAccMonth' "
+        db.CommandText = "Select DATAVALUE, upper(NAME) from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'" _
+        + " or upper(NAME)='STARTMONTH' or upper(NAME)='CURRACCYEAR' or upper(NAME)='CURRACCMONTH' "
         dt = db.GetDataTable()
         If CheckEmpty(dt) Then Exit Sub
-        FStartYear = FormatValue(dt.Rows.Item(0).Item(0), iNumber, Nothing, -1)
-        FStartPeriod = FormatValue(dt.Rows.Item(1).Item(0), iNumber, Nothing, -1)
-        FCurrYear = FormatValue(dt.Rows.Item(2).Item(0), iNumber, Nothing, -1)
-        FCurrPeriod = FormatValue(dt.Rows.Item(3).Item(0), iNumber, Nothing, -1)
+        For Each dr As DataRow In dt.Rows
+            Select Case FormatValue(dr.Item(1), iString, Nothing, -1).ToString
+                Case "STARTYEAR" : FStartYear = FormatValue(dr.Item(0), iNumber, Nothing, -1)
+                Case "STARTMONTH" : FStartPeriod = FormatValue(dr.Item(0), iNumber, Nothing, -1)
+                Case "CURRACCYEAR" : FCurrYear = FormatValue(dr.Item(0), iNumber, Nothing, -1)
+                Case "CURRACCMONTH" : FCurrPeriod = FormatValue(dr.Item(0), iNumber, Nothing, -1)
+            End Select
+        Next
     End Sub
 
     Protected Overrides Function GetCompanyName() As String
@@ -798,11 +802,11 @@ Public Class SDCWProSQL630
             sSQL += vbCrLf + "on AA.code=BB.code "
             ' NULL never equals NULL in SQL. Mapping NULL to 1 on both sides lets rows without an
             ' auxiliary code still match.
-            sSQL += vbCrLf + "and (case when AA.projCode1 is NULL then 1 else AA.projCode1 end)=(case when BB.hs1 is NULL then 1 else BB.hs1 end) "
-            sSQL += vbCrLf + "and (case when AA.projCode2 is NULL then 1 else AA.projCode2 end)=(case when BB.hs2 is NULL then 1 else BB.hs2 end)"
-            sSQL += vbCrLf + "and (case when AA.projCode3 is NULL then 1 else AA.projCode3 end)=(case when BB.hs3 is NULL then 1 else BB.hs3 end)"
-            sSQL += vbCrLf + "and (case when AA.projCode4 is NULL then 1 else AA.projCode4 end)=(case when BB.hs4 is NULL then 1 else BB.hs4 end)"
-            sSQL += vbCrLf + "and (case when AA.projCode5 is NULL then 1 else AA.projCode5 end)=(case when BB.hs5 is NULL then 1 else BB.hs5 end)"
+            sSQL += vbCrLf + "and (case when AA.projCode1 is NULL then '1' else AA.projCode1 end)=(case when BB.hs1 is NULL then '1' else BB.hs1 end) "
+            sSQL += vbCrLf + "and (case when AA.projCode2 is NULL then '1' else AA.projCode2 end)=(case when BB.hs2 is NULL then '1' else BB.hs2 end)"
+            sSQL += vbCrLf + "and (case when AA.projCode3 is NULL then '1' else AA.projCode3 end)=(case when BB.hs3 is NULL then '1' else BB.hs3 end)"
+            sSQL += vbCrLf + "and (case when AA.projCode4 is NULL then '1' else AA.projCode4 end)=(case when BB.hs4 is NULL then '1' else BB.hs4 end)"
+            sSQL += vbCrLf + "and (case when AA.projCode5 is NULL then '1' else AA.projCode5 end)=(case when BB.hs5 is NULL then '1' else BB.hs5 end)"
             sSQL += vbCrLf + "order by 1"
         Else
 
@@ -1055,10 +1059,10 @@ Public Class SDCWProSQL630
             ' one row.
             sSQL += vbCrLf + " Group By AA.code order by 1"
             ' The second argument is False only for the first period and True for every later one.
-            CurrentTransfer.TranData(sSQL, i > CurrentRowItem.BegPeriod)
+            If Not CurrentTransfer.TranData(sSQL, i > CurrentRowItem.BegPeriod) Then Return False
 
         Next i
-        ' Returns True whatever TranData reported for the individual periods.
+        ' Returns True only when TranData succeeded for every period.
         Return True
     End Function
 
@@ -1155,8 +1159,8 @@ Public Class SDCWProSQL630
     Protected Overrides Function TransferICItem() As Boolean
         Dim sSQL As String = ""
 
-        ' MainVer must be numeric here; CDbl throws when SD_Option returns an empty string.
-        If CDbl(SD_Option("MainVer")) = 3 Then
+        ' A missing MainVer reads as 0 and takes the l_goods layout.
+        If Val(SD_Option("MainVer")) = 3 Then
             sSQL = "SELECT code" + AppendColName("ICItemCode")
             sSQL += vbCrLf + ",name" + AppendColName("ICItemName")
             sSQL += vbCrLf + ",(select code from l_goodstype where gdtypeid = o.gdtypeid)" + AppendColName("ICCateCode")
@@ -1270,7 +1274,7 @@ Public Class SDCWProSQL630
         sSQL += vbCrLf + ",billtype" + AppendColName("ICTypeCode")
         sSQL += vbCrLf + ",billcode" + AppendColName("ICListNo")
         sSQL += vbCrLf + ",billdate" + AppendColName("ICListDate")
-        sSQL += vbCrLf + ",(select code from l_Store where storeid=b.storeid)" + AppendColName("ICStockCode")
+        sSQL += vbCrLf + ",b.storeid" + AppendColName("ICStockCode")
         sSQL += vbCrLf + ",''" + AppendColName("ICSendStockCode")
         sSQL += vbCrLf + ",''" + AppendColName("ICCustomName")
         sSQL += vbCrLf + ",(select code from l_goods where goodsid=b.goodsid)" + AppendColName("ICItemCode")
@@ -1309,7 +1313,7 @@ Public Class SDCWProSQL630
         sSQL += vbCrLf + ",1" + AppendColName("ICExchangeRate")
         sSQL += vbCrLf + ",(select code from l_goods where goodsid=b.goodsid)" + AppendColName("ICItemCode")
         sSQL += vbCrLf + ",b.quantity " + AppendColName("ICQty")
-        sSQL += vbCrLf + ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
+        sSQL += vbCrLf + ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
         ' Price is grossed up by the tax, which is stored as a percentage: price 100 with taxrate
         ' 13 gives 113. A NULL rate counts as 0 here.
         sSQL += vbCrLf + ",(b.price*(1+isnull(b.taxrate,0)/100))" + AppendColName("ICPrice")
@@ -1349,7 +1353,7 @@ Public Class SDCWProSQL630
         sSQL += vbCrLf + ",1" + AppendColName("ICExchangeRate")
         sSQL += vbCrLf + ",(select code from l_goods where goodsid=b.goodsid)" + AppendColName("ICItemCode")
         sSQL += vbCrLf + ",b.quantity " + AppendColName("ICQty")
-        sSQL += vbCrLf + ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
+        sSQL += vbCrLf + ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" + AppendColName("ICUnit")
         sSQL += vbCrLf + ",(b.price*(1+isnull(b.taxrate,0)/100))" + AppendColName("ICPrice")
         sSQL += vbCrLf + ",b.amount" + AppendColName("ICAmount")
         sSQL += vbCrLf + ",1" + AppendColName("ICHasTax")
