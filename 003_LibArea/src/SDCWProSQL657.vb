@@ -237,7 +237,9 @@ Public Class SDCWProSQL657
             For i As Integer = 0 To myKeys.Length - 1
 
                 LastName = myKeys(i)
+                If that IsNot Nothing Then that.Close()
                 that = that1.OpenSubKey(LastName)
+                If that Is Nothing Then Continue For
                 Dim CurrentDisplayName As String = ""
                 ' A non-matching key is skipped. A matching key with an empty version still
                 ' overwrites DisplayName, and the scan goes on.
@@ -247,9 +249,9 @@ Public Class SDCWProSQL657
                     Continue For
                 End If
                 DisplayName = CurrentDisplayName
-                ' A subkey without DisplayVersion makes ToString throw. The empty Catch then
-                ' ends the whole scan with DisplayName already set.
-                DisplayVersion = that.GetValue("DisplayVersion").ToString.Trim
+                ' A subkey without DisplayVersion gives an empty version, and the scan goes on
+                ' with DisplayName already set.
+                DisplayVersion = Convert.ToString(that.GetValue("DisplayVersion")).Trim
 
                 If DisplayVersion <> "" Then
                     ' The version is removed from the name and a leading V is dropped.
@@ -264,7 +266,8 @@ Public Class SDCWProSQL657
             Next
         Catch
         Finally
-            ' Only the parent key is closed here, including after an exception.
+            ' The parent key and the last subkey are closed here, including after an exception.
+            If that IsNot Nothing Then that.Close()
             If that1 IsNot Nothing Then that1.Close()
         End Try
 
@@ -336,7 +339,7 @@ Public Class SDCWProSQL657
                     End If
                     If strSQL <> "" Then strSQL += vbCrLf + " union all "
                     strSQL += vbCrLf + "Select '" & Core.Common.FormatValue(ex_DataTable.rows(m).item(0))
-                    strSQL += vbCrLf + "',(select DATAVALUE "
+                    strSQL += "',(select DATAVALUE "
                     ' Brackets allow database names that are not plain identifiers. The
                     ' company name is a scalar subquery and becomes NULL when the parameter is
                     ' absent.
@@ -375,17 +378,21 @@ Public Class SDCWProSQL657
         FStartPeriod = 0
         FCurrYear = 0
         FCurrPeriod = 0
-        db.CommandText = "Select DATAVALUE from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'or upper(NAME)='StartMonth' or upper(NAME)='CurrAccYear' or upper(NAME)='CurrAccMonth' "
+        db.CommandText = "Select DATAVALUE, upper(NAME) from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'or upper(NAME)='STARTMONTH' or upper(NAME)='CURRACCYEAR' or upper(NAME)='CURRACCMONTH' "
         Dim tmp As DataTable = db.GetDataTable()
         If Common.CheckEmpty(tmp) Then
             Exit Sub
         Else
-            ' Values are taken by row position: first as start year, second as start period,
-            ' third as current year, fourth as current period.
-            FStartYear = Common.FormatValue(tmp.Rows(0).Item(0), Core.Enums.iDataFormat.Num)
-            FStartPeriod = Common.FormatValue(tmp.Rows(1).Item(0), Core.Enums.iDataFormat.Num)
-            FCurrYear = Common.FormatValue(tmp.Rows(2).Item(0), Core.Enums.iDataFormat.Num)
-            FCurrPeriod = Common.FormatValue(tmp.Rows(3).Item(0), Core.Enums.iDataFormat.Num)
+            ' Values are matched to the outputs by parameter name, so row order does not matter
+            ' and a missing row leaves its output at 0.
+            For Each dr As DataRow In tmp.Rows
+                Select Case CStr(Common.FormatValue(dr.Item(1)))
+                    Case "STARTYEAR" : FStartYear = Common.FormatValue(dr.Item(0), Core.Enums.iDataFormat.Num)
+                    Case "STARTMONTH" : FStartPeriod = Common.FormatValue(dr.Item(0), Core.Enums.iDataFormat.Num)
+                    Case "CURRACCYEAR" : FCurrYear = Common.FormatValue(dr.Item(0), Core.Enums.iDataFormat.Num)
+                    Case "CURRACCMONTH" : FCurrPeriod = Common.FormatValue(dr.Item(0), Core.Enums.iDataFormat.Num)
+                End Select
+            Next
         End If
     End Sub
     ''' <summary>
@@ -809,14 +816,14 @@ Public Class SDCWProSQL657
             fSQL += vbCrLf & " Group By s.subCode,t.code,b.DEPARTMENTID,e.code,g.code,b.PROJECTID"
             fSQL += vbCrLf & " ) BB"
             fSQL += vbCrLf & "on AA.code=BB.code "
-            ' Each side maps NULL to 1 so that two missing project codes compare equal. A
+            ' Each side maps NULL to '1' so that two missing project codes compare equal. A
             ' plain "=" never matches NULL. A BB row with no match leaves the cumulative
             ' columns NULL for that AA row.
-            fSQL += vbCrLf & "and (case when AA.projCode1 is NULL then 1 else AA.projCode1 end)=(case when BB.hs1 is NULL then 1 else BB.hs1 end) "
-            fSQL += vbCrLf & "and (case when AA.projCode2 is NULL then 1 else AA.projCode2 end)=(case when BB.hs2 is NULL then 1 else BB.hs2 end)"
-            fSQL += vbCrLf & "and (case when AA.projCode3 is NULL then 1 else AA.projCode3 end)=(case when BB.hs3 is NULL then 1 else BB.hs3 end)"
-            fSQL += vbCrLf & "and (case when AA.projCode4 is NULL then 1 else AA.projCode4 end)=(case when BB.hs4 is NULL then 1 else BB.hs4 end)"
-            fSQL += vbCrLf & "and (case when AA.projCode5 is NULL then 1 else AA.projCode5 end)=(case when BB.hs5 is NULL then 1 else BB.hs5 end)"
+            fSQL += vbCrLf & "and (case when AA.projCode1 is NULL then '1' else AA.projCode1 end)=(case when BB.hs1 is NULL then '1' else BB.hs1 end) "
+            fSQL += vbCrLf & "and (case when AA.projCode2 is NULL then '1' else AA.projCode2 end)=(case when BB.hs2 is NULL then '1' else BB.hs2 end)"
+            fSQL += vbCrLf & "and (case when AA.projCode3 is NULL then '1' else AA.projCode3 end)=(case when BB.hs3 is NULL then '1' else BB.hs3 end)"
+            fSQL += vbCrLf & "and (case when AA.projCode4 is NULL then '1' else AA.projCode4 end)=(case when BB.hs4 is NULL then '1' else BB.hs4 end)"
+            fSQL += vbCrLf & "and (case when AA.projCode5 is NULL then '1' else AA.projCode5 end)=(case when BB.hs5 is NULL then '1' else BB.hs5 end)"
             fSQL += vbCrLf & "order by 1"
             '起始年不等起用年
         Else
@@ -1014,7 +1021,7 @@ Public Class SDCWProSQL657
             ' into one line per subject.
             fSQL += vbCrLf & " Group By AA.code order by 1"
             ' The second argument is False for the first period and True for every later one.
-            CurrentTransfer.TranData(fSQL, m > CurrentRowItem.BegPeriod)
+            If Not CurrentTransfer.TranData(fSQL, m > CurrentRowItem.BegPeriod) Then Return False
         Next m
         Return True
     End Function
@@ -1052,7 +1059,7 @@ Public Class SDCWProSQL657
         fSQL += vbCrLf & ",B.excgrate" & Me.AppendColName("FX_Rate")
         fSQL += vbCrLf & ",u.name" & Me.AppendColName("FX_UnitID")
         fSQL += vbCrLf & ",ISNULL(B.price,0)" & Me.AppendColName("FX_Price")
-        fSQL += vbCrLf & ",(case when B.rawdebit = 0 then  b.rawdebit else b.rawcredit end) " & Me.AppendColName("FX_Amount_s")
+        fSQL += vbCrLf & ",(case when B.rawdebit = 0 then  b.rawcredit else b.rawdebit end) " & Me.AppendColName("FX_Amount_s")
         fSQL += vbCrLf & " From AA_CRED M  "
         fSQL += vbCrLf & " inner Join AA_CREDITEM B on M.CREDID = B.CREDID"
         fSQL += vbCrLf & " inner join AL_SUBJECT S on B.SubjectID=S.SubjectID"
@@ -1099,7 +1106,7 @@ Public Class SDCWProSQL657
         Dim strSQL As String = ""
         ' When MainVer is 3, the unit name and prices come from the base row of l_goodsunit
         ' (unittype 0). Otherwise they come from l_unit and from the goods row itself.
-        If SD_Option("MainVer") = 3 Then
+        If Val(SD_Option("MainVer")) = 3 Then
             strSQL = "SELECT code" & Me.AppendColName("ICItemCode")
             strSQL += vbCrLf & ",name" & Me.AppendColName("ICItemName")
             strSQL += vbCrLf & ",(select code from l_goodstype where gdtypeid = o.gdtypeid)" & Me.AppendColName("ICCateCode")
@@ -1204,7 +1211,7 @@ Public Class SDCWProSQL657
         fSQL += vbCrLf & ",billtype" & Me.AppendColName("ICTypeCode")
         fSQL += vbCrLf & ",billcode" & Me.AppendColName("ICListNo")
         fSQL += vbCrLf & ",billdate" & Me.AppendColName("ICListDate")
-        fSQL += vbCrLf & ",(select code from l_Store where storeid=b.storeid)" & Me.AppendColName("ICStockCode")    '仓库档案
+        fSQL += vbCrLf & ",b.storeid" & Me.AppendColName("ICStockCode")    '仓库档案
         fSQL += vbCrLf & ",''" & Me.AppendColName("ICSendStockCode")
         fSQL += vbCrLf & ",''" & Me.AppendColName("ICCustomName")        '客户/供应商
         fSQL += vbCrLf & ",(select code from l_goods where goodsid=b.goodsid)" & Me.AppendColName("ICItemCode")    '商品档案
@@ -1240,7 +1247,7 @@ Public Class SDCWProSQL657
         fSQL += vbCrLf & ",1" & Me.AppendColName("ICExchangeRate")
         fSQL += vbCrLf & ",(select code from l_goods where goodsid=b.goodsid)" & Me.AppendColName("ICItemCode")           '商品
         fSQL += vbCrLf & ",b.quantity " & Me.AppendColName("ICQty")         '数量
-        fSQL += vbCrLf & ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" & Me.AppendColName("ICUnit")
+        fSQL += vbCrLf & ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" & Me.AppendColName("ICUnit")
         ' taxrate is stored as a percentage. Price 100 at 13 becomes 100 * 1.13 = 113. A NULL
         ' rate leaves the price unchanged.
         fSQL += vbCrLf & ",(b.price*(1+isnull(b.taxrate,0)/100))" & Me.AppendColName("ICPrice") '单价，为含税单价=不含税单价*（1+税率）
@@ -1276,7 +1283,7 @@ Public Class SDCWProSQL657
         fSQL += vbCrLf & ",1" & Me.AppendColName("ICExchangeRate")
         fSQL += vbCrLf & ",(select code from l_goods where goodsid=b.goodsid)" & Me.AppendColName("ICItemCode")
         fSQL += vbCrLf & ",b.quantity " & Me.AppendColName("ICQty")
-        fSQL += vbCrLf & ",(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" & Me.AppendColName("ICUnit")
+        fSQL += vbCrLf & ",(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" & Me.AppendColName("ICUnit")
         fSQL += vbCrLf & ",(b.price*(1+isnull(b.taxrate,0)/100))" & Me.AppendColName("ICPrice")
         fSQL += vbCrLf & ",b.amount" & Me.AppendColName("ICAmount")
         fSQL += vbCrLf & ",1" & Me.AppendColName("ICHasTax")
