@@ -479,10 +479,11 @@ CatchLine:
 
         strsql &= vbCrLf & " FROM balance b"
         strsql &= vbCrLf & " inner Join subject k on b.subid=k.id"
-        ' This uses the BegPeriod field set by GetYears, not CurrentRowItem.BegPeriod. yearmon is
+        ' For the start year this uses the BegPeriod field set by GetYears, not
+        ' CurrentRowItem.BegPeriod; later years use period 1. yearmon is
         ' the four-digit year followed by the two-digit month, so start month 4 gives a suffix of
         ' "04".
-        strsql &= vbCrLf & " where b.yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(Me.BegPeriod, "00") & "'"
+        strsql &= vbCrLf & " where b.yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(CInt(IIf(Me.CurrentRowItem.Year = iBegYear, Me.BegPeriod, 1)), "00") & "'"
 
         strsql &= vbCrLf & vbCrLf & " union all" & vbCrLf
         strsql &= vbCrLf & " SELECT k.subcode"
@@ -496,7 +497,7 @@ CatchLine:
         strsql &= vbCrLf & " FROM  ClientBala b"
         strsql &= vbCrLf & " inner Join subject k on b.subid=k.id"
         strsql &= vbCrLf & " inner Join Client c on b.Clientid=c.Clientid"
-        strsql &= vbCrLf & " where b.yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(Me.BegPeriod, "00") & "'"
+        strsql &= vbCrLf & " where b.yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(CInt(IIf(Me.CurrentRowItem.Year = iBegYear, Me.BegPeriod, 1)), "00") & "'"
 
         strsql &= vbCrLf & vbCrLf & " union all" & vbCrLf
         strsql &= vbCrLf & " SELECT k.subcode"
@@ -507,7 +508,7 @@ CatchLine:
         strsql &= vbCrLf & " FROM VendorBALA b"
         strsql &= vbCrLf & " inner Join subject k on b.subid=k.id"
         strsql &= vbCrLf & " inner Join Vendor v on b.VendorID=v.VendorID"
-        strsql &= vbCrLf & " where yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(Me.BegPeriod, "00") & "'"
+        strsql &= vbCrLf & " where yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(CInt(IIf(Me.CurrentRowItem.Year = iBegYear, Me.BegPeriod, 1)), "00") & "'"
 
         strsql &= vbCrLf & " order by 1"
         ' This appends ",2,3" to give "order by 1,2,3".
@@ -523,8 +524,9 @@ CatchLine:
     Protected Overrides Function TransferBalanceFull() As Boolean
         Dim strsql As String = ""
         Dim ii As Integer
+        Dim Ret As Boolean = True
         ' One query is sent per period. The first period uses the plain call and later ones pass
-        ' True, so the first call must stay first. The function always returns True.
+        ' True, so the first call must stay first. The function returns False if any period fails.
         For ii = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             strsql = "SELECT k.subcode" & AppendColName("Code")
             strsql &= vbCrLf & ", " & CStr(ii) & AppendColName("IntPeriod")
@@ -539,12 +541,12 @@ CatchLine:
             strsql &= vbCrLf & " inner Join subject k on b.subid=k.id"
             strsql &= vbCrLf & " where b.yearmon = '" & Format(Me.CurrentRowItem.Year, "0000") & Format(ii, "00") & "'"
             If ii = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(strsql)
+                Ret = CurrentTransfer.TranData(strsql) And Ret
             Else
-                CurrentTransfer.TranData(strsql, True)
+                Ret = CurrentTransfer.TranData(strsql, True) And Ret
             End If
         Next
-        Return True
+        Return Ret
     End Function
 
     Protected Overrides Function TransferVoucher() As Boolean
