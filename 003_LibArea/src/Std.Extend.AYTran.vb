@@ -104,7 +104,7 @@ Public Class AY2000Oracle95
         If Me.AccountLoadCate = Std.StdEnum.LoadCate.LoadFromDefine Then
             '从定义库取
             sSql = "SELECT zth"
-            sSql &= ",rtrim(zth+'|'+ztmc)"
+            sSql &= ",rtrim(zth||'|'||ztmc)"
             sSql &= ",rtrim(ztmc) "
             sSql &= ",rtrim(dbname)"
             sSql &= " FROM  " & fn_TbName("AnyiGL")
@@ -173,10 +173,10 @@ Public Class AY2000Oracle95
         ' With errors suppressed, a missing CurrentRowItem leaves the result Nothing, followed
         ' by " alias" when an alias is given.
         On Error Resume Next
-        ' Prefixes the table with the current row item's name and a dot. An alias may be
-        ' passed inside sTable, because only spaces are trimmed. For example, Name 'ZT01' and
-        ' "GL_Kmxx k" give "ZT01.GL_Kmxx k".
-        fn_TbName = Me.CurrentRowItem.Name & "." & Trim(sTable)
+        ' Prefixes the table with the current row item's database name and a dot. An alias may
+        ' be passed inside sTable, because only spaces are trimmed. For example, dbname 'ZT01'
+        ' and "GL_Kmxx k" give "ZT01.GL_Kmxx k".
+        fn_TbName = CStr(Me.CurrentRowItem.ExpPara.Item("dbname")) & "." & Trim(sTable)
         If sAliasName <> "" Then
             fn_TbName &= " " & sAliasName
         End If
@@ -198,9 +198,9 @@ Public Class AY2000Oracle95
         sCompanyCode = CStr(Core.Common.FormatValue(Me.CurrentMainConfig.MainConn.GetValue, Core.Enums.iDataFormat.Str, Nothing, -1))
         ' Years come from the first four characters of kjqj on vouchers with zt <> 0. The len
         ' check skips values too short to hold a period.
-        sSql = "select distinct min(Left(kjqj,4)),max(Left(kjqj,4)) "
+        sSql = "select distinct min(substr(kjqj,1,4)),max(substr(kjqj,1,4)) "
         sSql &= vbCrLf & " from " & fn_TbName("GL_Pzml")
-        sSql &= vbCrLf & " where zt <> 0 and len(kjqj) > 4"
+        sSql &= vbCrLf & " where zt <> 0 and length(kjqj) > 4"
         If sCompanyCode <> "" Then
             ' Rows with gsdm '' or '_' are always accepted alongside the company's own code.
             ' Single quotes in the code are doubled for the SQL literal.
@@ -209,7 +209,7 @@ Public Class AY2000Oracle95
         sSql &= vbCrLf & " order by 1"
         Me.CurrentMainConfig.MainConn.CommandText = sSql
         Dim oResultDataTable As DataTable = Me.CurrentMainConfig.MainConn.GetDataTable
-        If IsNothing(oResultDataTable) OrElse oResultDataTable.Rows.Count = 0 Then
+        If IsNothing(oResultDataTable) OrElse oResultDataTable.Rows.Count = 0 OrElse IsDBNull(oResultDataTable.Rows(0).Item(0)) Then
         Else
             Dim iBegPeriod As Integer, iEndPeriod As Integer
             iBegPeriod = CType(Core.Common.FormatValue(oResultDataTable.Rows(0).Item(0), Core.Enums.iDataFormat.Int, Nothing, -1), Integer)
@@ -235,13 +235,13 @@ Public Class AY2000Oracle95
         Dim sCompanyCode As String
         Me.CurrentMainConfig.MainConn.CommandText = sSql
         sCompanyCode = CStr(Core.Common.FormatValue(Me.CurrentMainConfig.MainConn.GetValue, Core.Enums.iDataFormat.Str, Nothing, -1))
-        sSql = "select distinct right(kjqj,2) "
+        sSql = "select distinct substr(kjqj,5,2) "
         sSql &= " from " & fn_TbName("GL_Pzml")
         sSql &= " where zt <> 0"
         If sCompanyCode <> "" Then
             sSql &= " and (gsdm='' or gsdm='_' or gsdm='" & Replace(sCompanyCode, "'", "''") & "')"
         End If
-        sSql &= " and left(kjqj,4)='" & CStr(iYear) & "'"
+        sSql &= " and substr(kjqj,1,4)='" & CStr(iYear) & "'"
         ' Sorting the two-digit text gives the same order as sorting the numbers.
         sSql &= " order by 1"
         Me.CurrentMainConfig.MainConn.CommandText = sSql
@@ -368,7 +368,7 @@ Public Class AY2000Oracle95
         sSql &= vbCrLf & ",case when yefx= 'J' then 1 else -1 end" & Me.AppendColName("AcctDC") '借贷方向
         ' The project count is the length of fzhs. For example, '02' gives 2, with the
         ' following flags '0', NULL, '2', NULL.
-        sSql &= vbCrLf & "," & Core.SQLOperator.GetSQLLength(Core.DataProvider.DbCate.SQLServer, "fzhs") & Me.AppendColName("AcctProjCount")
+        sSql &= vbCrLf & "," & Core.SQLOperator.GetSQLLength(Core.DataProvider.DbCate.Oracle, "fzhs") & Me.AppendColName("AcctProjCount")
         sSql &= vbCrLf & ",case when fzhs like '%0%' then '0' else NULL end "
         sSql &= vbCrLf & ",case when fzhs like '%1%' then '1' else NULL end "
         sSql &= vbCrLf & ",case when fzhs like '%2%' then '2' else NULL end "
@@ -464,7 +464,7 @@ Public Class AY2000Oracle95
         ' The auxiliary balance type is the first two characters of the account's fzhs plus
         ' 'B' for amounts or 'S' for quantities. For example, fzhs '02' matches yeblx '02B'
         ' and '02S'.
-        sSql &= vbCrLf & " and w.yeblx= left(k.fzhs,2) +'B'"
+        sSql &= vbCrLf & " and w.yeblx= substr(k.fzhs,1,2) ||'B'"
         sSql &= vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
         sSql &= vbCrLf & vbCrLf & " Union All" & vbCrLf
         sSql &= vbCrLf & " SELECT k.kmdm "
@@ -523,7 +523,7 @@ Public Class AY2000Oracle95
             sSql &= vbCrLf & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'B' and y.kjnd='" & CStr(CurrentRowItem.Year) & "'"
             sSql &= vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
             '限制合计级的辅助金额
-            sSql &= vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            sSql &= vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
             ' The period's debit and credit columns are not aggregated, so they must appear in
             ' GROUP BY alongside the account.
             sSql &= vbCrLf & " group by k.kmdm,k.yefx"
@@ -547,7 +547,7 @@ Public Class AY2000Oracle95
             sSql &= vbCrLf & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'S' and y.kjnd='" & CStr(CurrentRowItem.Year) & "'"
             sSql &= vbCrLf & " and (k.gsdm='' or k.gsdm='_')"
             '限制合计级的辅助金额
-            sSql &= vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            sSql &= vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
             sSql &= vbCrLf & " group by k.kmdm,k.yefx"
             sSql &= vbCrLf & " , y.kmjf" & CStr(iLoop) & " , y.kmdf" & CStr(iLoop)
             sSql &= vbCrLf & ") a"
@@ -557,9 +557,9 @@ Public Class AY2000Oracle95
             ' One query is sent per period. Only the first period, BegPeriod, is sent without
             ' the second argument; every later one passes True.
             If iLoop = Me.CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sSql)
+                If Not CurrentTransfer.TranData(sSql) Then Return False
             Else
-                CurrentTransfer.TranData(sSql, True)
+                If Not CurrentTransfer.TranData(sSql, True) Then Return False
             End If
         Next
         Return True
@@ -580,13 +580,13 @@ Public Class AY2000Oracle95
         sSql &= vbCrLf & ",m.fjzs" & Me.AppendColName("AttachmentCount")
         sSql &= vbCrLf & ",b.kmdm" & Me.AppendColName("AcctCode")
 
-        ' b.wldm goes to ProjCode1 when the account's fzhs contains '3' and to ProjCode3 when
+        ' b.wldm goes to ProjCode4 when the account's fzhs contains '3' and to ProjCode3 when
         ' it contains '2'. If fzhs contains both, the same code fills both slots. If it
         ' contains neither, both are ''.
-        sSql &= vbCrLf & ",case when k.fzhs like '%3%' then b.wldm else '' end" & Me.AppendColName("ProjCode1")
-        sSql &= vbCrLf & ",b.bmdm" & Me.AppendColName("ProjCode2")
+        sSql &= vbCrLf & ",b.bmdm" & Me.AppendColName("ProjCode1")
+        sSql &= vbCrLf & ",b.xmdm" & Me.AppendColName("ProjCode2")
         sSql &= vbCrLf & ",case when k.fzhs like '%2%' then b.wldm else '' end" & Me.AppendColName("ProjCode3")
-        sSql &= vbCrLf & ",b.xmdm" & Me.AppendColName("ProjCode4")
+        sSql &= vbCrLf & ",case when k.fzhs like '%3%' then b.wldm else '' end" & Me.AppendColName("ProjCode4")
 
         sSql &= vbCrLf & ",b.zy" & Me.AppendColName("Summary")
         ' jdbz '借' puts the line's amount and quantity on the debit side and '贷' on the credit
