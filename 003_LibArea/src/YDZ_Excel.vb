@@ -103,10 +103,11 @@ Public Class YDZ_Excel
                 Else
                     ExistsNames.Add(sxn & CStr(iYear))
                 End If
-                ' startP is one field for the whole instance. With several account sets it holds
-                ' the month of the last one accepted here, and GetPeriods uses it for every set.
+                ' The month is also kept in the row's ExpPara, so GetPeriods uses the month of the
+                ' set being processed.
                 Me.startP = ye
                 oRow = New FinRowItem()
+                oRow.ExpPara.Add("StartPeriod", ye)
                 oRow.Code = ""
                 oRow.Name = sxn
                 oRow.CompanyName = sxn
@@ -139,6 +140,7 @@ Public Class YDZ_Excel
 
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         Dim res As New List(Of Integer)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         ' A month of 0 is treated as 1. Periods run from the start month to 12: start month 3
         ' gives 3 through 12, ten periods.
         If startP = 0 Then startP = 1
@@ -253,7 +255,7 @@ Public Class YDZ_Excel
                 If Dict("AcctCode") = -1 OrElse Dict("AcctName") = -1 Then Exit Sub
                 If Dict("qc") = -1 OrElse Dict("qmye") = -1 OrElse Dict("bqfse") = -1 OrElse Dict("bnljfse") = -1 Then Exit Sub
                 ' Rows 0 and 1 are taken as headers. A repeated header row is dropped in AddBalRow
-                ' by its 科目编号 cell.
+                ' by its 科目编码 or 科目编号 cell.
                 For iczd As Integer = 2 To dtTemp.Rows.Count - 1
                     AddBalRow(Dict, icolumnName, dtTemp.Rows(iczd))
                 Next
@@ -270,7 +272,7 @@ Public Class YDZ_Excel
     Private Sub AddBalRow(ByVal dictIndex As Dictionary(Of String, Integer), ByVal iPeriod As Integer, ByVal dr As System.Data.DataRow)
         Dim item As New Balance()
         If Core.Common.FormatValue(dr(dictIndex("AcctCode")), Core.Enums.iDataFormat.iString, Nothing, -1) = "" OrElse Core.Common.FormatValue(dr(dictIndex("AcctName")), Core.Enums.iDataFormat.iString, Nothing, -1) = "" Then Exit Sub
-        If Core.Common.FormatValue(dr(dictIndex("AcctCode")), Core.Enums.iDataFormat.iString, Nothing, -1) = "科目编号" Then
+        If Core.Common.FormatValue(dr(dictIndex("AcctCode")), Core.Enums.iDataFormat.iString, Nothing, -1) = "科目编号" OrElse Core.Common.FormatValue(dr(dictIndex("AcctCode")), Core.Enums.iDataFormat.iString, Nothing, -1) = "科目编码" Then
             Exit Sub
         End If
         item.IntPeriod = iPeriod
@@ -530,10 +532,10 @@ Public Class YDZ_Excel
                 chDataEngine.CommandText = "select * from [" & ssTable & "]"
                 Dim dtTemp As DataTable = chDataEngine.GetDataTable()
                 If Core.Common.CheckEmpty(dtTemp) Then Continue For
-                ' The key holds only company and year. Once one sheet gets this far, every later
-                ' sheet, in this file and the next, is skipped.
-                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year) Then Continue For
-                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year)
+                ' The key holds company, year and account code, so a later sheet of an account
+                ' already read, in this file or the next, is skipped.
+                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
+                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 Dict = New Dictionary(Of String, Integer)
                 Dict.Add("RQ", -1)
                 Dict.Add("PZZH", -1)
@@ -648,8 +650,8 @@ Public Class YDZ_Excel
             bal.FX_Acct_WBBZ = outAcct.wb
             bal.FX_Acct_SFQMTH = 1
             ' Year total less period total leaves the amount before this period, as in AddBalRow.
-            bal.FX_BAL_WBLJDF = dBNLL - dBQBQL
-            bal.FX_BAL_WBLJJF = cBNLL - Cjq
+            bal.FX_BAL_WBLJJF = dBNLL - dBQBQL
+            bal.FX_BAL_WBLJDF = cBNLL - Cjq
             balItems(iBal) = bal
             CurrentRowItem.ExpPara(BalList) = balItems
         End If
@@ -678,10 +680,10 @@ Public Class YDZ_Excel
                 chDataEngine.CommandText = "select * from [" & ssTable & "]"
                 Dim dtTemp As DataTable = chDataEngine.GetDataTable()
                 If Core.Common.CheckEmpty(dtTemp) Then Continue For
-                ' As in ReadForeigncurrency, the key has no account code, so only the first sheet
-                ' that gets this far is read.
-                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year) Then Continue For
-                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year)
+                ' As in ReadForeigncurrency, the key includes the account code, so only the first
+                ' sheet of each account that gets this far is read.
+                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
+                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 Dict = New Dictionary(Of String, Integer)
                 Dict.Add("RQ", -1)
                 Dict.Add("PZZH", -1)
@@ -780,8 +782,8 @@ Public Class YDZ_Excel
             bal.B_Num = dqc - Cqc
             bal.FX_Acct_SLHSDW = outAcct.sldw
             bal.FX_Acct_SFSLHS = 1
-            bal.FX_BAL_SLLJDF = dBNLL - dBQBQL
-            bal.FX_BAL_SLLJJF = cBNLL - Cjq
+            bal.FX_BAL_SLLJJF = dBNLL - dBQBQL
+            bal.FX_BAL_SLLJDF = cBNLL - Cjq
             balItems(iBal) = bal
             CurrentRowItem.ExpPara(BalList) = balItems
         End If
@@ -1107,8 +1109,9 @@ Public Class YDZ_Excel
         Dim sFile As String = ""
         ' Only balance rows feed the project lists. A project seen only in vouchers appears here
         ' only through the balance row AddVchRow created for its account. dichs is an instance
-        ' field, so it keeps entries from earlier account sets. TransferProject reads it, so this
-        ' method must run first. The first name seen for a code is kept.
+        ' field, so it is emptied first and holds the current account set only. TransferProject
+        ' reads it, so this method must run first. The first name seen for a code is kept.
+        dichs.Clear()
         Dim listbal = CType(CurrentRowItem.ExpPara(BalList), List(Of Balance))
         For L = 0 To listbal.Count - 1
             If Not dichs.ContainsKey(listbal(L).ProjTypeCode1) And Not (listbal(L).ProjTypeCode1 = "") Then
