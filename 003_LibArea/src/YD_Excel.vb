@@ -30,9 +30,9 @@ Public Class YD_Excel
     '相对整账套不变数据
     Dim dicHs As New Dictionary(Of String, Hs)
     ''' <summary>
-    ''' dicHs is filled by AddHsRow and read by AddBalRow and AddVchRow. dicHsLB maps a base account
-    ''' code to its item type codes joined by '_'. Nothing here clears either dictionary, so entries
-    ''' stay across accounts read by the same instance.
+    ''' dicHs is filled by AddHsRow and read by AddBalRow and AddVchRow. dicHsLB maps the company name
+    ''' and a base account code, joined by '/', to its item type codes joined by '_'. Nothing here
+    ''' clears either dictionary, so entries stay across accounts read by the same instance.
     ''' </summary>
     Dim dicHsLB As New Dictionary(Of String, String)
 
@@ -325,8 +325,8 @@ Public Class YD_Excel
             '已记录
             lstHasGet.Add(comName & year)
             ' Reached once per company and year. A later 科目表 for the same pair is skipped above,
-            ' whatever its month. startP is a class field, so the month of the last accepted file
-            ' sets the first period for every account.
+            ' whatever its month. The month of the accepted file is kept with the account, and
+            ' GetPeriods takes its first period from there.
             startP = num
 
             '添加至账套列表
@@ -341,6 +341,7 @@ Public Class YD_Excel
             ret.ExpPara.Add(ForeigncurrencyList, New List(Of Foreigncurrency))
             ret.ExpPara.Add(QtyBalList, New List(Of QtyBal))
             ret.ExpPara.Add("kjzd", kjzd)
+            ret.ExpPara.Add("startP", num)
             ret.YearEnd = 1
             ret.Year = year
 
@@ -435,6 +436,7 @@ Public Class YD_Excel
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         Dim res As New List(Of Integer)
 
+        If CurrentRowItem IsNot Nothing AndAlso CurrentRowItem.ExpPara.ContainsKey("startP") Then startP = CType(CurrentRowItem.ExpPara("startP"), Integer)
         If startP = 0 Then startP = 1 '默认期间为1
         For i = startP To 12
             res.Add(i)
@@ -468,6 +470,9 @@ Public Class YD_Excel
 
         '读取记账凭证
         ReadVch()
+
+        '读取固定资产
+        ReadFA()
 
         '读取数量金额账
         ReadQtyBall()
@@ -742,7 +747,7 @@ Public Class YD_Excel
             ' and department pair. The first string stored for an account is kept.
             If hslbs <> "" Then
                 '保存辅助核算与核算项目关系
-                If Not dicHsLB.ContainsKey(bal.AcctCode) Then dicHsLB.Add(bal.AcctCode, hslbs)
+                If Not dicHsLB.ContainsKey(CurrentRowItem.CompanyName & "/" & bal.AcctCode) Then dicHsLB.Add(CurrentRowItem.CompanyName & "/" & bal.AcctCode, hslbs)
             End If
         End If
         bal.FX_Acct_WBBZ = ""
@@ -1056,8 +1061,8 @@ Public Class YD_Excel
                     ' successive lines in turn.
                     For ntmpindex = 0 To olstVch.Count - 1
                         If olstVch(ntmpindex).kmmc = qty.KMMC And olstVch(ntmpindex).VchDate = qty.RQ And olstVch(ntmpindex).VchNO = strvchno And olstVch(ntmpindex).Debit = qty.JE Then
+                            If olstVch(ntmpindex).Num <> 0 Then Continue For
                             vch = olstVch(ntmpindex)
-                            If vch.Num <> 0 Then Continue For
                             Exit For
                         End If
                     Next
@@ -1067,8 +1072,8 @@ Public Class YD_Excel
                     strvchno = FormatValue(dr(dictIndex("JZPZH")), iDataFormat.iString).ToString.Replace("记-", "").Trim
                     For ntmpindex = 0 To olstVch.Count - 1
                         If olstVch(ntmpindex).kmmc = qty.KMMC And olstVch(ntmpindex).VchDate = qty.RQ And olstVch(ntmpindex).VchNO = strvchno And olstVch(ntmpindex).Credit = qty.JE Then
+                            If olstVch(ntmpindex).Num <> 0 Then Continue For
                             vch = olstVch(ntmpindex)
-                            If vch.Num <> 0 Then Continue For
                             Exit For
                         End If
                     Next
@@ -1266,6 +1271,7 @@ Public Class YD_Excel
                 vch.ProjTypeCode6 = ""
                 vch.ProjName6 = ""
                 vch.ProjCode6 = ""
+                LBtype = ""
                 ' The 科目 cell is read as "code name" split on spaces. When both parts contain '_',
                 ' position 0 is the account and positions 1 to 6 are auxiliary items. For example,
                 ' 1122_001 应收账款_客户甲 gives AcctCode 1122, ProjCode1 001 and ProjName1 客户甲. kmmc
@@ -1380,7 +1386,7 @@ Public Class YD_Excel
 
                     If LBtype <> "" Then
                         '保存辅助核算与核算项目关系
-                        If Not dicHsLB.ContainsKey(bal.AcctCode) Then dicHsLB.Add(bal.AcctCode, LBtype)
+                        If Not dicHsLB.ContainsKey(CurrentRowItem.CompanyName & "/" & bal.AcctCode) Then dicHsLB.Add(CurrentRowItem.CompanyName & "/" & bal.AcctCode, LBtype)
                     End If
 
                     CType(CurrentRowItem.ExpPara(BalList), List(Of Balance)).Add(bal)
@@ -1547,6 +1553,8 @@ Public Class YD_Excel
         dicCodes.Add("ZDY", New List(Of String))
         dicCodes.Add("BM", New List(Of String))
         dicCodes.Add("DSFZF", New List(Of String))
+        dicCodes.Add("ZW", New List(Of String))
+        dicCodes.Add("", New List(Of String))
 
         ' Items come only from the balance list, which includes balances created by vouchers.
         For nindexCount = 0 To olstBAL.Count - 1
@@ -1775,8 +1783,8 @@ Public Class YD_Excel
 
             ' The stored type string is split into slots: KH_BM puts KH in slot 1 and BM in slot
             ' 2.
-            If dicHsLB.ContainsKey(olstBAL(i).AcctCode) Then
-                names = dicHsLB(olstBAL(i).AcctCode).Split(New String() {"_"}, StringSplitOptions.RemoveEmptyEntries)
+            If dicHsLB.ContainsKey(CurrentRowItem.CompanyName & "/" & olstBAL(i).AcctCode) Then
+                names = dicHsLB(CurrentRowItem.CompanyName & "/" & olstBAL(i).AcctCode).Split(New String() {"_"}, StringSplitOptions.RemoveEmptyEntries)
 
                 If names.Length > 0 Then dr("AcctProjTypeCode1") = names(0)
                 If names.Length > 1 Then dr("AcctProjTypeCode2") = names(1)
