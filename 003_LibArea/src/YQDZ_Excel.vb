@@ -28,14 +28,18 @@ Public Class YQDZ_Excel
     Const ForeigncurrencyList As String = "ForeigncurrencyList"
     Const QtyBalList As String = "QtyBalList"
     ''' <summary>
-    ''' Shared by all rows. It holds the period of the most recently added company-year and drives
-    ''' GetPeriods.
+    ''' Shared by all rows. GetPeriods sets it from dicStartP for the current company-year and
+    ''' then uses it.
     ''' </summary>
     Dim startP As Integer = 1
     ''' <summary>
-    ''' These four collections are class fields and are never reset between company-year rows, so
-    ''' entries gathered for one row stay for the next. dictype maps an account code to the first
-    ''' auxiliary type seen for it.
+    ''' Maps company text joined with year to that company-year's starting period.
+    ''' </summary>
+    Dim dicStartP As New Dictionary(Of String, Integer)
+    ''' <summary>
+    ''' These four collections belong to one company-year row: GetAccounts gives every row its own
+    ''' in ExpPara, and GetPeriods points these fields at those of the row being processed. dictype
+    ''' maps an account code to the first auxiliary type seen for it.
     ''' </summary>
     Dim dictype As New Dictionary(Of String, String)
     ''' <summary>
@@ -97,9 +101,10 @@ Public Class YQDZ_Excel
             If strCompany = "" OrElse year = 0 OrElse lstCompany.Contains(strCompany & year) Then
                 Continue For
             Else
-                ' startP changes only when a new company-year is added. With several
-                ' company-years, the last one's period is used for all of them.
+                ' startP changes only when a new company-year is added. Each company-year's own
+                ' period is kept in dicStartP for GetPeriods.
                 startP = period
+                dicStartP(strCompany & year) = period
                 lstCompany.Add(strCompany & year)
             End If
             row = New FinRowItem
@@ -114,6 +119,10 @@ Public Class YQDZ_Excel
             row.ExpPara.Add(AccountList, New List(Of Account))
             row.ExpPara.Add(ForeigncurrencyList, New List(Of Foreigncurrency))
             row.ExpPara.Add(QtyBalList, New List(Of QtyBal))
+            row.ExpPara.Add("dictype", New Dictionary(Of String, String))
+            row.ExpPara.Add("dichs", New Dictionary(Of String, Dictionary(Of String, String)))
+            row.ExpPara.Add("listslhs", New List(Of String))
+            row.ExpPara.Add("dicDW", New Dictionary(Of String, String))
             row.YearEnd = 1
 
 
@@ -136,6 +145,11 @@ Public Class YQDZ_Excel
     End Function
     Protected Overrides Function GetPeriods() As List(Of Integer)
         Dim iList As New List(Of Integer)
+        If dicStartP.ContainsKey(CurrentRowItem.CompanyName & CurrentRowItem.Year) Then startP = dicStartP(CurrentRowItem.CompanyName & CurrentRowItem.Year)
+        dictype = CurrentRowItem.ExpPara("dictype")
+        dichs = CurrentRowItem.ExpPara("dichs")
+        listslhs = CurrentRowItem.ExpPara("listslhs")
+        dicDW = CurrentRowItem.ExpPara("dicDW")
         ' A period of 0 is treated as 1. Periods then run from startP through 12, so startP 4
         ' gives 4 to 12, nine periods.
         If startP = 0 Then
@@ -256,6 +270,8 @@ Public Class YQDZ_Excel
                 If dictIndex("B_C") = -1 Then Return
                 If dictIndex("D") = -1 Then Return
                 If dictIndex("C") = -1 Then Return
+                If dictIndex("E_D") = -1 Then Return
+                If dictIndex("E_C") = -1 Then Return
                 If dictIndex("Y_D") = -1 Then Return
                 If dictIndex("Y_C") = -1 Then Return
                 '读取数据行
@@ -711,12 +727,13 @@ Public Class YQDZ_Excel
         If ReadForeigncurrency.KMDM.Contains("-") Then
             ReadForeigncurrency.KMDM = ReadForeigncurrency.KMDM.Split("-")(0)
         End If
-        ' An account not in the balance sheet gets a new Balance with IntPeriod 0 and zero period
-        ' amounts. Only opening and accumulated values come from this sheet.
-        If Not CurrentRowItem.ExpPara(TotalAccountCode).Contains(ReadForeigncurrency.KMDM) Then
+        ' An account not in the balance sheet gets a new Balance per full code with IntPeriod 0 and
+        ' zero period amounts. Only opening and accumulated values come from this sheet.
+        If Not CurrentRowItem.ExpPara(TotalAccountCode).Contains(ReadForeigncurrency.KMDM) OrElse Not HasMatchingBalance(ReadForeigncurrency.KMDM, code) Then
             DimBal = New Balance(AcctFrom.iWB)
             DimBal.IntPeriod = 0
             DimBal.AcctCode = ReadForeigncurrency.KMDM
+            DimBal.code = code
             DimBal.AcctName = ReadForeigncurrency.KMMC
             DimBal.B_D = ReadForeigncurrency.QCJFBWB
             DimBal.B_C = ReadForeigncurrency.QCDFBWB
@@ -763,10 +780,10 @@ Public Class YQDZ_Excel
             End If
 
             CurrentRowItem.ExpPara(BalList).Add(DimBal)
-            CurrentRowItem.ExpPara(TotalAccountCode).Add(DimBal.AcctCode)
+            If Not CurrentRowItem.ExpPara(TotalAccountCode).Contains(DimBal.AcctCode) Then CurrentRowItem.ExpPara(TotalAccountCode).Add(DimBal.AcctCode)
         Else
-            ' Balance rows created by the readers other than AddBalRow do not set `code`, so only
-            ' rows from AddBalRow can match. When nothing matches, DimBal stays a default value
+            ' Balance rows created by ReadVch and ReadQtyBall do not set `code`, so only rows from
+            ' AddBalRow or this reader can match. When nothing matches, DimBal stays a default value
             ' whose Nothing AcctCode compares equal to "", and no update is made.
             Dim dl As List(Of Balance) = CurrentRowItem.ExpPara(BalList)
             Dim itemP As Integer
@@ -801,11 +818,23 @@ Public Class YQDZ_Excel
 
         CurrentRowItem.ExpPara(ForeigncurrencyList).Add(ReadForeigncurrency)
     End Sub
+
+    ''' <summary>
+    ''' True when a Balance already has this full code, or the account has a Balance that did not
+    ''' come from the foreign-currency sheet.
+    ''' </summary>
+    Private Function HasMatchingBalance(sAcctCode As String, sCode As String) As Boolean
+        For Each b As Balance In CurrentRowItem.ExpPara(BalList)
+            If b.code = sCode Then Return True
+            If b.AcctCode = sAcctCode AndAlso Not b.AcctFrom = AcctFrom.iWB Then Return True
+        Next
+        Return False
+    End Function
 #End Region
 #Region "提取数量余额表内的数据行"
     ''' <summary>
-    ''' Reads the quantity balance sheet. Only the company is compared with the current row, not the
-    ''' year. As in the other readers, the first sheet with headers ends the method.
+    ''' Reads the quantity balance sheet. The company and the year are compared with the current
+    ''' row. As in the other readers, the first sheet with headers ends the method.
     ''' </summary>
     Private Sub ReadQtyBall()
 
@@ -840,7 +869,7 @@ Public Class YQDZ_Excel
                     Continue For
                 End If
                 If strCompany = "" Then Continue For
-                If Not strCompany = CurrentRowItem.CompanyName Then Continue For
+                If Not strCompany = CurrentRowItem.CompanyName OrElse Not iYear = CurrentRowItem.Year Then Continue For
                 If lstD.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & iPeriod) Then Continue For
                 lstD.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & iPeriod)
                 dictIndex = New Dictionary(Of String, Integer)
@@ -935,7 +964,7 @@ Public Class YQDZ_Excel
         ReadQtyBall.QMDF = FormatValue(dr.Item(dictIndex("QMSL") + 3), iDataFormat.iDouble)
 
         If Not CurrentRowItem.ExpPara(TotalAccountCode).Contains(ReadQtyBall.KMDM) Then
-            DimBal = New Balance(AcctFrom.iWB)
+            DimBal = New Balance(AcctFrom.iQty)
             DimBal.IntPeriod = 0
             DimBal.AcctCode = ReadQtyBall.KMDM
             DimBal.AcctName = ReadQtyBall.KMMC
@@ -1312,8 +1341,9 @@ Public Class YQDZ_Excel
         Return ""
     End Function
     ''' <summary>
-    ''' Gives a type letter to Balance auxiliary lines that still have none, by matching ProjName
-    ''' against the six project names on each voucher. The slot matched picks C, S, D, E, Y or I.
+    ''' Gives a type to Balance auxiliary lines that still have none, by matching ProjName against
+    ''' the six project names on each voucher. The first slot takes the type registered in dictype
+    ''' for the voucher's account; the others pick S, D, E, Y or I.
     ''' Each Do pass updates one row and starts over, and the loop ends when no untyped row matches
     ''' any voucher.
     ''' </summary>
@@ -1340,9 +1370,9 @@ Public Class YQDZ_Excel
 
 
                     If _bal.ProjName = _vch.ProjName1 Then
-                        ' AddVchRow fills only ProjName1, so from the readers here only "C" can be
-                        ' assigned.
-                        _bal.ProjTypeCode = "C"
+                        ' AddVchRow fills only ProjName1 and registers its type in dictype under the
+                        ' voucher's account.
+                        _bal.ProjTypeCode = dictype(_vch.AcctCode)
                     ElseIf _bal.ProjName = _vch.ProjName2 Then
                         _bal.ProjTypeCode = "S"
                     ElseIf _bal.ProjName = _vch.ProjName3 Then
@@ -1502,13 +1532,9 @@ Public Class YQDZ_Excel
             ' account, 112201 its child and 11220101 a grandchild.
             If iCodeLens.Contains(balls(iAcc).AcctCode.Length) = False Then iCodeLens.Add(balls(iAcc).AcctCode.Length)
             ' A Balance with ProjCode is treated as an auxiliary line of the account written just
-            ' before it. It only sets that row's first auxiliary type. This relies on an account's
-            ' plain row coming before its auxiliary lines in the list. When the codes differ, only
-            ' a debug message is written.
-            If Not balls(iAcc).ProjCode = "" AndAlso iAcc > 0 Then
-                If Not balls(iAcc).AcctCode = tartb.Rows(tartb.Rows.Count - 1).Item("AcctCode") Then
-                    Debug.WriteLine("科目代码不一致！")
-                End If
+            ' before it when their codes agree. It only sets that row's first auxiliary type. An
+            ' auxiliary line that is the first for its account gets its own account row.
+            If Not balls(iAcc).ProjCode = "" AndAlso iAcc > 0 AndAlso balls(iAcc).AcctCode = tartb.Rows(tartb.Rows.Count - 1).Item("AcctCode") Then
                 tartb.Rows(tartb.Rows.Count - 1).Item("AcctProjTypeCode1") = balls(iAcc).ProjTypeCode
 
             Else
