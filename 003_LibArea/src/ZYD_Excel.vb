@@ -32,16 +32,16 @@ Public Class ZYD_Excel
 #End Region
 
     ''' <summary>
-    ''' First period of the account set. GetAccounts overwrites it for each set it adds, so it holds
-    ''' the value from the last set found. GetPeriods reads it.
+    ''' First period of the account set. GetAccounts also keeps it in each set's ExpPara, and
+    ''' GetPeriods takes it from there for the set being processed.
     ''' </summary>
     Private startP As Integer = 1
 
     ''' <summary>
     ''' Maps a project type code to a map of project code to name. AddAccountRow, AddBalRow and
     ''' AddVchRow fill it, and TransferProject writes it out. The first name seen for a code is
-    ''' kept. Nothing in this class clears it, so entries remain across every account set handled by
-    ''' the same instance.
+    ''' kept. Each account set has its own in ExpPara, and GetPeriods points this field at the one
+    ''' of the set being processed.
     ''' </summary>
     Private dichs As Dictionary(Of String, Dictionary(Of String, String)) = New Dictionary(Of String, Dictionary(Of String, String))
 
@@ -145,7 +145,7 @@ Public Class ZYD_Excel
                     ' When no caption was found, the year comes from the file name. It is the four
                     ' characters after "余额表_", a marker four characters long, so "科目余额表_2019"
                     ' gives 2019. CInt throws if those characters are not digits.
-                    If s.IndexOf("余额表_") > -1 AndAlso s.Length > 13 Then
+                    If s.IndexOf("余额表_") > -1 AndAlso s.Length >= s.IndexOf("余额表_") + 8 Then
                         iY = CInt(s.Substring(s.IndexOf("余额表_") + 4, 4))
                     End If
                 End If
@@ -160,6 +160,8 @@ Public Class ZYD_Excel
                 End If
                 Me.startP = iP
                 sAcct = New FinRowItem()
+                sAcct.ExpPara.Add("StartPeriod", iP)
+                sAcct.ExpPara.Add("dichs", New Dictionary(Of String, Dictionary(Of String, String)))
                 sAcct.Code = ""
                 sAcct.Name = sAcctName
                 sAcct.CompanyName = sAcctName
@@ -194,6 +196,8 @@ Public Class ZYD_Excel
 
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         GetPeriods = New List(Of Integer)
+        Me.startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
+        dichs = CurrentRowItem.ExpPara("dichs")
         ' A caption without a readable period leaves startP at 0, which is treated as period 1.
         ' The periods run from startP to 12, so startP 4 gives 4 to 12.
         If Me.startP = 0 Then Me.startP = 1
@@ -219,6 +223,7 @@ Public Class ZYD_Excel
         Call Me.ReadBal()
         Call Me.ReadVch()
         Call Me.ReadForeigncurrency()
+        Call Me.ReadFA()
         ' The chart is checked only after every reader has run. Without any accounts, all voucher
         ' lines and foreign-currency rows, and every balance row carrying items, have already been
         ' dropped.
@@ -289,11 +294,11 @@ Public Class ZYD_Excel
                 If scyName = "" Then Continue For
                 If iEndY = 0 Then
                     Dim s As String = System.IO.Path.GetFileNameWithoutExtension(Names(i))
-                    If s.IndexOf("余额表_") > -1 AndAlso s.Length > 13 Then
-                        ' Fallback year: the four characters in front of the first 年 in the file
-                        ' name, so "余额表_2019年" gives 2019. Without a 年 at position 4 or later,
-                        ' Substring throws.
-                        iEndY = CInt(s.Substring(s.IndexOf("年") - 4, 4))
+                    If s.IndexOf("余额表_") > -1 AndAlso s.Length >= s.IndexOf("余额表_") + 8 Then
+                        ' Fallback year: the four characters after "余额表_" in the file name, as in
+                        ' GetAccounts, so "余额表_2019年" gives 2019. CInt throws if those
+                        ' characters are not digits.
+                        iEndY = CInt(s.Substring(s.IndexOf("余额表_") + 4, 4))
                     End If
                 End If
                 If iEndY = 0 Then Continue For
@@ -377,6 +382,8 @@ Public Class ZYD_Excel
                 If dc("B_C") = -1 Then Exit Sub
                 If dc("D") = -1 Then Exit Sub
                 If dc("C") = -1 Then Exit Sub
+                If dc("E_D") = -1 Then Exit Sub
+                If dc("E_C") = -1 Then Exit Sub
                 If dc("Y_D") = -1 Then Exit Sub
                 If dc("Y_C") = -1 Then Exit Sub
 
@@ -691,7 +698,7 @@ Public Class ZYD_Excel
         accA.AcctName = Core.Common.FormatValue(dr(dictIndex("AcctName")), iDataFormat.iString)        '科目名称
         accA.AcctDC = Core.Common.FormatValue(dr(dictIndex("AcctDC")), iDataFormat.iString)      '科目方向
         accA.AcctLB = Core.Common.FormatValue(dr(dictIndex("AcctLB")), iDataFormat.iString)        '科目类别
-        accA.wb = Core.Common.FormatValue(dr(dictIndex("WB")), iDataFormat.iString)
+        If dictIndex("WB") <> -1 Then accA.wb = Core.Common.FormatValue(dr(dictIndex("WB")), iDataFormat.iString) Else accA.wb = ""
         accA.sldw = Core.Common.FormatValue(dr(dictIndex("SLDW")), iDataFormat.iString)
         ' Only the exact text 是 counts as yes. Any other value, including an empty cell, counts as
         ' no.
@@ -705,8 +712,9 @@ Public Class ZYD_Excel
         ' order KH, GYS, ZY, BM, XM, CH, ZDY. The separately found indexes for GYS to ZDY are not
         ' used here. listcode keeps the flagged types in that order, and project slot n in
         ' AddBalRow and AddVchRow maps to listcode(n-1), so this order decides which type each
-        ' slot belongs to. If 客户核算 was not found, the index is -1 and reading the row throws.
+        ' slot belongs to. A sheet without 客户核算 gives the account no types.
         For Index = 0 To 6 Step 1
+            If dictIndex("KH") = -1 Then Exit For
             If Core.Common.FormatValue(dr(dictIndex("KH") + Index), iDataFormat.iString) = "是" Then
                 Select Case Index
                     Case 0
@@ -810,8 +818,8 @@ Public Class ZYD_Excel
                 If scyName = "" Then Continue For
                 If iEndY = 0 Then
                     Dim s As String = System.IO.Path.GetFileNameWithoutExtension(Names(i))
-                    If s.IndexOf("外币余额表_") > -1 AndAlso s.Length > 13 Then
-                        iEndY = CInt(s.Substring(s.IndexOf("外币余额表_") + 4, 4))
+                    If s.IndexOf("外币余额表_") > -1 AndAlso s.Length >= s.IndexOf("外币余额表_") + 10 Then
+                        iEndY = CInt(s.Substring(s.IndexOf("外币余额表_") + 6, 4))
                     End If
                 End If
                 If iEndY = 0 Then Continue For
@@ -862,6 +870,7 @@ Public Class ZYD_Excel
                 If dc("QCJFYB") = -1 Then Exit Sub
                 If dc("BQJFYB") = -1 Then Exit Sub
                 If dc("BNJFYBLJ") = -1 Then Exit Sub
+                If dc("QMJFYB") = -1 Then Exit Sub
                 For Index = 2 To vchTB.Rows.Count - 1
                     AddReadForeigncurrencyRow(dc, iEndP, vchTB.Rows(Index))
                 Next
@@ -1215,7 +1224,7 @@ Public Class ZYD_Excel
 
         If Not CType(Me.CurrentRowItem.ExpPara(TotalAccountCode), List(Of String)).Contains(item.KMDM) Then
             'add new account
-            balA = New Balance(AcctFrom.iWB)
+            balA = New Balance(AcctFrom.iQty)
             balA.IntPeriod = 0
             balA.AcctCode = item.KMDM
             balA.AcctName = item.KMMC
