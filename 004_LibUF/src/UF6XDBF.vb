@@ -161,9 +161,11 @@ Public Class UF6XDBF
 				buildThis = i
 			End If
 		Next
-		For i = buildPre To buildThis
-			ls_yy.Add(i)
-		Next
+		If buildPre <> 0 Then
+			For i = buildPre To buildThis
+				ls_yy.Add(i)
+			Next
+		End If
 		re = ls_yy
 		Return re
 	End Function
@@ -321,7 +323,7 @@ Public Class UF6XDBF
 
 			strSQL &= vbCrLf & " ORDER BY 1,2"
 
-			Me.CurrentTransfer.TranData(strSQL, (i <> CurrentRowItem.BegPeriod))
+			If Not Me.CurrentTransfer.TranData(strSQL, (i <> CurrentRowItem.BegPeriod)) Then Return False
 		Next
 
 		Return True
