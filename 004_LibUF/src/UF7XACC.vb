@@ -327,7 +327,7 @@ Public Class UF7XACC
         ' Rows without a code get the placeholder prefix plus their numeric id. The balance and
         ' voucher queries build the same kind of substitute, so their ProjCode values can match
         ' the codes exported here.
-        sSQL &= vbCrLf & ",iif(isnull(center_id),'无代码' + cstr(ienter_id),center_id)" & AppendColName("ProjCode")
+        sSQL &= vbCrLf & ",iif(isnull(center_id) or center_id='','无代码' + cstr(ienter_id),center_id)" & AppendColName("ProjCode")
         sSQL &= vbCrLf & ",center_name" & AppendColName("ProjName")
         sSQL &= vbCrLf & ",''" & AppendColName("ProjParentCode")
         sSQL &= vbCrLf & ",1" & AppendColName("ProjLevel")
@@ -604,8 +604,8 @@ Public Class UF7XACC
         sSQL = sSQL & vbCrLf & " Where (v.iperiod between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod & " ) "
         sSQL = sSQL & vbCrLf & " and (v.iFlag is null) "
         ' Sorts by column position across both halves, so adding or removing a select column
-        ' changes which column position 15 refers to.
-        sSQL = sSQL & vbCrLf & " Order by 1,15 "
+        ' changes which column position 18 refers to.
+        sSQL = sSQL & vbCrLf & " Order by 1,18 "
 
         Return CurrentTransfer.TranData(sSQL)
 
