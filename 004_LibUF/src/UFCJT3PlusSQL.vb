@@ -65,20 +65,23 @@ Public Class UFCJT3PlusSQL
             subKeys = myReg.GetSubKeyNames()
             For i As Integer = 0 To subKeys.Length - 1
                 NameString = subKeys(i)
+                If Not retkey Is Nothing Then
+                    retkey.Close()
+                End If
                 retkey = myReg.OpenSubKey(NameString)
+                If retkey Is Nothing Then Continue For
                 Dim softname As String
                 softname = ""
                 ' A subkey without a DisplayName gives Nothing, which Like treats as an empty
                 ' string, so it never matches a pattern that needs text.
                 softname = retkey.GetValue("DisplayName")
-                If (Not softname Like LikeName) Then
+                ' Only names of this edition match, so another edition listed first cannot end
+                ' the scan.
+                If (Not softname Like LikeName) OrElse Not softname.Contains("普及版") Then
                     Continue For
                 End If
                 DisplayName = softname
-                ' A matching subkey with no DisplayVersion value makes ToString throw. The empty
-                ' Catch then ends the whole scan with DisplayName already set and DisplayVersion
-                ' as it was before.
-                DisplayVersion = retkey.GetValue("DisplayVersion").ToString.Trim
+                DisplayVersion = retkey.GetValue("DisplayVersion", "").ToString.Trim
                 If DisplayVersion <> "" Then
                     ' Removes the version from the name so InstallResults does not print it twice:
                     ' a name ending in "12.3" with version "12.3" loses that text and is trimmed.
@@ -94,6 +97,9 @@ Public Class UFCJT3PlusSQL
             Next i
         Catch
         Finally
+            If Not retkey Is Nothing Then
+                retkey.Close()
+            End If
             If Not myReg Is Nothing Then
                 myReg.Close()
             End If
@@ -206,10 +212,9 @@ Public Class UFCJT3PlusSQL
         If CurrentRowItem.ExpPara(INTType) = True Then
             sql = "select a.code" & AppendColName("AcctCode")
             sql = sql & vbCrLf & ",a.name" & AppendColName("AcctName")
-            ' Type names map to category numbers. Two names share 2, and any name not listed gives
-            ' 0.
+            ' Type names map to category numbers, and any name not listed gives 0.
             sql = sql & vbCrLf & ",case when t.name='资产' then 1 " & _
-            " when t.name='负债' then 2 when t.name='权益' then 2 when t.name='成本' then 4 " & _
+            " when t.name='负债' then 2 when t.name='权益' then 3 when t.name='成本' then 4 " & _
             "when t.name='损益' then 5 when t.name='共同' then 6 else 0 end " & AppendColName("AcctCate")
             ' A dcdirection of 652 maps to 1 and any other value to -1. The last set compares the
             ' same column with a GUID string instead, so the branch must match how dcdirection is
@@ -243,7 +248,7 @@ Public Class UFCJT3PlusSQL
                 sql = "select a.code" & AppendColName("AcctCode")
                 sql = sql & vbCrLf & ",a.name" & AppendColName("AcctName")
                 sql = sql & vbCrLf & ",case when t.name='资产' then 1 " & _
-                " when t.name='负债' then 2 when t.name='权益' then 2 when t.name='成本' then 4 " & _
+                " when t.name='负债' then 2 when t.name='权益' then 3 when t.name='成本' then 4 " & _
                 "when t.name='损益' then 5 when t.name='共同' then 6 else 0 end " & AppendColName("AcctCate")
                 sql = sql & vbCrLf & ",(case when dcdirection=652 then 1 else -1 end)" & AppendColName("AcctDC")
                 ' Here customer and supplier are counted separately, so an account with both flags
@@ -269,7 +274,7 @@ Public Class UFCJT3PlusSQL
                 sql = "select a.code" & AppendColName("AcctCode")
                 sql = sql & vbCrLf & ",a.name" & AppendColName("AcctName")
                 sql = sql & vbCrLf & ",case when t.name='资产' then 1 " & _
-                " when t.name='负债' then 2 when t.name='权益' then 2 when t.name='成本' then 4 " & _
+                " when t.name='负债' then 2 when t.name='权益' then 3 when t.name='成本' then 4 " & _
                 "when t.name='损益' then 5 when t.name='共同' then 6 else 0 end " & AppendColName("AcctCate")
                 ' In this set dcdirection is compared with a GUID string rather than the number
                 ' used above.
@@ -325,7 +330,7 @@ Public Class UFCJT3PlusSQL
             sql = sql & vbCrLf & " ,b.cumquantitycr" & AppendColName("FX_LJ_DF_SL")
             sql = sql & vbCrLf & " from GL_AccountPeriodBegin b "
             sql = sql & vbCrLf & " left join AA_Account a on b.idaccountDTO=a.id"
-            sql = sql & vbCrLf & " left join AA_Unit u on a.idUnit=u.code"
+            sql = sql & vbCrLf & " left join AA_Unit u on a.idUnit=u.id"
             sql = sql & vbCrLf & " left join AA_Currency c on b.currency=c.name"
             ' Reads period 0 plus one start period: the use month when Year equals
             ' AcctInfo_UseYear, otherwise 1. With a use month of 4 in that year, periods 4 and 0
