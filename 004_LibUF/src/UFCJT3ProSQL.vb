@@ -61,15 +61,22 @@ Public Class UFCJT3ProSQL
             Dim i As Integer = 0
             While (i < RSubKeyNames.Length)
                 SZcbNames = RSubKeyNames(i)
+                If RKey IsNot Nothing Then
+                    RKey.Close()
+                End If
                 RKey = RParent.OpenSubKey(SZcbNames)
+                If RKey Is Nothing Then
+                    i = i + 1
+                    Continue While
+                End If
                 SDisplayName = ""
                 SDisplayName = CStr(RKey.GetValue("DisplayName"))
-                If (Not SDisplayName Like LikeName) Then
+                If (Not SDisplayName Like LikeName) OrElse Not SDisplayName.Contains("专业版") Then
                     i = i + 1
                     Continue While
                 Else
                     DisplayName = SDisplayName
-                    DisplayVersion = RKey.GetValue("DisplayVersion").ToString().Trim()
+                    DisplayVersion = Convert.ToString(RKey.GetValue("DisplayVersion", "")).Trim()
                     If DisplayVersion <> "" Then
                         ' Strips the version from the name, e.g. "X 12.0" with version "12.0"
                         ' becomes "X".
@@ -95,6 +102,9 @@ Public Class UFCJT3ProSQL
             End While
         Catch
         Finally
+            If RKey IsNot Nothing Then
+                RKey.Close()
+            End If
             If RParent IsNot Nothing Then
                 RParent.Close()
             End If
