@@ -301,10 +301,10 @@ tag:
 
         Dim iStart = 1
         Dim iEnd = 12
-        ' Only the first collected year starts at the start month, and every year ends at 12
-        ' whatever the current period is. Example: UseMonth 4 gives 4 to 12 in BegYear and 1 to 12
-        ' in later years.
-        If CurrentRowItem.Year = CurrentRowItem.BegYear Then
+        ' Only the start year of the account set starts at the start month, and every year ends at
+        ' 12 whatever the current period is. Example: UseMonth 4 gives 4 to 12 in UseYear and 1 to
+        ' 12 in later years.
+        If CurrentRowItem.Year = CurrentRowItem.AcctInfo_UseYear Then
             iStart = CurrentRowItem.AcctInfo_UseMonth
         End If
         For iPeriod = iStart To iEnd
@@ -469,9 +469,9 @@ tag:
         If CurrentRowItem.ExpPara(INTType) = True Then
             strSQL = "select a.code" & AppendColName("AcctCode")
             strSQL &= vbCrLf & ",a.name" & AppendColName("AcctName")
-            ' Both 负债 and 权益 map to 2 and the value 3 is never produced; any other type name, or a
-            ' missing type, gives 0.
-            strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 2" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
+            ' Each type name maps to its own category number; any other type name, or a missing
+            ' type, gives 0.
+            strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 3" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
             ' AcctDC is 1 only when dcdirection equals this value and -1 otherwise, including when
             ' dcdirection is null.
             strSQL &= vbCrLf & ",(case when dcdirection=652 then 1 else -1 end)" & AppendColName("AcctDC")
@@ -501,7 +501,7 @@ tag:
             If CurrentRowItem.ExpPara("AccountdirectionIsInt") = True Then
                 strSQL = "select a.code" & AppendColName("AcctCode")
                 strSQL &= vbCrLf & ",a.name" & AppendColName("AcctName")
-                strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 2" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
+                strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 3" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
                 strSQL &= vbCrLf & ",(case when dcdirection=652 then 1 else -1 end)" & AppendColName("AcctDC")
                 strSQL &= vbCrLf & ",(case when isauxaccdepartment=1 then 1 else 0 end)" & "+(case when isauxaccperson=1 then 1 else 0 end)" & "+(case when isauxacccustomer=1 then 1 else 0 end)" & "+(case when isauxaccsupplier=1 then 1 else 0 end)" & "+(case when isauxaccinventory=1 then 1 else 0 end)" & "+(case when isauxaccproject=1 then 1 else 0 end)" & AppendColName("AcctProjCount")
                 ' Only slot 3 is emitted here while AcctProjCount still counts all six flags; this
@@ -520,7 +520,7 @@ tag:
             Else
                 strSQL = "select a.code" & AppendColName("AcctCode")
                 strSQL &= vbCrLf & ",a.name" & AppendColName("AcctName")
-                strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 2" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
+                strSQL &= vbCrLf & ",case when t.name='资产' then 1 " & " when t.name='负债' then 2" & " when t.name='权益' then 3" & " when t.name='成本' then 4" & " when t.name='损益' then 5" & " when t.name='共同' then 6" & " else 0 end " & AppendColName("AcctCate")
                 strSQL &= vbCrLf & ",(case when dcdirection='BCB904BB-5154-4B1F-8A46-6ECAF2BE4E12' then 1 else -1 end)" & AppendColName("AcctDC")
                 strSQL &= vbCrLf & ",(case when isauxaccdepartment=1 then 1 else 0 end)" & "+(case when isauxaccperson=1 then 1 else 0 end)" & "+(case when isauxacccustomer=1 then 1 else 0 end)" & "+(case when isauxaccsupplier=1 then 1 else 0 end)" & "+(case when isauxaccinventory=1 then 1 else 0 end)" & "+(case when isauxaccproject=1 then 1 else 0 end)" & AppendColName("AcctProjCount")
                 strSQL &= vbCrLf & ",(case when isauxaccdepartment=1 then 'D' else null end)" & AppendColName("AcctProjTypeCode1")
@@ -574,7 +574,7 @@ tag:
             strSQL &= vbCrLf & " ,b.cumquantitycr" & AppendColName("FX_LJ_DF_SL")
             strSQL &= vbCrLf & " from GL_AccountPeriodBegin b "
             strSQL &= vbCrLf & " left join AA_Account a on b.idaccountDTO=a.id"
-            strSQL &= vbCrLf & " left join AA_Unit u on a.idUnit=u.code"
+            strSQL &= vbCrLf & " left join AA_Unit u on a.idUnit=u.id"
             strSQL &= vbCrLf & " left join AA_Currency c on b.currency=c.name"
             strSQL &= vbCrLf & " where b.accountingyear=" & CurrentRowItem.Year _
                            & " and (b.accountingperiod=" & IIf(CurrentRowItem.Year = CurrentRowItem.AcctInfo_UseYear, CurrentRowItem.AcctInfo_UseMonth, 1) & " or b.accountingperiod=0)"
@@ -839,7 +839,7 @@ tag:
                 ' Rows come out by period, then by account code.
                 strSQL &= vbCrLf & "   order by 3,1  "
 
-                CurrentTransfer.TranData(strSQL, iPeriod > CurrentRowItem.BegPeriod)
+                If Not CurrentTransfer.TranData(strSQL, iPeriod > CurrentRowItem.BegPeriod) Then Return False
             Next iPeriod
             Return True
         Else
@@ -947,8 +947,9 @@ tag:
                     strSQL &= vbCrLf & " group by b.code"
                     strSQL &= vbCrLf & " order by 1,2"
                 End If
+                If Not CurrentTransfer.TranData(strSQL, iPeriod > CurrentRowItem.BegPeriod) Then Return False
             Next iPeriod
-            Return CurrentTransfer.TranData(strSQL)
+            Return True
         End If
 
     End Function
@@ -956,8 +957,8 @@ tag:
     Protected Overrides Function TransferVoucher() As Boolean
         Dim strSQL As String = ""
 
-        ' Either layout flag selects the six-slot query below.
-        If CBool(CurrentRowItem.ExpPara(INTType)) OrElse CurrentRowItem.ExpPara("AccountdirectionIsInt") = True Then
+        ' The INTType layout selects the six-slot query below.
+        If CBool(CurrentRowItem.ExpPara(INTType)) Then
             strSQL = "select  null" & AppendColName("Flag")
             strSQL &= vbCrLf & ",a.voucherdate" & AppendColName("MakeDate")
             strSQL &= vbCrLf & ",a.accountingperiod " & AppendColName("IntPeriod")
