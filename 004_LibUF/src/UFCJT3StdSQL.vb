@@ -44,16 +44,18 @@ Public Class UFCJT3StdSQL
             Dim subkeyName As String  '遍历时的项名
             Dim keynames As String() = kn.GetSubKeyNames()
             For Each subkeyName In keynames
+                If LocalKey IsNot Nothing Then LocalKey.Close()
                 LocalKey = kn.OpenSubKey(subkeyName)
+                If LocalKey Is Nothing Then Continue For
                 Dim state As String = ""
                 state = CType(LocalKey.GetValue("DisplayName"), String)
-                ' Entries whose DisplayName does not match the pattern, including those without
-                ' one, are skipped.
-                If Not state Like LikeName Then Continue For
+                ' Entries whose DisplayName does not match the pattern or lacks the edition name,
+                ' including those without one, are skipped.
+                If Not state Like LikeName OrElse Not state.Contains("标准版") Then Continue For
                 DisplayName = state
                 ' A match with an empty version keeps the loop going, so a later match may
                 ' overwrite it.
-                DisplayVersion = LocalKey.GetValue("DisplayVersion").ToString().Trim()
+                DisplayVersion = LocalKey.GetValue("DisplayVersion", "").ToString().Trim()
                 If DisplayVersion <> "" Then
                     ' Name "X 12.3" with version "12.3" becomes "X".
                     If DisplayName.Contains(DisplayVersion) Then DisplayName = DisplayName.Replace(DisplayVersion, "").Trim()
@@ -63,6 +65,7 @@ Public Class UFCJT3StdSQL
             Next '遍历注册表
         Catch
         Finally
+            If LocalKey IsNot Nothing Then LocalKey.Close()
             If kn IsNot Nothing Then kn.Close()
         End Try
     End Sub
