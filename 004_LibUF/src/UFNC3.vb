@@ -36,6 +36,7 @@ Public Class UFNC3
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(110, "gl_balance"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(110, "bd_accsubj"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(101, "bd_accperiodmonth"))
+        CurrentMainConfig.CheckService.GLChecker.Add(New Checker(101, "bd_accperiod"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(108, "bd_cubasdoc"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(108, "dual"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(106, "gl_freevalue"))
@@ -127,7 +128,7 @@ Public Class UFNC3
             dt = CurrentMainConfig.MainConn.GetDataTable()
             mSql = ""
             If CheckEmpty(dt) Then
-                Exit For
+                Continue For
             End If
             Dim dtPeriod As DataTable
             For j As Integer = 0 To dt.Rows.Count - 1
@@ -149,7 +150,7 @@ Public Class UFNC3
                 mSql &= vbCrLf & " order by 1"
                 CurrentMainConfig.MainConn.CommandText = mSql
                 dtPeriod = CurrentMainConfig.MainConn.GetDataTable
-                If CheckEmpty(dtPeriod) Then Exit For
+                If CheckEmpty(dtPeriod) Then Continue For
                 For k As Integer = 0 To dtPeriod.Rows.Count - 1
                     ri = New FinRowItem
                     ri.Code = dtPeriod.Rows(k)(0)
@@ -157,9 +158,8 @@ Public Class UFNC3
                     ri.CompanyName = dt.Rows(j)(2)
                     ri.ExpPara.Add("m_PK_Corp", dt.Rows(j)(2))
                     ri.ExpPara.Add("m_PK_StartAccPeriod", dtPeriod.Rows(k)(5))
-                    ' This is a placeholder. GetYears overwrites it with a real period key,
-                    ' which GetPeriods and TransferPeriod then filter on, so GetYears must run
-                    ' first.
+                    ' This is a placeholder. GetYears overwrites it with the key of the earliest
+                    ' fiscal year; GetPeriods and TransferPeriod look up the chosen year's key.
                     ri.ExpPara.Add("m_PK_AccPeriod", 0)
                     ri.ExpPara.Add("m_StartAccYear", dtPeriod.Rows(k)(7))
                     ' Each item gets its own connection to its database, so later queries for
@@ -204,7 +204,7 @@ Public Class UFNC3
         ' periodyear must convert to Integer or CType throws.
         Dim BegYear As Integer = CType(dt.Rows(0)(1), Integer)
         Dim EndYear As Integer = CType(dt.Rows(dt.Rows.Count - 1)(1), Integer)
-        ' Later period queries use the key of the earliest fiscal year.
+        ' The key of the earliest fiscal year is kept; period queries look up the chosen year's key.
         CurrentRowItem.ExpPara("m_PK_AccPeriod") = dt.Rows(0)(0)
         Dim InitCodes As New List(Of Integer)
         ' Every year in the range is listed, including years with no period row: 2008 and 2011
@@ -222,7 +222,7 @@ Public Class UFNC3
 
         Dim mSql = "select month "
         mSql &= vbCrLf & " from " & GetTbName("bd_accperiodmonth", CurrentRowItem.ExpPara("mDBName"))
-        mSql &= vbCrLf & " where pk_accperiod = '" & CurrentRowItem.ExpPara("m_PK_AccPeriod") & "'"
+        mSql &= vbCrLf & " where pk_accperiod in (select pk_accperiod from " & GetTbName("bd_accperiod", CurrentRowItem.ExpPara("mDBName")) & " where periodyear = '" & Format(CurrentRowItem.Year, "0000") & "' and dr=0)"
         ' Months flagged isadj = 'Y' are left out, and a null flag counts as a regular month.
         ' TransferPeriod applies the same filter, so both return the same set of periods.
         mSql &= vbCrLf & " and (isadj<>'Y' or isadj is null)"
@@ -254,7 +254,7 @@ Public Class UFNC3
         mSql &= vbCrLf & ",begindate" & AppendColName("StartPeriod")
         mSql &= vbCrLf & ",enddate" & AppendColName("EndPeriod")
         mSql &= vbCrLf & " from " & GetTbName("bd_accperiodmonth", CurrentRowItem.ExpPara("mDBName"))
-        mSql &= vbCrLf & " where pk_accperiod = '" & CurrentRowItem.ExpPara("m_PK_AccPeriod") & "'"
+        mSql &= vbCrLf & " where pk_accperiod in (select pk_accperiod from " & GetTbName("bd_accperiod", CurrentRowItem.ExpPara("mDBName")) & " where periodyear = '" & Format(CurrentRowItem.Year, "0000") & "' and dr=0)"
         mSql &= vbCrLf & " and (isadj<>'Y' or isadj is null)"
         mSql &= vbCrLf & " and (dr = 0 or dr is null)"
         mSql &= vbCrLf & " Order by 1 "
@@ -412,8 +412,8 @@ Public Class UFNC3
             mSql &= vbCrLf & " ,sum(jfsl)" & AppendColName("DebitQty")
             mSql &= vbCrLf & " ,sum(dfsl)" & AppendColName("CreditQty")
             mSql &= vbCrLf & " from ("
-            ' This branch rolls up the signed net of period i to every ancestor account, using
-            ' the same prefix join as TransferBalance.
+            ' This branch rolls up the signed net of the periods before i to every ancestor
+            ' account, using the same prefix join as TransferBalance.
             mSql &= vbCrLf & "SELECT p.subjcode"
             mSql &= vbCrLf & "," & i & " qj "
             mSql &= vbCrLf & " ,(case when p.balanorient = 1 then 1 else -1 end) * sum(b.localdebitamount - b.localcreditamount) qcje"
@@ -441,7 +441,7 @@ Public Class UFNC3
                 End If
             End If
             mSql &= vbCrLf & " and b.year = '" & Format(CurrentRowItem.Year, "0000") & "'"
-            mSql &= vbCrLf & " and b.period = '" & Format(i, "00") & "'"
+            mSql &= vbCrLf & " and b.period < '" & Format(i, "00") & "'"
             mSql &= vbCrLf & " and (b.dr = 0 or b.dr is null)"
             mSql &= vbCrLf & " group by p.pk_accsubj,p.subjcode,p.balanorient"
             mSql &= vbCrLf & vbCrLf & " UNION ALL " & vbCrLf
@@ -480,7 +480,7 @@ Public Class UFNC3
             mSql &= vbCrLf & " ) a"
             mSql &= vbCrLf & " group by subjcode,qj"
             mSql &= vbCrLf & " order by 1,2"
-            CurrentTransfer.TranData(mSql, i <> CurrentRowItem.BegPeriod)
+            If Not CurrentTransfer.TranData(mSql, i <> CurrentRowItem.BegPeriod) Then Return False
         Next
         Return True
     End Function
