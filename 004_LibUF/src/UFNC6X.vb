@@ -194,7 +194,7 @@ Public Class UFNC6X
                     sSQL = sSQL & vbNewLine & " from " & GetTbName("org_accountingbook A", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
                     sSQL = sSQL & vbNewLine & " , " & GetTbName("org_setofbook B", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
                     sSQL = sSQL & vbNewLine & " WHERE A.pk_setofbook=B.pk_setofbook "
-                    sSQL = sSQL & vbNewLine & " AND A.PK_Group='" & SqlValue(REStable1.Rows(k)(2)) & "'"
+                    sSQL = sSQL & vbNewLine & " AND A.PK_Group='" & SqlValue(CORPtable.Rows(j)(2)) & "'"
                     ' A book belongs to the corp when its pk_relorg is the corp key or its code
                     ' starts with the corp code. Corp 01 therefore also picks up books 01 and
                     ' 0102.
@@ -415,7 +415,8 @@ Public Class UFNC6X
         strSql = strSql & vbNewLine & " Left Join " & GetTbName("BD_MEASDOC C", CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
         strSql = strSql & vbNewLine & " On B.UNIT=C.PK_MEASDOC "
         strSql = strSql & vbNewLine & " Left Join " & GetTbName("Bd_ACCASS D", CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
-        ' Only D rows with Id = 1 are joined, so all five E joins test the same D.Pk_Entity.
+        ' Only D rows with Id = 1 are joined here; each E join below reads every auxiliary item
+        ' of the account on its own.
         strSql = strSql & vbNewLine & " on A.PK_ACCASOA = D.pk_accasoa AND D.Id=1"
         For I As Integer = 1 To 5
             Select Case I
@@ -437,9 +438,10 @@ Public Class UFNC6X
                     strProjCode1 = "0013"
                     strProjTypeCode = "GYS"
             End Select
-            strSql = strSql & vbNewLine & " Left Join " & GetTbName("BD_ACCASSITEM E" & Format(I, "00"), CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
-            strSql = strSql & vbNewLine & " on D.Pk_Entity = E" & Format(I, "00") & ".pk_accassitem "
-            strSql = strSql & vbNewLine & " and E" & Format(I, "00") & ".Code = '" & strProjCode1 & "'"
+            strSql = strSql & vbNewLine & " Left Join (select X.pk_accasoa, Y.Code from " & GetTbName("Bd_ACCASS X", CurrentRowItem.ItemConn.ConnectStringModel.DataBase) & " inner join " & GetTbName("BD_ACCASSITEM Y", CurrentRowItem.ItemConn.ConnectStringModel.DataBase)
+            strSql = strSql & vbNewLine & " on X.Pk_Entity = Y.pk_accassitem "
+            strSql = strSql & vbNewLine & " and Y.Code = '" & strProjCode1 & "') E" & Format(I, "00")
+            strSql = strSql & vbNewLine & " on A.PK_ACCASOA = E" & Format(I, "00") & ".pk_accasoa "
 
         Next I
         ' Only accounts of the chart stored in m_PK_AccChart are listed. The left join keeps
@@ -668,8 +670,8 @@ Public Class UFNC6X
             strSql = strSql & vbNewLine & " order by 1,2"
             ' The second argument to TranData is False only for the first period in the range and
             ' True for every later one. For example, periods 3 to 5 make three calls with False,
-            ' True, True. The method returns True whatever these calls return.
-            Me.CurrentTransfer.TranData(strSql, intPeriod <> CurrentRowItem.BegPeriod)
+            ' True, True. The method returns False as soon as one of these calls fails.
+            If Not Me.CurrentTransfer.TranData(strSql, intPeriod <> CurrentRowItem.BegPeriod) Then Return False
         Next
         Return True
     End Function
