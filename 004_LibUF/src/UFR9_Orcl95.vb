@@ -57,6 +57,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             If dataSource <> "" Then
                 CurrentMainConfig.ConnectParamter.Server = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
                 CurrentMainConfig.ConnectParamter.User = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName"))
+                re = True
             Else
                 dataSource = CurrentSearchResult.Parameter
             End If
@@ -131,7 +132,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
         Dim r As FinRowItem
         If Me.AccountLoadCate = StdEnum.LoadCate.ByAccount Then
             cSQL = "SELECT zth"
-            cSQL += ControlChars.NewLine & ",rtrim(zth+'|'+ztmc)"
+            cSQL += ControlChars.NewLine & ",rtrim(zth||'|'||ztmc)"
             cSQL += ControlChars.NewLine & ",rtrim(ztmc) "
             cSQL += ControlChars.NewLine & ",rtrim(dbname)"
             cSQL += ControlChars.NewLine & " FROM  " & fn_TbName("AnyiGL")
@@ -169,7 +170,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             r.ExpPara.Add("m_PK_Corp ", 0)
             r.ExpPara.Add("iMaxProjectCount ", 0)
             r.ExpPara.Add("vProj", 0)
-            r.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, Common.FormatValue(d.Rows(iRow).Item(3)))
+            r.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, Common.FormatValue(r.ExpPara("mDBName")))
             reLst.Add(r)
         Next
         res = reLst
@@ -182,7 +183,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
         mName = CurrentRowItem.ExpPara("CompanyName")
         ' Takes the text after the first '|'. "001|X" gives "X" and "001" gives "001". A name
         ' that itself contains '|' is cut at that pipe.
-        re = IIf(InStr(mName, "|") <> 0, Trim(Split(mName, "|")(1)), Trim(mName))
+        re = If(InStr(mName, "|") <> 0, Trim(Split(mName, "|")(1)), Trim(mName))
         Return re
     End Function
 
@@ -470,6 +471,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
         Return re
     End Function
     Protected Overrides Function TransferBalanceFull() As Boolean
+        Dim re As Boolean = False
         Dim cSQL As String = ""
         ' One query is sent per period. The first call overwrites the target and later calls
         ' pass True to append. BegPeriod 3 to EndPeriod 5 sends three queries, and period 3's
@@ -504,7 +506,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & "," & fn_TbName("GL_kmye y")
             cSQL += ControlChars.NewLine & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'B' and y.kjnd='" & CurrentRowItem.Year & "'"
             cSQL += ControlChars.NewLine & " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
-            cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) || '%'"
             cSQL += ControlChars.NewLine & " group by k.kmdm,k.yefx"
             cSQL += ControlChars.NewLine & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
 
@@ -529,7 +531,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & "," & fn_TbName("GL_kmye y")
             cSQL += ControlChars.NewLine & " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'S' and y.kjnd='" & CurrentRowItem.Year & "'"
             cSQL += ControlChars.NewLine & " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
-            cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) + '%'"
+            cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) || '%'"
             cSQL += ControlChars.NewLine & " group by k.kmdm,k.yefx"
             cSQL += ControlChars.NewLine & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
 
@@ -539,12 +541,12 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
 
             If iPeriod = CurrentRowItem.BegPeriod Then
                 '覆盖
-                CurrentTransfer.TranData(cSQL)
+                re = CurrentTransfer.TranData(cSQL)
             Else
-                CurrentTransfer.TranData(cSQL, True)
+                re = CurrentTransfer.TranData(cSQL, True) And re
             End If
         Next
-        Return CurrentTransfer.TranData(cSQL)
+        Return re
     End Function
 
     Private Function fn_ToDate(ByVal sField As String) As String
