@@ -54,6 +54,26 @@ Public Class ProgressTests
         Assert.True(stopedClosed)
     End Sub
 
+    ''' <summary>Without an animation the left-right style shows no empty side picture.</summary>
+    <Fact>
+    Public Sub NoAnimationHidesTheSidePicture()
+        Dim sideShown As Boolean = True
+        UiThread.Run(
+            Sub(host)
+                Dim helper As New AsyncHelper(host, ShowAll, SysProgress.AviType.iNone)
+                AddHandler helper.DoWork, Sub() helper.SetCaption("Transfer")
+                AddHandler helper.RunWorkerCompleted,
+                    Sub()
+                        sideShown = UiThread.Find(Of PictureBox)(UiThread.ProgressWindow(), "picLeftRightShow").Visible
+                        helper.mProgress.Close()
+                        host.Close()
+                    End Sub
+                helper.RunWorkerAsync()
+            End Sub)
+
+        Assert.False(sideShown)
+    End Sub
+
     ''' <summary>The job loop ends early on Stoped, after the job's own Close or after the cancel button.</summary>
     <Theory>
     <InlineData("Close")>
@@ -111,6 +131,7 @@ Public Class ProgressTests
     Public Sub AsyncHelperForwardsEachCallToTheWrappedProgress()
         Dim rec As New RecordingProgress
         Dim stopedSeen As Boolean
+        Dim runTime As String = Nothing
         UiThread.Run(
             Sub(host)
                 Dim helper As New AsyncHelper(rec)
@@ -121,6 +142,7 @@ Public Class ProgressTests
                         helper.SetProgressValue(7)
                         helper.SetProgressValue(26, 5)
                         helper.AddProgress()
+                        runTime = helper.RunTime()
                         rec.mStoped = True
                         stopedSeen = helper.Stoped
                         helper.Close()
@@ -132,6 +154,7 @@ Public Class ProgressTests
         Assert.Equal(New String() {"SetCaption(Transfer)", "SetPrompt(Account 1001)", "SetProgressValue(7)",
                                    "SetProgressValue(26,5)", "AddProgress()", "Close()"}, rec.Calls)
         Assert.True(stopedSeen)
+        Assert.Equal("00:00:00", runTime)
     End Sub
 
     ''' <summary>An IProgress that records each call with its arguments.</summary>
