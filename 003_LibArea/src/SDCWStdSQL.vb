@@ -196,7 +196,7 @@ Public Class SDCWStdSQL
                     End If
 
                     sSQL += ControlChars.NewLine & "Select '" & dt.rows(i).item(0)
-                    sSQL += ControlChars.NewLine & "',(select DATAVALUE "
+                    sSQL += "',(select DATAVALUE "
                     ' The database name is bracketed so that names with unusual characters
                     ' still parse.
                     sSQL += ControlChars.NewLine & " from [" & dt.rows(i).item(0) & "]..AM_SYSPARAM"
@@ -245,16 +245,19 @@ Public Class SDCWStdSQL
         FCurrYear = 0
         FCurrPeriod = 0
 
-        db.CommandText = "Select DATAVALUE from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'or upper(NAME)='StartMonth' or upper(NAME)='CurrAccYear' or upper(NAME)='CurrAccMonth' "
+        db.CommandText = "Select DATAVALUE, upper(NAME) from AM_SYSPARAM WHERE upper(NAME)='STARTYEAR'or upper(NAME)='STARTMONTH' or upper(NAME)='CURRACCYEAR' or upper(NAME)='CURRACCMONTH' "
         Dim dt As DataTable = db.GetDataTable
         If Common.CheckEmpty(dt) Then Exit Sub
-        ' Values are taken by row position: row 0 is the start year, 1 the start month, 2 the
-        ' current year and 3 the current month. The four parameter rows must come back in that
-        ' order.
-        FStartYear = CInt(Common.FormatValue(dt.Rows(0)(0), iDataFormat.Int, Nothing, -1))
-        FStartPeriod = CInt(Common.FormatValue(dt.Rows(1)(0), iDataFormat.Int, Nothing, -1))
-        FCurrYear = CInt(Common.FormatValue(dt.Rows(2)(0), iDataFormat.Int, Nothing, -1))
-        FCurrPeriod = CInt(Common.FormatValue(dt.Rows(3)(0), iDataFormat.Int, Nothing, -1))
+        ' Values are matched to the outputs by parameter name, so row order does not matter and
+        ' a missing row leaves its output at 0.
+        For Each dr As DataRow In dt.Rows
+            Select Case CStr(Common.FormatValue(dr(1), iDataFormat.Str, Nothing, -1))
+                Case "STARTYEAR" : FStartYear = CInt(Common.FormatValue(dr(0), iDataFormat.Int, Nothing, -1))
+                Case "STARTMONTH" : FStartPeriod = CInt(Common.FormatValue(dr(0), iDataFormat.Int, Nothing, -1))
+                Case "CURRACCYEAR" : FCurrYear = CInt(Common.FormatValue(dr(0), iDataFormat.Int, Nothing, -1))
+                Case "CURRACCMONTH" : FCurrPeriod = CInt(Common.FormatValue(dr(0), iDataFormat.Int, Nothing, -1))
+            End Select
+        Next
     End Sub
 
     Private Function fn_Check(ByVal Sql As String) As Boolean
@@ -569,13 +572,13 @@ Public Class SDCWStdSQL
             ' Only the first period's call omits the True flag. BegPeriod must stay the first
             ' iteration.
             If i = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sSQL)
+                If Not CurrentTransfer.TranData(sSQL) Then Return False
             Else
-                CurrentTransfer.TranData(sSQL, True)
+                If Not CurrentTransfer.TranData(sSQL, True) Then Return False
             End If
         Next
 
-        ' The TranData results are not inspected, so this method always returns True.
+        ' This returns False as soon as a TranData call fails, otherwise True.
         Return True
     End Function
 
@@ -653,10 +656,9 @@ Public Class SDCWStdSQL
 
     Protected Overrides Function TransferICItem() As Boolean
         Dim sSQL As String = ""
-        ' MainVer must be present and numeric, because CDbl of an empty string throws
-        ' InvalidCastException. With version 3, unit and prices come from the base unit row in
-        ' l_goodsunit (unittype 0). Otherwise they come from l_unit and the goods row.
-        If CDbl(SD_Option("MainVer")) = 3 Then
+        ' A missing MainVer reads as 0. With version 3, unit and prices come from the base unit
+        ' row in l_goodsunit (unittype 0). Otherwise they come from l_unit and the goods row.
+        If Val(SD_Option("MainVer")) = 3 Then
             sSQL = "SELECT code" & AppendColName("ICItemCode")
             sSQL += ControlChars.NewLine & "," & "name" & AppendColName("ICItemName")
             sSQL += ControlChars.NewLine & "," & "(select code from l_goodstype where gdtypeid = o.gdtypeid)" & AppendColName("ICCateCode")
@@ -780,7 +782,7 @@ Public Class SDCWStdSQL
         sSQL += ControlChars.NewLine & "," & "billtype" & AppendColName("ICTypeCode")
         sSQL += ControlChars.NewLine & "," & "billcode" & AppendColName("ICListNo")
         sSQL += ControlChars.NewLine & "," & "billdate" & AppendColName("ICListDate")
-        sSQL += ControlChars.NewLine & "," & "(select code from l_Store where storeid=b.storeid)" & AppendColName("ICStockCode")
+        sSQL += ControlChars.NewLine & "," & "b.storeid" & AppendColName("ICStockCode")
         sSQL += ControlChars.NewLine & "," & "''" & AppendColName("ICSendStockCode")
         sSQL += ControlChars.NewLine & "," & "''" & AppendColName("ICCustomName")
         sSQL += ControlChars.NewLine & "," & "(select code from l_goods where goodsid=b.goodsid)" & AppendColName("ICItemCode")
@@ -818,7 +820,7 @@ Public Class SDCWStdSQL
         sSQL += ControlChars.NewLine & "," & "1" & AppendColName("ICExchangeRate")
         sSQL += ControlChars.NewLine & "," & "(select code from l_goods where goodsid=b.goodsid)" & AppendColName("ICItemCode")
         sSQL += ControlChars.NewLine & "," & "b.quantity " & AppendColName("ICQty")
-        sSQL += ControlChars.NewLine & "," & "(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" & AppendColName("ICUnit")
+        sSQL += ControlChars.NewLine & "," & "(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" & AppendColName("ICUnit")
         ' The price is grossed up by the tax rate, which is stored as a percentage. A price of
         ' 100 at rate 13 gives 113. A null rate counts as 0.
         sSQL += ControlChars.NewLine & "," & "(b.price*(1+isnull(b.taxrate,0)/100))" & AppendColName("ICPrice")
@@ -855,7 +857,7 @@ Public Class SDCWStdSQL
         sSQL += ControlChars.NewLine & "," & "1" & AppendColName("ICExchangeRate")
         sSQL += ControlChars.NewLine & "," & "(select code from l_goods where goodsid=b.goodsid)" & AppendColName("ICItemCode")
         sSQL += ControlChars.NewLine & "," & "b.quantity " & AppendColName("ICQty")
-        sSQL += ControlChars.NewLine & "," & "(select name from l_unit where unitid=(select goodsid from l_goods where goodsid=b.goodsid))" & AppendColName("ICUnit")
+        sSQL += ControlChars.NewLine & "," & "(select name from l_unit where unitid=(select unitid from l_goods where goodsid=b.goodsid))" & AppendColName("ICUnit")
         ' The price is grossed up by the percentage tax rate, the same as for purchases. 100
         ' at 13 gives 113.
         sSQL += ControlChars.NewLine & "," & "(b.price*(1+isnull(b.taxrate,0)/100))" & AppendColName("ICPrice")
