@@ -403,7 +403,7 @@ Public Class SAP_YW
                 sSql = ""
             End If
             ' The second argument is False only for the first period.
-            CurrentTransfer.TranData(sSql, i <> CurrentRowItem.BegPeriod)
+            If Not CurrentTransfer.TranData(sSql, i <> CurrentRowItem.BegPeriod) Then Return False
         Next
         Return True
 
