@@ -120,7 +120,7 @@ Public Class SD3000BasSQL
             strSQL += vbCrLf & " from sysdatabases"
             ' Only the account-set list database is looked up; each of its rows then names one
             ' account database.
-            strSQL += vbCrLf & " where  upper(name) = 'SD10001N_SDAccset' "
+            strSQL += vbCrLf & " where  upper(name) = 'SD10001N_SDACCSET' "
             strSQL += vbCrLf & " order by name"
 
             CurrentMainConfig.MainConn.CommandText = strSQL
@@ -401,12 +401,12 @@ Public Class SD3000BasSQL
             ' The first period goes to TranData without the second argument, and every later
             ' period goes with True. BegPeriod must therefore be sent before the others.
             If i = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(strSQL)
+                If Not CurrentTransfer.TranData(strSQL) Then Return False
             Else
-                CurrentTransfer.TranData(strSQL, True)
+                If Not CurrentTransfer.TranData(strSQL, True) Then Return False
             End If
         Next
-        ' True is returned whatever the individual TranData calls returned.
+        ' False is returned as soon as a TranData call fails, otherwise True.
         Return True
     End Function
 
