@@ -93,7 +93,7 @@ Public Class SD3000ProSQL
         If MyBase.AccountLoadCate = StdEnum.LoadCate.auto Then
             names = "select name "
             names &= vbCrLf & " from sysdatabases"
-            names &= vbCrLf & " where  upper(name) = 'SD201N_SDAccset' or upper(name) = 'SD11101N_SDAccset' or upper(name) = 'SD11102N_SDAccset'"
+            names &= vbCrLf & " where  upper(name) = 'SD201N_SDACCSET' or upper(name) = 'SD11101N_SDACCSET' or upper(name) = 'SD11102N_SDACCSET'"
             names &= vbCrLf & " order by name"
             CurrentMainConfig.MainConn.CommandText = names
             table = CurrentMainConfig.MainConn.GetDataTable()
@@ -389,13 +389,13 @@ Public Class SD3000ProSQL
             ' pass True. The local BegPeriod equals CurrentRowItem.BegPeriod, so this is the first
             ' pass of the loop.
             If i = CurrentRowItem.BegPeriod Then
-                CurrentTransfer.TranData(sql)
+                If Not CurrentTransfer.TranData(sql) Then Return False
             Else
-                CurrentTransfer.TranData(sql, True)
+                If Not CurrentTransfer.TranData(sql, True) Then Return False
             End If
         Next
-        ' Returns True whatever each TranData call returned. It also returns True when BegPeriod
-        ' is greater than EndPeriod and no query runs.
+        ' Returns False as soon as a TranData call fails. It returns True when every call
+        ' succeeds, and also when BegPeriod is greater than EndPeriod and no query runs.
         Return True
     End Function
 
