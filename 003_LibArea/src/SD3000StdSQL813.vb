@@ -134,14 +134,16 @@ Public Class SD3000StdSQL813
             arrSubKey = baseRegKey.GetSubKeyNames()
             For i = 0 To arrSubKey.Length - 1
                 SubKeyName = arrSubKey(i)
+                If CurrSoftKey IsNot Nothing Then CurrSoftKey.Close()
                 CurrSoftKey = baseRegKey.OpenSubKey(SubKeyName)
+                If CurrSoftKey Is Nothing Then Continue For
                 CurrSoftName = ""
                 CurrSoftName = CurrSoftKey.GetValue("DisplayName")
 
                 ' Like matching with CompareMethod.Binary is case-sensitive.
                 If LikeOperator.LikeString(CurrSoftName, LikeName, CompareMethod.Binary) = False Then Continue For
                 DisplayName = CurrSoftName
-                DisplayVersion = CurrSoftKey.GetValue("DisplayVersion").ToString.Trim
+                DisplayVersion = Convert.ToString(CurrSoftKey.GetValue("DisplayVersion")).Trim
                 ' A match with an empty DisplayVersion still sets DisplayName, but the loop goes
                 ' on, so a later match can replace it.
                 If DisplayVersion <> "" Then
@@ -158,6 +160,7 @@ Public Class SD3000StdSQL813
             Next
         Catch
         Finally
+            If CurrSoftKey IsNot Nothing Then CurrSoftKey.Close()
             If Not baseRegKey Is Nothing Then
                 baseRegKey.Close()
             End If
@@ -193,7 +196,7 @@ Public Class SD3000StdSQL813
         If AccountLoadCate = LoadCate.Load Then
             strSQL = "select name "
             strSQL += vbCrLf & " from sysdatabases"
-            strSQL += vbCrLf & " where  upper(name) = 'SD301N_SDAccset' "
+            strSQL += vbCrLf & " where  upper(name) = 'SD301N_SDACCSET' "
             strSQL += vbCrLf & " order by name"
 
             CurrentMainConfig.MainConn.CommandText = strSQL
@@ -592,10 +595,10 @@ Public Class SD3000StdSQL813
             strSQL += vbCrLf & " order by 1,2"
 
             ' The second argument is False only for the first period and True for all the rest.
-            Call CurrentTransfer.TranData(strSQL, (imonth <> CurrentRowItem.BegPeriod))
+            If Not CurrentTransfer.TranData(strSQL, (imonth <> CurrentRowItem.BegPeriod)) Then Return False
         Next
 
-        ' Returns True whatever TranData reported for each period.
+        ' Returns False as soon as TranData reports a failure for a period, otherwise True.
         Return True
     End Function
 
