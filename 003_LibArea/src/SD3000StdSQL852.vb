@@ -162,7 +162,7 @@ Public Class SD3000StdSQL852
             mstrSQL &= vbCrLf & " from sysdatabases"
             ' Only the two fixed database names are looked for. If neither exists, the function
             ' returns Nothing.
-            mstrSQL &= vbCrLf & " where  upper(name) = 'SD101N_SDAccset' or  upper(name) = 'SD101_SDAccset' "
+            mstrSQL &= vbCrLf & " where  upper(name) = 'SD101N_SDACCSET' or  upper(name) = 'SD101_SDACCSET' "
             mstrSQL &= vbCrLf & " order by name"
             CurrentMainConfig.MainConn.CommandText = mstrSQL
             dt = CurrentMainConfig.MainConn.GetDataTable()
@@ -488,9 +488,9 @@ Public Class SD3000StdSQL852
             mStrSQL &= vbCrLf & " where b.yearmon = '" & Format(CurrentRowItem.Year, "0000") & Format(pi, "00") & "'"
             mStrSQL &= vbCrLf & " and b.moneyid=99"
             mStrSQL &= vbCrLf & " order by 1,2"
-            CurrentTransfer.TranData(mStrSQL, pi <> CurrentRowItem.BegPeriod)
+            If Not CurrentTransfer.TranData(mStrSQL, pi <> CurrentRowItem.BegPeriod) Then Return False
         Next
-        ' Returns True whatever TranData reported for each period.
+        ' Returns False as soon as TranData reports a failure for a period, otherwise True.
         Return True
     End Function
 
