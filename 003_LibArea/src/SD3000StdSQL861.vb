@@ -152,7 +152,9 @@ Public Class SD3000StdSQL861
             Dim keys As String
             Dim nameKey As String
             For Each keys In subkeys
+                If MyRegKey IsNot Nothing Then MyRegKey.Close()
                 MyRegKey = MyReg_Path.OpenSubKey(keys) '打开名称
+                If MyRegKey Is Nothing Then Continue For
                 nameKey = ""
                 nameKey = CStr(MyRegKey.GetValue("DisplayName"))
                 ' A matching entry with an empty version still sets DisplayName and the scan
@@ -160,9 +162,9 @@ Public Class SD3000StdSQL861
                 If nameKey Like LikeName = False Then Continue For
 
                 DisplayName = nameKey
-                ' An entry without a DisplayVersion value raises here. The Catch then ends the
-                ' search, keeping the name already set.
-                DisplayVersion = MyRegKey.GetValue("DisplayVersion").ToString().Trim()
+                ' An entry without a DisplayVersion value gives an empty version, and the search
+                ' goes on with the name already set.
+                DisplayVersion = Convert.ToString(MyRegKey.GetValue("DisplayVersion")).Trim()
                 If DisplayVersion <> "" Then
                     ' The version text is removed from the name. Example: name "X 8.61" with
                     ' version "8.61" becomes "X".
@@ -184,6 +186,7 @@ Public Class SD3000StdSQL861
             ' the error.
             Exit Sub
         Finally
+            If MyRegKey IsNot Nothing Then MyRegKey.Close()
             If Not MyReg_Path Is Nothing Then MyReg_Path.Close()
         End Try
 
@@ -213,7 +216,7 @@ Public Class SD3000StdSQL861
 
             sSQL = "select name "
             sSQL += vbCrLf & " from sysdatabases"
-            sSQL += vbCrLf & " where  upper(name) = 'SD103N_SDAccset' "
+            sSQL += vbCrLf & " where  upper(name) = 'SD103N_SDACCSET' "
             sSQL += vbCrLf & " order by name"
             CurrentMainConfig.MainConn.CommandText = sSQL
             TempData = CurrentMainConfig.MainConn.GetDataTable()
@@ -561,9 +564,8 @@ Public Class SD3000StdSQL861
             sSQL += vbCrLf & " and b.moneyid=99"
             sSQL += vbCrLf & " order by 1,2"
             ' TranData's second argument is False only for the first period and True for every
-            ' later one. A failing period does not stop the loop, and the method always returns
-            ' True.
-            CurrentTransfer.TranData(sSQL, IIf(i = CurrentRowItem.BegPeriod, False, True))
+            ' later one. A failing period ends the loop, and the method returns False.
+            If Not CurrentTransfer.TranData(sSQL, IIf(i = CurrentRowItem.BegPeriod, False, True)) Then Return False
         Next i
         Return True
     End Function
