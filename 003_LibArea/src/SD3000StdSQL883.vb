@@ -96,7 +96,9 @@ Public Class SD3000StdSQL883
         Try
             Dim subKeyNames As String() = rk.GetSubKeyNames()
             For Each keyName As String In subKeyNames
+                If rkSub IsNot Nothing Then rkSub.Close()
                 rkSub = rk.OpenSubKey(keyName)
+                If rkSub Is Nothing Then Continue For
                 Dim strName As String = ""
                 ' An absent DisplayName yields Nothing, which cannot match the pattern, so that
                 ' key is skipped.
@@ -104,9 +106,9 @@ Public Class SD3000StdSQL883
                 If Not strName Like LikeName Then Continue For
 
                 DisplayName = strName
-                ' Any exception in the loop ends the search silently. Names and versions found
-                ' until then stay as they are.
-                DisplayVersion = rkSub.GetValue("DisplayVersion").ToString.Trim
+                ' An absent DisplayVersion gives an empty version. Any exception in the loop ends
+                ' the search silently. Names and versions found until then stay as they are.
+                DisplayVersion = Convert.ToString(rkSub.GetValue("DisplayVersion")).Trim
                 ' A match with an empty version does not stop the search, so a later match can
                 ' overwrite it. A leading V is dropped: "V8.8" becomes "8.8".
                 If DisplayVersion <> "" Then
@@ -117,6 +119,7 @@ Public Class SD3000StdSQL883
             Next keyName
         Catch
         Finally
+            If rkSub IsNot Nothing Then rkSub.Close()
             If Not rk Is Nothing Then rk.Close()
         End Try
     End Sub
@@ -144,7 +147,7 @@ Public Class SD3000StdSQL883
             '查询所有数据库，排除系统数据库，以及未初始化完成的数据库（获取 ACCINFO表中CurrYear年份建立下的的Version ）
             xSQL = "select name "
             xSQL &= vbCrLf & " from sysdatabases"
-            xSQL &= vbCrLf & " where  upper(name) = 'SD11001N_SDAccset' "
+            xSQL &= vbCrLf & " where  upper(name) = 'SD11001N_SDACCSET' "
             xSQL &= vbCrLf & " order by name"
             CurrentMainConfig.MainConn.CommandText = xSQL
             dt = CurrentMainConfig.MainConn.GetDataTable
@@ -496,9 +499,8 @@ Public Class SD3000StdSQL883
             '期末过账发生的累计，取当期借贷可以实现无分类帐的等额数据转移
             xSql &= vbCrLf & " and b.moneyid=99"
             xSql &= vbCrLf & " order by 1,2"
-            ' Results of the single transfers are not checked, and the function always returns
-            ' True.
-            CurrentTransfer.TranData(xSql, i <> CurrentRowItem.BegPeriod)
+            ' A failed transfer ends the loop, and the function returns False.
+            If Not CurrentTransfer.TranData(xSql, i <> CurrentRowItem.BegPeriod) Then Return False
         Next
         Return True
     End Function
