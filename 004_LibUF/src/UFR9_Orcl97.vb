@@ -65,6 +65,7 @@ If CurrentSearchResult.Parameter = "" Then
     If sValue <> "" Then
         CurrentMainConfig.ConnectParamter.Server = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
         CurrentMainConfig.ConnectParamter.User = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
+        brt = True
     Else
         sValue = CurrentSearchResult.Parameter
     End If
@@ -165,7 +166,7 @@ If AccountLoadCate = StdEnum.LoadCate.FromAnyiGL Then
     ' Column layout used by the loop below: 0 is the set code, 1 is the code and name joined with
     ' a bar, 2 is the name, 3 is the database name.
     sSQL = "SELECT zth"
-    sSQL = sSQL & vbCrLf & ",rtrim(zth+'|'+ztmc)"
+    sSQL = sSQL & vbCrLf & ",rtrim(zth||'|'||ztmc)"
     sSQL = sSQL & vbCrLf & ",rtrim(ztmc) "
     sSQL = sSQL & vbCrLf & ",rtrim(dbname)"
     sSQL = sSQL & vbCrLf & " FROM  " & fn_TbName("AnyiGL")
@@ -203,7 +204,7 @@ For i = 0 To dt.Rows.Count-1
     ' vProj starts as 0. TransferProjectType replaces it with the list of auxiliary type codes,
     ' and TransferAccount reads it, so TransferProjectType has to run before TransferAccount.
     rowItem.ExpPara.Add("vProj", 0)
-    rowItem.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.CreateCommand, FormatValue(dt.Rows(i).Item(3)))
+    rowItem.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.CreateCommand, FormatValue(rowItem.ExpPara("mDBName")))
 
     brtList.Add(rowItem)
 Next
@@ -219,7 +220,7 @@ Dim sNameTest As String
 sNameTest = CurrentRowItem.ExpPara("CompanyName")
 ' When a bar is present, only the second piece is kept. For example, "A|B|C" gives "B" and "A|B"
 ' gives "B". Without a bar the whole trimmed value is returned.
-sValue = IIf(InStr(sNameTest, "|", CompareMethod.Binary) <> 0, Trim(Split(sNameTest, "|", -1, CompareMethod.Binary)(1)), Trim(sNameTest))
+sValue = If(InStr(sNameTest, "|", CompareMethod.Binary) <> 0, Trim(Split(sNameTest, "|", -1, CompareMethod.Binary)(1)), Trim(sNameTest))
 
 Return sValue
 
@@ -548,7 +549,7 @@ sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb y")
 ' Prefix join: an account collects the balance rows of all its sub-accounts. For example, 1001
 ' picks up both 1001 and 100101.
-sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%' "
+sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%' "
 sSQL = sSQL & vbCrLf & " where "
 sSQL = sSQL & vbCrLf & " y.yeblx = 'B' "
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") = True Then
@@ -572,7 +573,7 @@ Next
 sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fQty"
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb y")
-sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%' "
+sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%' "
 sSQL = sSQL & vbCrLf & " where "
 sSQL = sSQL & vbCrLf & " y.yeblx = 'S' and y.zdydm='' "
 sSQL = sSQL & vbCrLf & " and y.kjnd='" & CurrentRowItem.Year & "'"
@@ -594,7 +595,7 @@ sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
 sSQL = sSQL & vbCrLf & ",0 fQty"
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb y")
-sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%' "
+sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%' "
 sSQL = sSQL & vbCrLf & " where "
 sSQL = sSQL & vbCrLf & " y.yeblx = 'B'"
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") = True Then
@@ -624,7 +625,7 @@ Next
 sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fQty"
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb y")
-sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%'"
+sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%'"
 sSQL = sSQL & vbCrLf & " where "
 sSQL = sSQL & vbCrLf & " y.yeblx = 'S' "
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") = True Then
@@ -697,7 +698,7 @@ If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") =
 sSQL = sSQL & vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
 End If
 sSQL = sSQL & vbCrLf & " and (k.gsdm = '" & CurrentRowItem.Year & "'  or k.gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "' or k.gsdm='_')"
-sSQL = sSQL & vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
+sSQL = sSQL & vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
 sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
 ' The yj/yd columns of month i are selected without aggregation, so they must also appear in the
 ' GROUP BY.
@@ -717,7 +718,7 @@ sSQL = sSQL & vbCrLf & ",y.yd" & CStr(i) & " as dfsl"
 
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx","k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb","y")
-sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%'"
+sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%'"
 sSQL = sSQL & vbCrLf & " and y.kjnd = '" & CurrentRowItem.Year & "'"
 sSQL = sSQL & vbCrLf & " and y.yeblx = 'S'"
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") = True Then
@@ -731,14 +732,14 @@ sSQL = sSQL & vbCrLf & " group by kmdm "
 sSQL = sSQL & vbCrLf & " order by 1,2"
 
 If i = CurrentRowItem.BegPeriod Then
-  CurrentTransfer.TranData(sSQL)
+  If Not CurrentTransfer.TranData(sSQL) Then Return False
 Else
-  CurrentTransfer.TranData(sSQL, True)
+  If Not CurrentTransfer.TranData(sSQL, True) Then Return False
 End If
 
 Next
 
-Return CurrentTransfer.TranData(sSQL)
+Return True
 
 End Function
 ''' <summary>
@@ -880,17 +881,17 @@ sSQL = "select lbdm" & AppendColName("FACode")
 sSQL = sSQL & vbCrLf & ",lbmc" & AppendColName("FAName")
 sSQL = sSQL & vbCrLf & ",(select max(lbdm) "
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-sSQL = sSQL & vbCrLf & " where lbdm =o.lbdm"
-sSQL = sSQL & vbCrLf & " and o.lbdm like lbdm+'%'"
+sSQL = sSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "')"
+sSQL = sSQL & vbCrLf & " and o.lbdm like lbdm||'%'"
 sSQL = sSQL & vbCrLf & " and lbdm <>o.lbdm)" & AppendColName("FAParent")
 sSQL = sSQL & vbCrLf & ",(select count(*) "
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-sSQL = sSQL & vbCrLf & " where lbdm =o.lbdm"
-sSQL = sSQL & vbCrLf & " and o.lbdm like lbdm+'%')" & AppendColName("FALevel")
+sSQL = sSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "')"
+sSQL = sSQL & vbCrLf & " and o.lbdm like lbdm||'%')" & AppendColName("FALevel")
 sSQL = sSQL & vbCrLf & ",(select case when count(*) >1 then 0 else 1 end "
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-sSQL = sSQL & vbCrLf & " where lbdm =o.lbdm"
-sSQL = sSQL & vbCrLf & " and lbdm like o.lbdm+'%')" & AppendColName("FAIsDetail")
+sSQL = sSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "')"
+sSQL = sSQL & vbCrLf & " and lbdm like o.lbdm||'%')" & AppendColName("FAIsDetail")
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb o")
 sSQL = sSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "')"
 sSQL = sSQL & vbCrLf & " order by 1"
