@@ -51,8 +51,8 @@ Public Class UFR9_SQL95
 	Protected Overrides Function AutoGet() As Boolean
 		Dim auto As Boolean = False
 
-		' This always returns False. It only fills Server and User from the current user's
-		' registry key when no search parameter is set.
+		' This returns True only when it fills Server and User from the current user's registry
+		' key, which it reads when no search parameter is set.
 		If Me.CurrentSearchResult.Parameter = "" Then
 			Dim sValue As String
 			'Value
@@ -60,6 +60,7 @@ Public Class UFR9_SQL95
 			If sValue <> "" Then
 				Me.CurrentMainConfig.ConnectParamter.Server = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
 				Me.CurrentMainConfig.ConnectParamter.User = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
+				auto = True
 			Else
 				sValue = Me.CurrentSearchResult.Parameter
 			End If
@@ -169,7 +170,7 @@ Public Class UFR9_SQL95
 			iRow.ExpPara.Add("m_PK_Corp ", 0)
 			iRow.ExpPara.Add("iMaxProjectCount ", 0)
 			iRow.ExpPara.Add("vProj", 0)
-			iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(3)))
+			iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(iRow.ExpPara("mDBName")))
 			lstReturn.Add(iRow)
 		Next
 
@@ -182,7 +183,7 @@ Public Class UFR9_SQL95
 		Dim sDisplay As String = CType(Me.CurrentRowItem.ExpPara("CompanyName"), String)
 		' This returns the text between the first and second '|', or the whole trimmed value
 		' when there is no '|'. For example, "A|B|C" gives "B".
-		sUserName = CType(IIf(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay)), String)
+		sUserName = CType(If(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay)), String)
 		Return sUserName
 	End Function
 	Protected Overrides Function GetYears() As System.Collections.Generic.List(Of Integer)
@@ -504,13 +505,13 @@ Public Class UFR9_SQL95
 			' The first period is sent without the second argument and every later period with
 			' True. This keeps the first batch apart from the ones after it.
 			If i = Me.CurrentRowItem.BegPeriod Then
-				Me.CurrentTransfer.TranData(sSQL)
+				If Not Me.CurrentTransfer.TranData(sSQL) Then Return False
 			Else
-				Me.CurrentTransfer.TranData(sSQL, True)
+				If Not Me.CurrentTransfer.TranData(sSQL, True) Then Return False
 			End If
 		Next
 
-		Return Me.CurrentTransfer.TranData(sSQL)
+		Return True
 
 	End Function
 	Private Function fn_ToDate(ByVal sField As String) As String
