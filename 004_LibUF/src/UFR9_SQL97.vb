@@ -58,7 +58,7 @@ Public Class UFR9_SQL97
 
     ''' <summary>
     ''' Server and user are read from the current user's registry only when no search parameter is
-    ''' set and ServerName there is not empty. The function returns False on every path.
+    ''' set and ServerName there is not empty. The function returns True only when it read them.
     ''' </summary>
     Protected Overrides Function AutoGet() As Boolean
         Dim vRet As Boolean = False
@@ -69,6 +69,7 @@ Public Class UFR9_SQL97
             If vServer <> "" Then
                 CurrentMainConfig.ConnectParamter.Server = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
                 CurrentMainConfig.ConnectParamter.User = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName"))
+                vRet = True
             Else
                 vParameter = CurrentSearchResult.Parameter
             End If
@@ -213,7 +214,7 @@ Public Class UFR9_SQL97
             vItem.ExpPara.Add("iMaxProjectCount ", 0)
             ' vProj starts as 0 and is replaced by the list of type codes in TransferProjectType.
             vItem.ExpPara.Add("vProj", 0)
-            vItem.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.OnlyDataBase, CStr(Common.FormatValue(vTable.Rows(i)(3), Enums.iDataFormat.Text, Nothing, -1)))
+            vItem.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.OnlyDataBase, CStr(Common.FormatValue(vItem.ExpPara("mDBName"), Enums.iDataFormat.Text, Nothing, -1)))
 
             vList.Add(vItem)
         Next
@@ -232,7 +233,7 @@ Public Class UFR9_SQL97
         vStrName = CStr(CurrentRowItem.ExpPara("CompanyName"))
         ' Returns the text after the first '|', trimmed, or the whole value trimmed when there is
         ' no '|'. 'A|B' gives 'B', and 'A|B|C' also gives 'B'.
-        vRet = CStr(IIf(InStr(vStrName, "|") <> 0, Trim(Split(vStrName, "|")(1)), Trim(vStrName)))
+        vRet = CStr(If(InStr(vStrName, "|") <> 0, Trim(Split(vStrName, "|")(1)), Trim(vStrName)))
 
         Return vRet
     End Function
@@ -812,13 +813,13 @@ Public Class UFR9_SQL97
             sSQL = sSQL & vbCrLf & " order by 1,2"
 
             If i = CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(sSQL)
+                If Not Me.CurrentTransfer.TranData(sSQL) Then Return False
             Else
-                Me.CurrentTransfer.TranData(sSQL, True)
+                If Not Me.CurrentTransfer.TranData(sSQL, True) Then Return False
             End If
         Next
 
-        Return Me.CurrentTransfer.TranData(sSQL)
+        Return True
 
     End Function
 
@@ -964,18 +965,18 @@ Public Class UFR9_SQL97
         vSQL = vSQL & vbCrLf & ",lbmc" & Me.AppendColName("FAName")
         vSQL = vSQL & vbCrLf & ",(select max(lbdm) "
         vSQL = vSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        vSQL = vSQL & vbCrLf & " where lbdm =o.lbdm"
+        vSQL = vSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "')"
         vSQL = vSQL & vbCrLf & " and o.lbdm like lbdm+'%'"
         vSQL = vSQL & vbCrLf & " and lbdm <>o.lbdm)" & Me.AppendColName("FAParent")
 
         vSQL = vSQL & vbCrLf & ",(select count(*) "
         vSQL = vSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        vSQL = vSQL & vbCrLf & " where lbdm =o.lbdm"
+        vSQL = vSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "')"
         vSQL = vSQL & vbCrLf & " and o.lbdm like lbdm+'%')" & Me.AppendColName("FALevel")
 
         vSQL = vSQL & vbCrLf & ",(select case when count(*) >1 then 0 else 1 end "
         vSQL = vSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb")
-        vSQL = vSQL & vbCrLf & " where lbdm =o.lbdm"
+        vSQL = vSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "')"
         vSQL = vSQL & vbCrLf & " and lbdm like o.lbdm+'%')" & Me.AppendColName("FAIsDetail")
         vSQL = vSQL & vbCrLf & " from " & fn_TbName("FA_Gdlb o")
         vSQL = vSQL & vbCrLf & " where (gsdm='' or gsdm='SY1' or gsdm='_' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "')"
