@@ -60,6 +60,7 @@ Public Class UFU9SQL
             If parameter <> "" Then
                 Me.CurrentMainConfig.ConnectParamter.Server = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
                 Me.CurrentMainConfig.ConnectParamter.User = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
+                rtn = True
             Else
                 parameter = CurrentSearchResult.Parameter
             End If
@@ -670,12 +671,11 @@ Public Class UFU9SQL
             ' Only the first period's result is passed without the True flag; every later period
             ' passes True.
             If i = CurrentRowItem.BegPeriod Then
-                Me.CurrentTransfer.TranData(sql)
+                If Not Me.CurrentTransfer.TranData(sql) Then Return False
             Else
-                Me.CurrentTransfer.TranData(sql, True)
+                If Not Me.CurrentTransfer.TranData(sql, True) Then Return False
             End If
         Next
-        ' Returns True whatever the TranData calls return.
         Return True
     End Function
 
@@ -926,9 +926,12 @@ Public Class UFU9SQL
         For Each strzcb As String In New String() {"Software\Microsoft\Windows\CurrentVersion\Uninstall", "SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall"}
             Dim regKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strzcb)
             If regKey Is Nothing Then Continue For
+            Dim myreg As Microsoft.Win32.RegistryKey = Nothing
             Try
                 For Each strname As String In regKey.GetSubKeyNames()
-                    Dim myreg As Microsoft.Win32.RegistryKey = regKey.OpenSubKey(strname)
+                    If myreg IsNot Nothing Then myreg.Close()
+                    myreg = regKey.OpenSubKey(strname)
+                    If myreg Is Nothing Then Continue For
                     Dim strtemp As String = CStr(myreg.GetValue("DisplayName", ""))
                     If Not (strtemp Like LikeName) Then Continue For
                     DisplayName = strtemp
@@ -941,6 +944,7 @@ Public Class UFU9SQL
                     Return
                 Next
             Finally
+                If myreg IsNot Nothing Then myreg.Close()
                 regKey.Close()
             End Try
         Next
