@@ -38,14 +38,14 @@ Public Class UFT3StdSQL : Inherits UFT6SQL
         Else
             Try
                 For Each keyName As String In uninstallKey.GetSubKeyNames()
+                    If subKey IsNot Nothing Then subKey.Close()
                     subKey = uninstallKey.OpenSubKey(keyName)
+                    If subKey Is Nothing Then Continue For
                     Dim name As String = ""
                     name = CStr(subKey.GetValue("DisplayName"))
                     If name Like LikeName Then
                         DisplayName = name
-                        ' If a matching entry has no DisplayVersion, this line throws. The catch
-                        ' then ends the scan with DisplayName already set.
-                        DisplayVersion = subKey.GetValue("DisplayVersion").ToString().Trim()
+                        DisplayVersion = subKey.GetValue("DisplayVersion", "").ToString().Trim()
                         If DisplayVersion <> "" Then
                             If DisplayName.Contains(DisplayVersion) Then DisplayName = DisplayName.Replace(DisplayVersion, "").Trim()
                             If DisplayVersion.ToUpper().StartsWith("V") Then DisplayVersion = DisplayVersion.Substring(1, DisplayVersion.Length - 1)
@@ -57,6 +57,7 @@ Public Class UFT3StdSQL : Inherits UFT6SQL
                 Next
             Catch ex As Exception
             Finally
+                If subKey IsNot Nothing Then subKey.Close()
                 If uninstallKey IsNot Nothing Then uninstallKey.Close()
             End Try
         End If
