@@ -31,9 +31,8 @@ Public Class WB_Excel
     ''' </summary>
     Private strkjzd As String = ""
     ''' <summary>
-    ''' Maps each auxiliary type to its items (item code to item name). TransferProjectType fills it
-    ''' and TransferProject reads it; it is never cleared in this class, so entries remain for later
-    ''' company rows.
+    ''' Maps each auxiliary type to its items (item code to item name). TransferProjectType empties
+    ''' and fills it for the row being transferred, and TransferProject reads it.
     ''' </summary>
     Private dichs As New Dictionary(Of String, Dictionary(Of String, String))
 
@@ -122,11 +121,12 @@ Public Class WB_Excel
                 If listName.Contains(tmpName & tmpYear) Then Continue For
 
                 listName.Add(tmpName & tmpYear)
-                ' startP is a single field. With several files, GetPeriods uses the period of the
-                ' last sheet accepted here.
+                ' The period is also kept in the row's ExpPara, so GetPeriods uses the period of
+                ' the row being processed.
                 startP = tmpPer
 
                 newRowItem = New FinRowItem
+                newRowItem.ExpPara.Add("StartPeriod", tmpPer)
                 newRowItem.Code = ""
                 newRowItem.Name = tmpName
                 newRowItem.CompanyName = tmpName
@@ -162,6 +162,7 @@ Public Class WB_Excel
     End Function
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         Dim Lists As New List(Of Integer)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         ' A start of 0 is treated as period 1.
         If startP = 0 Then
             startP = 1
@@ -723,10 +724,10 @@ Public Class WB_Excel
                 conn.CommandText = "select * from [" & sName & "]"
                 dt = conn.GetDataTable
                 If Common.CheckEmpty(dt) Then Continue For
-                ' The key uses only the current company and year, which do not change within this
-                ' call. So only the first non-empty 明细账 sheet among all files is processed.
-                If FriList.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year) Then Continue For
-                FriList.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year)
+                ' The key holds company, year and currency, so a later 明细账 sheet of a currency
+                ' already read, in this file or the next, is skipped.
+                If FriList.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & wbcse) Then Continue For
+                FriList.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & wbcse)
                 '重新定义字典
                 dictIndex = New Dictionary(Of String, Integer)
                 dictIndex.Add("RQ", -1)
@@ -911,8 +912,8 @@ Public Class WB_Excel
                     Dim sAcct As Account = GetOutAccount(curBalance.AcctCode)
                     curBalance.FX_Acct_WBBZ = sAcct.wb
                     curBalance.FX_Acct_SFQMTH = 1
-                    curBalance.FX_BAL_WBLJDF = leftyear - ken
-                    curBalance.FX_BAL_WBLJJF = ken2 - bed
+                    curBalance.FX_BAL_WBLJJF = leftyear - ken
+                    curBalance.FX_BAL_WBLJDF = ken2 - bed
                     ' Balance is a Structure, so curBalance is a copy; the new values reach the
                     ' list only through this assignment.
                     listBalance.Item(index) = curBalance
@@ -955,10 +956,10 @@ Public Class WB_Excel
                 conn.CommandText = "select * from [" & sName & "]"
                 dt = conn.GetDataTable
                 If Common.CheckEmpty(dt) Then Continue For
-                ' As in ReadForeigncurrency, the key does not change within this call, so only the
-                ' first non-empty sheet is processed.
-                If FriList.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year) Then Continue For
-                FriList.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year)
+                ' The key holds company, year and account code, so a later sheet of an account
+                ' already read, in this file or the next, is skipped.
+                If FriList.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ici.AcctCode) Then Continue For
+                FriList.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ici.AcctCode)
                 '重新定义字典
                 dictIndex = New Dictionary(Of String, Integer)
                 dictIndex.Add("RQ", -1)
@@ -1099,8 +1100,8 @@ Public Class WB_Excel
             BLK_Temp.B_Num = qc - qm
             BLK_Temp.FX_Acct_SLHSDW = BLK_List.sldw
             BLK_Temp.FX_Acct_SFSLHS = 1
-            BLK_Temp.FX_BAL_SLLJDF = leftyear - ken
-            BLK_Temp.FX_BAL_SLLJJF = knew - bed
+            BLK_Temp.FX_BAL_SLLJJF = leftyear - ken
+            BLK_Temp.FX_BAL_SLLJDF = knew - bed
             ' B still holds the index where the search loop exited. The copied Balance reaches the
             ' list only through this assignment.
             listbl.Item(B) = BLK_Temp
@@ -1530,6 +1531,7 @@ Public Class WB_Excel
         Dim strTempFile As String = ""
         ' Builds dichs from the balance rows as type, then item code, then item name. Items that
         ' appear only on vouchers are included only where a balance row carries them.
+        dichs.Clear()
         Dim Listbal As List(Of Balance) = CType(CurrentRowItem.ExpPara(BalList), List(Of Balance))
         For i As Integer = 0 To Listbal.Count - 1
             ' Types with an empty code are skipped. Each item is added once per type, keeping the
