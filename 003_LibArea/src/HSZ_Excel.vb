@@ -113,7 +113,7 @@ Public Class HSZ_Excel
                     If companyName = "" Then Continue For
                     If y = 0 Then
                         Dim sFile As String = System.IO.Path.GetFileNameWithoutExtension(arrFiles(i))
-                        If sFile.IndexOf("余额表_") > -1 AndAlso sFile.Length > 13 Then
+                        If sFile.IndexOf("余额表_") > -1 AndAlso sFile.Length >= sFile.IndexOf("余额表_") + 8 Then
                             ' The marker is four characters long, so the four characters right
                             ' after the underscore are the year. A file name ending in "余额表_2023"
                             ' gives y = 2023. The string is converted implicitly to Integer.
@@ -125,10 +125,11 @@ Public Class HSZ_Excel
                     ' repeat it.
                     If strTableList.Contains(companyName & y) Then Continue For
                     strTableList.Add(companyName & y)
-                    ' startP is a single field shared by all entries. The last sheet accepted here
-                    ' decides the first period returned by GetPeriods.
+                    ' The period is also kept in the entry's ExpPara, so GetPeriods uses the period
+                    ' of the entry being processed.
                     startP = p
                     dr = New FinRowItem()
+                    dr.ExpPara.Add("StartPeriod", p)
                     dr.Code = ""
                     dr.Name = companyName
                     dr.CompanyName = companyName
@@ -162,6 +163,7 @@ Public Class HSZ_Excel
     End Function
     Protected Overrides Function GetPeriods() As System.Collections.Generic.List(Of Integer)
         Dim lst As New List(Of Integer)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         ' Periods run from the first period found up to 12. A period of 4 gives 4..12, which is
         ' nine periods. When no period was read (0), all twelve are returned.
         If startP = 0 Then startP = 1
@@ -234,7 +236,7 @@ Public Class HSZ_Excel
                     If companyName = "" Then Continue For
                     If y = 0 Then
                         Dim sFile As String = System.IO.Path.GetFileNameWithoutExtension(arrFiles(i))
-                        If sFile.IndexOf("余额表_") > -1 AndAlso sFile.Length > 13 Then
+                        If sFile.IndexOf("余额表_") > -1 AndAlso sFile.Length >= sFile.IndexOf("余额表_") + 8 Then
                             y = sFile.Substring(sFile.IndexOf("余额表_") + 4, 4)
                         End If
                     End If
@@ -296,6 +298,8 @@ Public Class HSZ_Excel
                     If dictIndex("B_C") = -1 Then Exit Sub
                     If dictIndex("D") = -1 Then Exit Sub
                     If dictIndex("C") = -1 Then Exit Sub
+                    If dictIndex("E_D") = -1 Then Exit Sub
+                    If dictIndex("E_C") = -1 Then Exit Sub
                     If dictIndex("Y_D") = -1 Then Exit Sub
                     If dictIndex("Y_C") = -1 Then Exit Sub
                     ' Header rows below row 2 are read too. AddBalRow drops them by their empty
@@ -500,8 +504,8 @@ Public Class HSZ_Excel
                 If companyName = "" Then Continue For
                 If y = 0 Then
                     Dim sFile As String = System.IO.Path.GetFileNameWithoutExtension(arrFiles(i))
-                    If sFile.IndexOf("外币余额表_") > -1 AndAlso sFile.Length > 13 Then
-                        y = sFile.Substring(sFile.IndexOf("外币余额表_") + 4, 4)
+                    If sFile.IndexOf("外币余额表_") > -1 AndAlso sFile.Length >= sFile.IndexOf("外币余额表_") + 10 Then
+                        y = sFile.Substring(sFile.IndexOf("外币余额表_") + 6, 4)
                     End If
                 End If
                 If y = 0 Then Continue For
@@ -714,8 +718,8 @@ Public Class HSZ_Excel
                 If companyName = "" Then Continue For
                 If y = 0 Then
                     Dim sFile As String = System.IO.Path.GetFileNameWithoutExtension(arrFiles(i))
-                    If sFile.IndexOf("数量余额表_") > -1 AndAlso sFile.Length > 13 Then
-                        y = sFile.Substring(sFile.IndexOf("数量余额表_") + 4, 4)
+                    If sFile.IndexOf("数量余额表_") > -1 AndAlso sFile.Length >= sFile.IndexOf("数量余额表_") + 10 Then
+                        y = sFile.Substring(sFile.IndexOf("数量余额表_") + 6, 4)
                     End If
                 End If
                 If y = 0 Then Continue For
@@ -808,7 +812,7 @@ Public Class HSZ_Excel
         br.QMJF = Common.FormatValue(dr(dictIndex("QMSL") + 2), iDouble)
         br.QMDF = Common.FormatValue(dr(dictIndex("QMSL") + 3), iDouble)
         If Not CType(CurrentRowItem.ExpPara(TotalAccountCode), List(Of String)).Contains(br.KMDM) Then
-            bb = New Balance(AcctFrom.iWB)
+            bb = New Balance(AcctFrom.iQty)
             bb.IntPeriod = 0
             bb.AcctCode = br.KMDM
             bb.AcctName = br.KMMC
