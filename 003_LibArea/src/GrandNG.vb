@@ -453,13 +453,10 @@ Public Class GrandNG
         ' year "2015" give "USER012015".
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
             sTemp = sTemp & ",'USER'||u.dwdm||y.year"
-        Else
-            sTemp = sTemp & ",'USER'+u.dwdm+y.year"
-        End If
-        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
             sTemp = sTemp & " FROM PUBDATA.unit u"
             sTemp = sTemp & ",PUBDATA.year y"
         Else
+            sTemp = sTemp & ",'USER'+u.dwdm+y.year"
             sTemp = sTemp & " FROM " & fn_TBName("unit", "u")
             sTemp = sTemp & "," & fn_TBName("year", "y")
         End If

@@ -481,13 +481,10 @@ Public Class GrandNGAnyWhere
         sSQL &= ",y.year"
         If CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSOracle Then
             sSQL &= ",'USER'||u.dwdm||y.year"
-        Else
-            sSQL &= ",'USER'+u.dwdm+y.year"
-        End If
-        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSOracle Then
             sSQL &= " FROM PUBDATA.unit u"
             sSQL &= ",PUBDATA.year y"
         Else
+            sSQL &= ",'USER'+u.dwdm+y.year"
             sSQL &= " FROM " & fn_TBName("unit", "u")
             sSQL &= "," & fn_TBName("year", "y")
         End If

@@ -533,13 +533,10 @@ Public Class GrandNGDBaseIII
             ' The database name is USER plus unit code plus year, e.g. unit 01 and year 2015
             ' give USER012015, the same pattern OnLoadAcctMore matches.
             sTmp &= ",'USER'||u.dwdm||y.year"
-        Else
-            sTmp &= ",'USER'+u.dwdm+y.year"
-        End If
-        If CurrentMainConfig.DataBaseType = DbCate.Oracle Then
             sTmp &= " FROM PUBDATA.unit u"
             sTmp &= ",PUBDATA.year y"
         Else
+            sTmp &= ",'USER'+u.dwdm+y.year"
             sTmp &= " FROM " & fn_TBName("unit", "u")
             sTmp &= "," & fn_TBName("year", "y")
         End If

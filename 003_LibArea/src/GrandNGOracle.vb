@@ -552,13 +552,10 @@ Public Class GrandNGOracle
             ' Column 4 is "USER" + dwdm + year, the database or schema name of one year's
             ' account set, as found by OnLoadAcctMore.
             sSQL &= ",'USER'||u.dwdm||y.year"
-        Else
-            sSQL &= ",'USER'+u.dwdm+y.year"
-        End If
-        If CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
             sSQL &= " FROM PUBDATA.unit u"
             sSQL &= ",PUBDATA.year y"
         Else
+            sSQL &= ",'USER'+u.dwdm+y.year"
             sSQL &= " FROM " & fn_TBName("unit", "u")
             sSQL &= "," & fn_TBName("year", "y")
         End If

@@ -430,16 +430,12 @@ Public Class GrandNGSQL
         SQL = SQL & ",y.year"
         If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
             SQL = SQL & ",'USER'||u.dwdm||y.year"
+            SQL = SQL & " FROM PUBDATA.unit u"
+            SQL = SQL & ",PUBDATA.year y"
         Else
             ' The database name is 'USER' + unit code + year, e.g. '01' and '2015' give
             ' "USER012015", the same pattern OnLoadAcctMore scans for.
             SQL = SQL & ",'USER'+u.dwdm+y.year"
-        End If
-
-        If Me.CurrentMainConfig.DataBaseType = DataProvider.DbCate.Oracle Then
-            SQL = SQL & " FROM PUBDATA.unit u"
-            SQL = SQL & ",PUBDATA.year y"
-        Else
             SQL = SQL & " FROM " & fn_TBName("unit", "u")
             SQL = SQL & "," & fn_TBName("year", "y")
         End If

@@ -491,14 +491,10 @@ Public Class GrandNGSybase
 		sSQL = sSQL & ",y.year"
 		If CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
 			sSQL = sSQL & ",'USER'||u.dwdm||y.year"
-		Else
-			sSQL = sSQL & ",'USER'+u.dwdm+y.year"
-		End If
-
-		If CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
 			sSQL = sSQL & " FROM PUBDATA.unit u"
 			sSQL = sSQL & ",PUBDATA.year y"
 		Else
+			sSQL = sSQL & ",'USER'+u.dwdm+y.year"
 			sSQL = sSQL & " FROM " & fn_TBName("unit", "u")
 			sSQL = sSQL & "," & fn_TBName("year", "y")
 		End If
