@@ -151,10 +151,8 @@ Public Class DZF_Excel
                     hasReadYearList.Add(tempStr & miPeriod)
                 End If
 
-                ' The month is also kept in the item's ExpPara, so GetPeriods uses the month of
-                ' the company-year being processed.
-                Me.startP = miMonth
-
+                ' The month is kept in the item's ExpPara, so GetPeriods uses the month of the
+                ' company-year being processed.
 
                 dr = New FinRowItem
                 dr.ExpPara.Add("StartPeriod", miMonth)

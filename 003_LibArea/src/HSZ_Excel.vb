@@ -125,9 +125,8 @@ Public Class HSZ_Excel
                     ' repeat it.
                     If strTableList.Contains(companyName & y) Then Continue For
                     strTableList.Add(companyName & y)
-                    ' The period is also kept in the entry's ExpPara, so GetPeriods uses the period
-                    ' of the entry being processed.
-                    startP = p
+                    ' The period is kept in the entry's ExpPara, so GetPeriods uses the period of
+                    ' the entry being processed.
                     dr = New FinRowItem()
                     dr.ExpPara.Add("StartPeriod", p)
                     dr.Code = ""

@@ -144,9 +144,8 @@ Public Class QMX_Excel
                     End If
                     companyList.Add(company & year)
 
-                    ' The month is also kept in the row's ExpPara, so GetPeriods uses the month
-                    ' of the row being processed.
-                    startP = iMonth
+                    ' The month is kept in the row's ExpPara, so GetPeriods uses the month of the
+                    ' row being processed.
                     row = New Std.FinRowItem
                     row.ExpPara.Add("StartPeriod", iMonth)
                     row.Code = ""

@@ -121,10 +121,8 @@ Public Class WB_Excel
                 If listName.Contains(tmpName & tmpYear) Then Continue For
 
                 listName.Add(tmpName & tmpYear)
-                ' The period is also kept in the row's ExpPara, so GetPeriods uses the period of
-                ' the row being processed.
-                startP = tmpPer
-
+                ' The period is kept in the row's ExpPara, so GetPeriods uses the period of the
+                ' row being processed.
                 newRowItem = New FinRowItem
                 newRowItem.ExpPara.Add("StartPeriod", tmpPer)
                 newRowItem.Code = ""

@@ -103,9 +103,8 @@ Public Class YDZ_Excel
                 Else
                     ExistsNames.Add(sxn & CStr(iYear))
                 End If
-                ' The month is also kept in the row's ExpPara, so GetPeriods uses the month of the
-                ' set being processed.
-                Me.startP = ye
+                ' The month is kept in the row's ExpPara, so GetPeriods uses the month of the set
+                ' being processed.
                 oRow = New FinRowItem()
                 oRow.ExpPara.Add("StartPeriod", ye)
                 oRow.Code = ""

@@ -28,14 +28,10 @@ Public Class YQDZ_Excel
     Const ForeigncurrencyList As String = "ForeigncurrencyList"
     Const QtyBalList As String = "QtyBalList"
     ''' <summary>
-    ''' Shared by all rows. GetPeriods sets it from dicStartP for the current company-year and
+    ''' Shared by all rows. GetPeriods sets it from the current company-year's StartPeriod and
     ''' then uses it.
     ''' </summary>
     Dim startP As Integer = 1
-    ''' <summary>
-    ''' Maps company text joined with year to that company-year's starting period.
-    ''' </summary>
-    Dim dicStartP As New Dictionary(Of String, Integer)
     ''' <summary>
     ''' These four collections belong to one company-year row: GetAccounts gives every row its own
     ''' in ExpPara, and GetPeriods points these fields at those of the row being processed. dictype
@@ -101,10 +97,6 @@ Public Class YQDZ_Excel
             If strCompany = "" OrElse year = 0 OrElse lstCompany.Contains(strCompany & year) Then
                 Continue For
             Else
-                ' startP changes only when a new company-year is added. Each company-year's own
-                ' period is kept in dicStartP for GetPeriods.
-                startP = period
-                dicStartP(strCompany & year) = period
                 lstCompany.Add(strCompany & year)
             End If
             row = New FinRowItem
@@ -123,6 +115,8 @@ Public Class YQDZ_Excel
             row.ExpPara.Add("dichs", New Dictionary(Of String, Dictionary(Of String, String)))
             row.ExpPara.Add("listslhs", New List(Of String))
             row.ExpPara.Add("dicDW", New Dictionary(Of String, String))
+            ' Each company-year's own period, for GetPeriods.
+            row.ExpPara.Add("StartPeriod", period)
             row.YearEnd = 1
 
 
@@ -145,7 +139,7 @@ Public Class YQDZ_Excel
     End Function
     Protected Overrides Function GetPeriods() As List(Of Integer)
         Dim iList As New List(Of Integer)
-        If dicStartP.ContainsKey(CurrentRowItem.CompanyName & CurrentRowItem.Year) Then startP = dicStartP(CurrentRowItem.CompanyName & CurrentRowItem.Year)
+        startP = CType(CurrentRowItem.ExpPara("StartPeriod"), Integer)
         dictype = CurrentRowItem.ExpPara("dictype")
         dichs = CurrentRowItem.ExpPara("dichs")
         listslhs = CurrentRowItem.ExpPara("listslhs")

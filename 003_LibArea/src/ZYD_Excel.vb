@@ -158,7 +158,6 @@ Public Class ZYD_Excel
                 Else
                     accscode.Add(sAcctName & iY)
                 End If
-                Me.startP = iP
                 sAcct = New FinRowItem()
                 sAcct.ExpPara.Add("StartPeriod", iP)
                 sAcct.ExpPara.Add("dichs", New Dictionary(Of String, Dictionary(Of String, String)))
