@@ -119,7 +119,7 @@ End If
 ' that uses MainConn.
 CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.CreateCommand, FormatValue(sDBName))
 
-sSQL = "select ZTMC from " & fn_TbName("GL_ZTCS")
+sSQL = "select ZTMC from " & sDBName & ".GL_ZTCS"
 sValue = GetSQLValues(sSQL)
 
 
@@ -169,7 +169,7 @@ If AccountLoadCate = StdEnum.LoadCate.FromAnyiGL Then
     sSQL = sSQL & vbCrLf & ",rtrim(zth||'|'||ztmc)"
     sSQL = sSQL & vbCrLf & ",rtrim(ztmc) "
     sSQL = sSQL & vbCrLf & ",rtrim(dbname)"
-    sSQL = sSQL & vbCrLf & " FROM  " & fn_TbName("AnyiGL")
+    sSQL = sSQL & vbCrLf & " FROM  anyisys.AnyiGL"
     sSQL = sSQL & vbCrLf & " ORDER BY 1"
 
     CurrentMainConfig.MainConn.CommandText = sSQL
@@ -198,7 +198,7 @@ For i = 0 To dt.Rows.Count-1
     ' CompanyName is stored as "<item 1>|<looked-up name>" when a name is found, and as item 1
     ' alone otherwise. GetCompanyName later splits this value on the bar. Each xGetCompanyName
     ' call also repoints MainConn.
-    rowItem.ExpPara.Add("CompanyName", IIf(xGetCompanyName(dt.Rows(i).Item(1))<>"", dt.Rows(i).Item(1) &  "|" & xGetCompanyName(dt.Rows(i).Item(1)),dt.Rows(i).Item(1)))
+    rowItem.ExpPara.Add("CompanyName", IIf(xGetCompanyName(rowItem.ExpPara("mDBName"))<>"", dt.Rows(i).Item(1) &  "|" & xGetCompanyName(rowItem.ExpPara("mDBName")),dt.Rows(i).Item(1)))
     rowItem.ExpPara.Add("m_PK_Corp ", 0)
     rowItem.ExpPara.Add("iMaxProjectCount ", 0)
     ' vProj starts as 0. TransferProjectType replaces it with the list of auxiliary type codes,
@@ -409,7 +409,7 @@ sSQL = sSQL & vbCrLf & " where gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & 
 sSQL = sSQL & vbCrLf & " union "
 sSQL = sSQL & vbCrLf & " SELECT distinct lbdm"
 sSQL = sSQL & vbCrLf & " FROM " & fn_TbName("GL_Fzxlb")
-sSQL = sSQL & vbCrLf & " where gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "' or gsdm='' or gsdm='SY1'"
+sSQL = sSQL & vbCrLf & " where (gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "' or gsdm='' or gsdm='SY1')"
 ' The year filter is added only when GL_Fzxlb has a kjnd column, so schemas without that column
 ' still run.
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Fzxlb"),"kjnd") = True Then
@@ -428,8 +428,8 @@ For i = 0 To dt.Rows.Count - 1
 
 Next
 
-CurrentRowItem.ExpPara("vProj") = arrList
 End if
+CurrentRowItem.ExpPara("vProj") = arrList
 ' The count is stored as Int32 because TransferAccount uses it as a loop bound.
 CurrentRowItem.ExpPara("iMaxProjectCount") = CType(CurrentRowItem.ExpPara("vProj").count.ToString(),Int32)
 
@@ -461,7 +461,7 @@ sSQL = "SELECT distinct kmdm" & AppendColName("AcctCode")
 sSQL = sSQL & vbCrLf & ",kmmc" & AppendColName("AcctName")
 sSQL = sSQL & vbCrLf & ",kmxz" & AppendColName("AcctCate")
 sSQL = sSQL & vbCrLf & ",case when yefx= 'J' then 1 else -1 end" & AppendColName("AcctDC")
-sSQL = sSQL & vbCrLf & ",0" & AppendColName("AcctProjCount")
+sSQL = sSQL & vbCrLf & ",0"
 
 ' One CASE term is added per type. When iMaxProjectCount is 0, no terms are added.
 for i = 0 to CurrentRowItem.ExpPara("iMaxProjectCount") - 1
@@ -686,8 +686,8 @@ sSQL = sSQL & vbCrLf & " + y.yj" & CStr(i1) & " - y.yd" & CStr(i1)
 Next
 sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
 sSQL = sSQL & vbCrLf & ",0 fQty"
-sSQL = sSQL & vbCrLf & ",y.yj" & CStr(i) & " as jf"
-sSQL = sSQL & vbCrLf & ",y.yd" & CStr(i) & " as df"
+sSQL = sSQL & vbCrLf & ",sum(y.yj" & CStr(i) & ") as jf"
+sSQL = sSQL & vbCrLf & ",sum(y.yd" & CStr(i) & ") as df"
 sSQL = sSQL & vbCrLf & ",0 as jfsl"
 sSQL = sSQL & vbCrLf & ",0 as dfsl"
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Yeb","y")
@@ -700,9 +700,8 @@ End If
 sSQL = sSQL & vbCrLf & " and (k.gsdm = '" & CurrentRowItem.Year & "'  or k.gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "' or k.gsdm='_')"
 sSQL = sSQL & vbCrLf & " and y.kmdm like rtrim(k.kmdm) || '%'"
 sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
-' The yj/yd columns of month i are selected without aggregation, so they must also appear in the
-' GROUP BY.
-sSQL = sSQL & vbCrLf & " , y.yj" & CStr(i) & " , y.yd" & CStr(i)
+' The yj/yd columns of month i are summed, so the GROUP BY holds only the account and its
+' direction.
 sSQL = sSQL & vbCrLf & vbCrLf & " Union All" & vbCrLf
 sSQL = sSQL & vbCrLf & " SELECT k.kmdm"
 sSQL = sSQL & vbCrLf & ",0 fAmt"
@@ -713,20 +712,19 @@ Next
 sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fQty"
 sSQL = sSQL & vbCrLf & ",0 as jf"
 sSQL = sSQL & vbCrLf & ",0 as df"
-sSQL = sSQL & vbCrLf & ",y.yj" & CStr(i) & " as jfsl"
-sSQL = sSQL & vbCrLf & ",y.yd" & CStr(i) & " as dfsl"
+sSQL = sSQL & vbCrLf & ",sum(y.yj" & CStr(i) & ") as jfsl"
+sSQL = sSQL & vbCrLf & ",sum(y.yd" & CStr(i) & ") as dfsl"
 
 sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx","k")
 sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb","y")
 sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) || '%'"
-sSQL = sSQL & vbCrLf & " and y.kjnd = '" & CurrentRowItem.Year & "'"
+sSQL = sSQL & vbCrLf & " where y.kjnd = '" & CurrentRowItem.Year & "'"
 sSQL = sSQL & vbCrLf & " and y.yeblx = 'S'"
 If SQLOperator.CheckTable(CurrentRowItem.ItemConn,fn_TbName("GL_Kmxx"),"kjnd") = True Then
 sSQL = sSQL & vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
 End If
 sSQL = sSQL & vbCrLf & " and (k.gsdm = '" & CurrentRowItem.Year & "'  or k.gsdm='" & CurrentRowItem.ExpPara("m_PK_Corp") & "' or k.gsdm='_')"
 sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
-sSQL = sSQL & vbCrLf & " , y.yj" & CStr(i) & " , y.yd" & CStr(i)
 sSQL = sSQL & vbCrLf & ") a"
 sSQL = sSQL & vbCrLf & " group by kmdm "
 sSQL = sSQL & vbCrLf & " order by 1,2"
