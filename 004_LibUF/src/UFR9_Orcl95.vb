@@ -102,7 +102,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
         ' connection unchanged.
         CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, Common.FormatValue(sDBName))
 
-        sSQL = "select ZTMC from " & fn_TbName("GL_ZTCS")
+        sSQL = "select ZTMC from " & sDBName & ".GL_ZTCS"
         re = GetSQLValues(sSQL)
         Return re
     End Function
@@ -135,7 +135,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & ",rtrim(zth||'|'||ztmc)"
             cSQL += ControlChars.NewLine & ",rtrim(ztmc) "
             cSQL += ControlChars.NewLine & ",rtrim(dbname)"
-            cSQL += ControlChars.NewLine & " FROM  " & fn_TbName("AnyiGL")
+            cSQL += ControlChars.NewLine & " FROM  anyisys.AnyiGL"
             cSQL += ControlChars.NewLine & " ORDER BY 1"
             CurrentMainConfig.MainConn.CommandText = cSQL
             d = CurrentMainConfig.MainConn.GetDataTable()
@@ -166,7 +166,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             End If
             ' xGetCompanyName runs twice per row and switches MainConn each time. CompanyName
             ' becomes "code|name" when a name is found, and stays the bare code otherwise.
-            r.ExpPara.Add("CompanyName", IIf(xGetCompanyName(d.Rows(iRow).Item(1)) <> "", d.Rows(iRow).Item(1) & "|" & xGetCompanyName(d.Rows(iRow).Item(1)), d.Rows(iRow).Item(1)))
+            r.ExpPara.Add("CompanyName", IIf(xGetCompanyName(r.ExpPara("mDBName")) <> "", d.Rows(iRow).Item(1) & "|" & xGetCompanyName(r.ExpPara("mDBName")), d.Rows(iRow).Item(1)))
             r.ExpPara.Add("m_PK_Corp ", 0)
             r.ExpPara.Add("iMaxProjectCount ", 0)
             r.ExpPara.Add("vProj", 0)
