@@ -164,9 +164,9 @@ Public Class UFR9_SQL95
 				iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(2)))
 			End If
 			' IIf evaluates all its arguments, so xGetCompanyName runs twice here. Each run
-			' moves MainConn to the catalog named in column 1. CompanyName becomes
+			' moves MainConn to the catalog held in mDBName. CompanyName becomes
 			' "code|company", or just the code when no company name is found.
-			iRow.ExpPara.Add("CompanyName", IIf(Me.xGetCompanyName(dta.Rows(i).Item(1)) <> "", dta.Rows(i).Item(1) & "|" & xGetCompanyName(dta.Rows(i).Item(1)), dta.Rows(i).Item(1)))
+			iRow.ExpPara.Add("CompanyName", IIf(Me.xGetCompanyName(iRow.ExpPara("mDBName")) <> "", dta.Rows(i).Item(1) & "|" & xGetCompanyName(iRow.ExpPara("mDBName")), dta.Rows(i).Item(1)))
 			iRow.ExpPara.Add("m_PK_Corp ", 0)
 			iRow.ExpPara.Add("iMaxProjectCount ", 0)
 			iRow.ExpPara.Add("vProj", 0)
@@ -465,8 +465,8 @@ Public Class UFR9_SQL95
 			Next
 			sSQL += vbNewLine + " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
 			sSQL += vbNewLine + ",0 fQty"
-			sSQL += vbNewLine + ",y.kmjf" + CType(i, String) + " as jf"
-			sSQL += vbNewLine + ",y.kmdf" + CType(i, String) + " as df"
+			sSQL += vbNewLine + ",sum(y.kmjf" + CType(i, String) + ") as jf"
+			sSQL += vbNewLine + ",sum(y.kmdf" + CType(i, String) + ") as df"
 			sSQL += vbNewLine + ",0 as jfsl"
 			sSQL += vbNewLine + ",0 as dfsl"
 			sSQL += vbNewLine + " FROM " + Me.fn_TbName("GL_Kmxx k")
@@ -490,8 +490,8 @@ Public Class UFR9_SQL95
 			sSQL += vbNewLine + " ) * (case when k.yefx='J' then 1 else -1 end) fQty"
 			sSQL += vbNewLine + ",0 as jf"
 			sSQL += vbNewLine + ",0 as df"
-			sSQL += vbNewLine + ",y.kmjf" + CType(i, String) + " as jfsl"
-			sSQL += vbNewLine + ",y.kmdf" + CType(i, String) + " as dfsl"
+			sSQL += vbNewLine + ",sum(y.kmjf" + CType(i, String) + ") as jfsl"
+			sSQL += vbNewLine + ",sum(y.kmdf" + CType(i, String) + ") as dfsl"
 			sSQL += vbNewLine + " FROM " + Me.fn_TbName("GL_Kmxx k")
 			sSQL += vbNewLine + "," + Me.fn_TbName("GL_kmye y")
 			sSQL += vbNewLine + " where y.kmdm=k.kmdm and y.gsdm=k.gsdm and y.yeblx = 'S' and y.kjnd='" + CType(Me.CurrentRowItem.Year, String) + "'"
