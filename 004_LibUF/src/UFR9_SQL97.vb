@@ -206,10 +206,10 @@ Public Class UFR9_SQL97
                 vItem.ItemConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.OnlyDataBase, CStr(Common.FormatValue(vTable.Rows(i)(2), Enums.iDataFormat.Text, Nothing, -1)))
             End If
             ' CompanyName holds column 1 alone, or column 1, a '|' and the ZTMC value read from
-            ' the database named by column 1 when that value is not empty. Each xGetCompanyName
+            ' the database named by mDBName when that value is not empty. Each xGetCompanyName
             ' call repoints CurrentMainConfig.MainConn to that database and leaves it there, and
             ' the call runs twice per row when a name is found.
-            vItem.ExpPara.Add("CompanyName", IIf(xGetCompanyName(CStr(vTable.Rows(i)(1))) <> "", vTable.Rows(i)(1) & "|" & xGetCompanyName(CStr(vTable.Rows(i)(1))), vTable.Rows(i)(1)))
+            vItem.ExpPara.Add("CompanyName", IIf(xGetCompanyName(Convert.ToString(vItem.ExpPara("mDBName"))) <> "", vTable.Rows(i)(1) & "|" & xGetCompanyName(Convert.ToString(vItem.ExpPara("mDBName"))), vTable.Rows(i)(1)))
             vItem.ExpPara.Add("m_PK_Corp ", 0)
             vItem.ExpPara.Add("iMaxProjectCount ", 0)
             ' vProj starts as 0 and is replaced by the list of type codes in TransferProjectType.
@@ -441,7 +441,7 @@ Public Class UFR9_SQL97
 
         sSQL = sSQL & vbCrLf & " SELECT distinct lbdm"
         sSQL = sSQL & vbCrLf & " FROM " & fn_TbName("GL_Fzxlb")
-        sSQL = sSQL & vbCrLf & " where gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "' or gsdm='' or gsdm='SY1'"
+        sSQL = sSQL & vbCrLf & " where (gsdm ='" & CurrentRowItem.Year & "' or gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "' or gsdm='' or gsdm='SY1')"
         ' The kjnd filter is added only when GL_Fzxlb has a kjnd column.
         vIsPara = SQLOperator.CheckTable(CurrentRowItem.ItemConn, fn_TbName("GL_Fzxlb"), "kjnd")
         If vIsPara = True Then
@@ -452,15 +452,15 @@ Public Class UFR9_SQL97
         CurrentRowItem.ItemConn.CommandText = sSQL
         vTable = CurrentRowItem.ItemConn.GetDataTable()
         vIsPara = Not Common.CheckEmpty(vTable)
-        ' When the query returns no rows, vProj keeps the value it had before this call.
+        ' When the query returns no rows, vProj becomes an empty list.
         If (vIsPara) Then
             vProjAry = New ArrayList
             For i = 0 To vTable.Rows.Count - 1
                 vProjAry.Add(vTable.Rows(i)(0))
             Next
-            CurrentRowItem.ExpPara.Item("vProj") = vProjAry
 
         End If
+        CurrentRowItem.ExpPara.Item("vProj") = vProjAry
 
         ' iMaxProjectCount is the number of entries in vProj. TransferAccount loops over that many
         ' entries, so both values must be set here before TransferAccount builds its query.
@@ -488,7 +488,7 @@ Public Class UFR9_SQL97
         sSQL = sSQL & vbCrLf & ",kmmc" & Me.AppendColName("AcctName")
         sSQL = sSQL & vbCrLf & ",kmxz" & Me.AppendColName("AcctCate")
         sSQL = sSQL & vbCrLf & ",case when yefx= 'J' then 1 else -1 end" & Me.AppendColName("AcctDC")
-        sSQL = sSQL & vbCrLf & ",0" & Me.AppendColName("AcctProjCount")
+        sSQL = sSQL & vbCrLf & ",0"
 
         ' AcctProjCount starts at 0 and adds 1 for each type code in vProj that fzhs lists between
         ' commas. With fzhs ',0,3,' and vProj holding '0', '1' and '3', the count is 2. A code
@@ -751,8 +751,8 @@ Public Class UFR9_SQL97
             sSQL = sSQL & vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
             sSQL = sSQL & vbCrLf & ",0 fQty"
 
-            sSQL = sSQL & vbCrLf & ",y.yj" & i & " as jf"
-            sSQL = sSQL & vbCrLf & ",y.yd" & i & " as df"
+            sSQL = sSQL & vbCrLf & ",sum(y.yj" & i & ") as jf"
+            sSQL = sSQL & vbCrLf & ",sum(y.yd" & i & ") as df"
             sSQL = sSQL & vbCrLf & ",0 as jfsl"
             sSQL = sSQL & vbCrLf & ",0 as dfsl"
 
@@ -768,8 +768,8 @@ Public Class UFR9_SQL97
 
             sSQL = sSQL & vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
 
-            ' The inner group also lists period i's yj and yd, because they are selected without
-            ' an aggregate. Sub-account rows with different movements then form separate groups,
+            ' The inner group also lists period i's yj and yd, which are summed within each group.
+            ' Sub-account rows with different movements then form separate groups,
             ' and the outer sum(jf) and sum(df) add them back into one account total.
             sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
 
@@ -791,14 +791,14 @@ Public Class UFR9_SQL97
             sSQL = sSQL & vbCrLf & ",0 as jf"
             sSQL = sSQL & vbCrLf & ",0 as df"
 
-            sSQL = sSQL & vbCrLf & ",y.yj" & i & " as jfsl"
-            sSQL = sSQL & vbCrLf & ",y.yd" & i & " as dfsl"
+            sSQL = sSQL & vbCrLf & ",sum(y.yj" & i & ") as jfsl"
+            sSQL = sSQL & vbCrLf & ",sum(y.yd" & i & ") as dfsl"
 
             sSQL = sSQL & vbCrLf & " from " & fn_TbName("GL_Kmxx", "k")
 
             sSQL = sSQL & vbCrLf & " left join " & fn_TbName("GL_Yeb", "y")
             sSQL = sSQL & vbCrLf & " on  y.kmdm like rtrim(k.kmdm) + '%'"
-            sSQL = sSQL & vbCrLf & " and y.kjnd = '" & CurrentRowItem.Year & "'"
+            sSQL = sSQL & vbCrLf & " where y.kjnd = '" & CurrentRowItem.Year & "'"
             sSQL = sSQL & vbCrLf & " and y.yeblx = 'S'"
             If SQLOperator.CheckTable(CurrentRowItem.ItemConn, fn_TbName("GL_Kmxx"), "kjnd") = True Then
                 sSQL = sSQL & vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
