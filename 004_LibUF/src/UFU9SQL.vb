@@ -63,6 +63,8 @@ Public Class UFU9SQL
                 rtn = True
             Else
                 parameter = CurrentSearchResult.Parameter
+                Me.CurrentMainConfig.ConnectParamter.Server = parameter
+                rtn = True
             End If
         End If
 
@@ -327,14 +329,14 @@ Public Class UFU9SQL
         Dim postProject As New ArrayList
         Dim dt As DataTable
 
-        sql = "SELECT Count(*)"
+        sql = "SELECT Count(distinct lbdm)"
         sql += vbCrLf & " FROM GL_Fzxlb"
         sql += vbCrLf & " where gsdm ='" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
         sql += vbCrLf & " and kjnd ='" & CurrentRowItem.Year & "'"
         sql += vbCrLf & " and SFQY =1"
 
         CurrentRowItem.ItemConn.CommandText = sql
-        ' iMaxProjectCount counts enabled rows, while vProj below holds the distinct lbdm codes.
+        ' iMaxProjectCount counts the distinct enabled lbdm codes that vProj below holds.
         CurrentRowItem.ExpPara("iMaxProjectCount") = CurrentRowItem.ItemConn.GetValue()
 
 
@@ -531,7 +533,7 @@ Public Class UFU9SQL
         sql += vbCrLf & ",0 fQty"
 
         sql += vbCrLf & " from GL_Yeb y "
-        sql += vbCrLf & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurrentRowItem.Year & "' and y.zth=k.zth"
+        sql += vbCrLf & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurrentRowItem.Year & "' and k.kjnd=y.kjnd and y.zth=k.zth"
         sql += vbCrLf & " where y.gsdm = '" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
         sql += vbCrLf & " and y.zth = '" & Common.FormatValue(CurrentRowItem.ExpPara("vAcct.Item(0)"), Enums.iDataFormat.String) & "'"
         sql += vbCrLf & " and y.kjnd = '" & CurrentRowItem.Year & "'"
@@ -559,7 +561,7 @@ Public Class UFU9SQL
         sql += vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fQty"
 
         sql += vbCrLf & " from GL_Yeb y "
-        sql += vbCrLf & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurrentRowItem.Year & "' and y.zth=k.zth"
+        sql += vbCrLf & " inner Join GL_Kmxx k On y.kmdm = k.kmdm and y.gsdm=k.gsdm and y.kjnd='" & CurrentRowItem.Year & "' and k.kjnd=y.kjnd and y.zth=k.zth"
         sql += vbCrLf & " where y.gsdm = '" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
         sql += vbCrLf & " and y.zth = '" & Common.FormatValue(CurrentRowItem.ExpPara("vAcct.Item(0)"), Enums.iDataFormat.String) & "'"
         sql += vbCrLf & " and y.kjnd = '" & CurrentRowItem.Year & "'"
@@ -618,8 +620,8 @@ Public Class UFU9SQL
             sql += vbCrLf & " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
             '数量
             sql += vbCrLf & ",0 fQty"
-            sql += vbCrLf & ",y.yj" & i & " as jf"
-            sql += vbCrLf & ",y.yd" & i & " as df"
+            sql += vbCrLf & ",sum(y.yj" & i & ") as jf"
+            sql += vbCrLf & ",sum(y.yd" & i & ") as df"
             sql += vbCrLf & ",0 as jfsl"
             sql += vbCrLf & ",0 as dfsl"
             sql += vbCrLf & " from GL_Yeb y "
@@ -633,7 +635,7 @@ Public Class UFU9SQL
             sql += vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
             sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
             sql += vbCrLf & " group by k.kmdm,k.yefx"
-            ' yj i and yd i are selected without an aggregate, so they have to be in the group by.
+            ' The group by also splits on yj i and yd i; the outer query sums the parts back together.
             sql += vbCrLf & " , y.yj" & i & " , y.yd" & i
 
             sql += vbCrLf & vbCrLf & " Union All" & vbCrLf
@@ -649,8 +651,8 @@ Public Class UFU9SQL
             sql += vbCrLf & ",0 as df"
             ' Quantities come from the same yj and yd columns as amounts; only yeblx 'S' instead
             ' of 'B' tells them apart.
-            sql += vbCrLf & ",y.yj" & i & " as jfsl"
-            sql += vbCrLf & ",y.yd" & i & " as dfsl"
+            sql += vbCrLf & ",sum(y.yj" & i & ") as jfsl"
+            sql += vbCrLf & ",sum(y.yd" & i & ") as dfsl"
 
             sql += vbCrLf & " from GL_Yeb y "
             sql += vbCrLf & " , GL_Kmxx k "
@@ -823,20 +825,17 @@ Public Class UFU9SQL
         sql += vbCrLf & ",(select max(lbdm) "
         sql += vbCrLf & " from FA_Gdlb"
         sql += vbCrLf & " where gsdm ='" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
-        sql += vbCrLf & " and lbdm =o.lbdm"
         sql += vbCrLf & " and o.lbdm like lbdm+'%'"
         sql += vbCrLf & " and lbdm <>o.lbdm)" & AppendColName("FAParent")
 
         sql += vbCrLf & ",(select count(*) "
         sql += vbCrLf & " from FA_Gdlb"
         sql += vbCrLf & " where gsdm ='" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
-        sql += vbCrLf & " and lbdm =o.lbdm"
         sql += vbCrLf & " and o.lbdm like lbdm+'%')" & AppendColName("FALevel")
 
         sql += vbCrLf & ",(select case when count(*) >1 then 0 else 1 end "
         sql += vbCrLf & " from FA_Gdlb"
         sql += vbCrLf & " where gsdm ='" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
-        sql += vbCrLf & " and lbdm =o.lbdm"
         sql += vbCrLf & " and lbdm like o.lbdm+'%')" & AppendColName("FAIsDetail")
         sql += vbCrLf & " from FA_Gdlb o"
         sql += vbCrLf & " where gsdm ='" & CurrentRowItem.ExpPara("m_PK_Corp") & "'"
