@@ -200,7 +200,7 @@ Public Class UFU3SQL
             Dim oTb As DataTable = CurrentRowItem.ItemConn.GetDataTable
             ' With no voucher data, the range falls back to the 20 years before the current one
             ' plus the current year, 21 in all.
-            If Common.CheckEmpty(oTb) Then
+            If Common.CheckEmpty(oTb) OrElse IsDBNull(oTb.Rows(0)(0)) Then
                 PBYEAR = Year(Now) - 20
                 PEYEAR = Year(Now)
             Else
@@ -215,13 +215,6 @@ Public Class UFU3SQL
         Return retList
     End Function
 
-    ''' <summary>
-    ''' Builds the yearly database name: UFDATA_, the account number, an underscore, and the year
-    ''' padded to four digits.
-    ''' </summary>
-    Private Function GetZTDB(ByVal sAccno As String, ByVal iYear As Integer) As String
-        Return "UFDATA_" & sAccno & "_" & Format(iYear, "0000")
-    End Function
     Protected Overrides Function GetPeriods() As List(Of Integer)
         Dim FunctionReturnValue As List(Of Integer) = Nothing
         '******************************
@@ -238,8 +231,6 @@ Public Class UFU3SQL
             sqlText &= vbCrLf & " Where cAcc_id='" & Common.FormatValue(CurrentRowItem.Code, iDataFormat.iNumeric) & "'"
             sqlText &= vbCrLf & " and iYear=" & CurrentRowItem.BegYear
             sqlText &= vbCrLf & " and iID>=" & CurrentRowItem.BegPeriod
-            ' Switches the main connection to that year's database before reading UA_Period.
-            Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.FromProvider, Common.FormatValue(GetZTDB(CurrentRowItem.ZTID, Common.FormatValue(CurrentRowItem.BegYear, iDataFormat.iNumeric)), iDataFormat.iStr))
             Me.CurrentMainConfig.MainConn.CommandText = sqlText
             Dim oTb = Me.CurrentMainConfig.MainConn.GetDataTable
             ' No periods returns Nothing.
@@ -356,9 +347,9 @@ Public Class UFU3SQL
         Dim oTab As DataTable = Me.CurrentRowItem.ItemConn.GetDataTable
         If Not Common.CheckEmpty(oTab) Then
             For i = 0 To oTab.Rows.Count - 1
-                ' A class joins the union only when its table returns a value for citemcode. An
-                ' empty or unreadable table is left out.
-                If OnIsExistItemClass(oTab.Rows(i).Item(1)) <> "" Then
+                ' An Inventory class always joins the union; any other class joins only when its
+                ' table returns a value for citemcode. An empty or unreadable table is left out.
+                If LCase(Common.FormatValue(oTab.Rows(i).Item(1), iDataFormat.iStr, "")) = "inventory" OrElse OnIsExistItemClass(oTab.Rows(i).Item(1)) <> "" Then
                     sqlText &= vbCrLf & " union all"
                     If LCase(Common.FormatValue(oTab.Rows(i).Item(1), iDataFormat.iStr, "")) = "inventory" Then
                         sqlText &= vbCrLf & " SELECT 'I" & oTab.Rows(i).Item(0) & "'"
@@ -462,9 +453,9 @@ eH:
                                    "5") & AppendColName("AcctCate")
         sqlText &= vbCrLf & ",case when bproperty =1 then 1 else -1 end" & AppendColName("AcctDC")
 
-        ' A person flag counts twice because it fills two slots below: 'D' in slot three and 'P'
-        ' in slot four.
-        sqlText &= vbCrLf & ",convert(int,bsup)+convert(int,bcus)+convert(int,bdept)+convert(int,bperson)*2+convert(int,bitem) " & AppendColName("AcctProjCount")
+        ' A person flag fills two slots below: 'D' in slot three and 'P' in slot four. Slot three
+        ' counts once even when the department flag is also set.
+        sqlText &= vbCrLf & ",convert(int,bsup)+convert(int,bcus)+(case when bdept=1 or bperson=1 then 1 else 0 end)+convert(int,bperson)+convert(int,bitem) " & AppendColName("AcctProjCount")
 
         '部门要兼容人员，部门项目优于人员项目
         sqlText &= vbCrLf & ",case when bsup =1 then 'S' else NULL end " & AppendColName("AcctProjTypeCode1")
