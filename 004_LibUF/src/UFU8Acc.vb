@@ -480,10 +480,10 @@ Public Class UFU8Acc
         fSql = fSql & vbCrLf & "," & SQLOperator.GetSQLCase(CurrentMainConfig.DataBaseType, "cclass='资产'", "1", "cclass ='负债'", "2", "cclass ='权益'", "3", "cclass ='成本'", "4", "5") & AppendColName("AcctCate")
         ' AcctDC is 1 for bproperty true and -1 otherwise.
         fSql = fSql & vbCrLf & ",iif(bproperty,1,-1)" & AppendColName("AcctDC")
-        ' Jet booleans are -1 for True, so abs() turns each flag into 1. Person counts twice
-        ' because it fills both slot 3 ('D') and slot 4 ('P') below. For example, bsup and bperson
-        ' set give 1 + 2 = 3.
-        fSql = fSql & vbCrLf & ",abs(bsup)+abs(bcus)+abs(bdept)+abs(bperson)*2+abs(bitem) " & AppendColName("AcctProjCount")
+        ' Jet booleans are -1 for True, so abs() turns each flag into 1. Slot 3 ('D') counts once
+        ' when department or person is set, and person also fills slot 4 ('P') below. For example,
+        ' bsup and bperson set give 1 + 2 = 3.
+        fSql = fSql & vbCrLf & ",abs(bsup)+abs(bcus)+abs(bdept or bperson)+abs(bperson)+abs(bitem) " & AppendColName("AcctProjCount")
         fSql = fSql & vbCrLf & ",iif(bsup,'S',NULL) " & AppendColName("AcctProjTypeCode1")
         fSql = fSql & vbCrLf & ",iif(bcus,'C',NULL) " & AppendColName("AcctProjTypeCode2")
         ' Slot 3 is 'D' when either the department or the person flag is set, so a person-only
@@ -586,9 +586,9 @@ Public Class UFU8Acc
         fBal = fBal & vbCrLf & ",v.dbill_date" & AppendColName("MakeDate")
         fBal = fBal & vbCrLf & ",v.iperiod" & AppendColName("IntPeriod")
 
-        ' The existence test runs on MainConn; when dsign is present the group shows its text
+        ' The existence test runs on ItemConn; when dsign is present the group shows its text
         ' instead of the code.
-        If SQLOperator.CheckTable(CurrentMainConfig.MainConn, "dsign") Then
+        If SQLOperator.CheckTable(CurrentRowItem.ItemConn, "dsign") Then
             fBal = fBal & vbCrLf & ",(select top 1 ctext from dsign where csign =v.csign)" & AppendColName("VchGroup")
         Else
             fBal = fBal & vbCrLf & ",v.csign" & AppendColName("VchGroup")
@@ -843,7 +843,7 @@ Public Class UFU8Acc
         ' Fallback end is the first day of the following month minus one day, i.e. the last day of
         ' EndPeriod's month. Period 2 in a leap year gives the 29th.
         If EndDate = "" Or Not IsDate(EndDate) Then
-            EndDate = String.Format(DateAdd("m", 1, DateSerial(CurYear, EndPeriod, 1)).AddDays(-1), "yyyy-mm-dd")
+            EndDate = Format(DateAdd("m", 1, DateSerial(CurYear, EndPeriod, 1)).AddDays(-1), "yyyy-MM-dd")
         End If
     End Sub
 
