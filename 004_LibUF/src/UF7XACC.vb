@@ -408,9 +408,10 @@ Public Class UF7XACC
         sSQL = sSQL & vbCrLf & "   ,5))))" & AppendColName("AcctCate")
         ' nproperty true maps to 1 and false maps to -1.
         sSQL = sSQL & vbCrLf & ",iif(nproperty,1,-1)" & AppendColName("AcctDC")
-        ' A adds 2 because it brings both the D and P dimensions, and B, C and D add 1 each. For
-        ' example, cass_book "AB" gives 1 + 2 = 3, with types E, D and P.
-        sSQL = sSQL & vbCrLf & ",iif(cass_book like '%B%',1,0)+iif(cass_book like '%A%',2,0)+iif(cass_book like '%C%',1,0) + iif(cass_book like '%D%',1,0)" & AppendColName("AcctProjCount")
+        ' A brings both the D and P types and C the D type alone, so D counts once when A and C
+        ' are both set; B and D add 1 each. For example, cass_book "AB" gives 1 + 2 = 3, with
+        ' types E, D and P.
+        sSQL = sSQL & vbCrLf & ",iif(cass_book like '%B%',1,0)+iif(cass_book like '%C%' or cass_book like '%A%',1,0)+iif(cass_book like '%A%',1,0) + iif(cass_book like '%D%',1,0)" & AppendColName("AcctProjCount")
         sSQL = sSQL & vbCrLf & ",iif(cass_book like '%B%','E',NULL) " & AppendColName("AcctProjTypeCode1")
         sSQL = sSQL & vbCrLf & ",iif(cass_book like '%C%' or cass_book like '%A%' ,'D',NULL) " & AppendColName("AcctProjTypeCode2")
         sSQL = sSQL & vbCrLf & ",iif(cass_book like '%A%','P',NULL) " & AppendColName("AcctProjTypeCode3")
