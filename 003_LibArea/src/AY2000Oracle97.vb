@@ -131,7 +131,7 @@ Public Class AY2000Oracle97
             sql += ",rtrim(zth||'|'||ztmc)"
             sql += ",rtrim(ztmc) "
             sql += ",rtrim(dbname)"
-            sql += " FROM  " & fn_TbName("AnyiGL")
+            sql += " FROM  anyisys.AnyiGL"
             sql += " ORDER BY 1"
             Me.CurrentMainConfig.MainConn.CommandText = sql
             B = Me.CurrentMainConfig.MainConn.GetDataTable
