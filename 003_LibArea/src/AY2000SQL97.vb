@@ -505,7 +505,7 @@ Err_Handle:
         szSQL = szSQL & vbNewLine & ",max(b.kmxz)" & AppendColName("AcctCate")
         ' Any yefx other than 'J' counts as -1.
         szSQL = szSQL & vbNewLine & ",case when max(b.yefx)= 'J' then 1 else -1 end" & AppendColName("AcctDC")
-        szSQL = szSQL & vbNewLine & ",0" & AppendColName("AcctProjCount")
+        szSQL = szSQL & vbNewLine & ",0"
         ' Each type code counts once when fzhs contains it between commas. An fzhs of ',0,3,'
         ' with vProj holding 0, 1 and 3 adds 1 + 0 + 1 = 2. A code at the very start or end of
         ' fzhs only matches when fzhs has a comma on that side too.
