@@ -107,7 +107,7 @@ Public Class AY2000Oracle95
             sSql &= ",rtrim(zth||'|'||ztmc)"
             sSql &= ",rtrim(ztmc) "
             sSql &= ",rtrim(dbname)"
-            sSql &= " FROM  " & fn_TbName("AnyiGL")
+            sSql &= " FROM  anyisys.AnyiGL"
             sSql &= " ORDER BY 1"
             Me.CurrentMainConfig.MainConn.CommandText = sSql
             oResultDataTable = Me.CurrentMainConfig.MainConn.GetDataTable
