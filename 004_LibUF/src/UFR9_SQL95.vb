@@ -475,7 +475,6 @@ Public Class UFR9_SQL95
 			sSQL += vbNewLine + " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
 			sSQL += vbNewLine + " and y.kmdm like rtrim(k.kmdm) + '%'"
 			sSQL += vbNewLine + " group by k.kmdm,k.yefx"
-			sSQL += vbNewLine + " , y.kmjf" + CType(i, String) + " , y.kmdf" + CType(i, String)
 			sSQL += vbNewLine
 			sSQL += vbNewLine + " Union All"
 			sSQL += vbNewLine
@@ -498,7 +497,6 @@ Public Class UFR9_SQL95
 			sSQL += vbNewLine + " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
 			sSQL += vbNewLine + " and y.kmdm like rtrim(k.kmdm) + '%'"
 			sSQL += vbNewLine + " group by k.kmdm,k.yefx"
-			sSQL += vbNewLine + " , y.kmjf" + CType(i, String) + " , y.kmdf" + CType(i, String)
 			sSQL += vbNewLine + ") a"
 			sSQL += vbNewLine + " group by kmdm "
 			sSQL += vbNewLine + " order by 1,2"

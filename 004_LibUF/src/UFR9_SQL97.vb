@@ -768,12 +768,8 @@ Public Class UFR9_SQL97
 
             sSQL = sSQL & vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
 
-            ' The inner group also lists period i's yj and yd, which are summed within each group.
-            ' Sub-account rows with different movements then form separate groups,
-            ' and the outer sum(jf) and sum(df) add them back into one account total.
+            ' Period i's yj and yd are summed over the sub-accounts of each account.
             sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
-
-            sSQL = sSQL & vbCrLf & " , y.yj" & i & " , y.yd" & i
 
             sSQL = sSQL & vbCrLf & vbCrLf & " Union All" & vbCrLf
 
@@ -805,7 +801,6 @@ Public Class UFR9_SQL97
             End If
             sSQL = sSQL & vbCrLf & " and (k.gsdm = '" & CurrentRowItem.Year & "' " & " or k.gsdm='" & fn_SqlText(CurrentRowItem.ExpPara("m_PK_Corp")) & "' or k.gsdm='_')"
             sSQL = sSQL & vbCrLf & " group by k.kmdm,k.yefx"
-            sSQL = sSQL & vbCrLf & " , y.yj" & i & " , y.yd" & i
             sSQL = sSQL & vbCrLf & ") a"
             sSQL = sSQL & vbCrLf & " group by kmdm "
             ' Column 2 is the constant period number of this query, so rows come out ordered by

@@ -635,8 +635,6 @@ Public Class UFU9SQL
             sql += vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
             sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
             sql += vbCrLf & " group by k.kmdm,k.yefx"
-            ' The group by also splits on yj i and yd i; the outer query sums the parts back together.
-            sql += vbCrLf & " , y.yj" & i & " , y.yd" & i
 
             sql += vbCrLf & vbCrLf & " Union All" & vbCrLf
             sql += vbCrLf & " SELECT k.kmdm"
@@ -665,7 +663,6 @@ Public Class UFU9SQL
             sql += vbCrLf & " and k.kjnd = '" & CurrentRowItem.Year & "'"
             sql += vbCrLf & " and y.kmdm like rtrim(k.kmdm) + '%'"
             sql += vbCrLf & " group by k.kmdm,k.yefx"
-            sql += vbCrLf & " , y.yj" & i & " , y.yd" & i
 
             sql += vbCrLf & ") a"
             sql += vbCrLf & " group by kmdm "
