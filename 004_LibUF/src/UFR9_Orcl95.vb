@@ -498,8 +498,8 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             Next
             cSQL += ControlChars.NewLine & " ) * (case when k.yefx='J' then 1 else -1 end) fAmt"
             cSQL += ControlChars.NewLine & ",0 fQty"
-            cSQL += ControlChars.NewLine & ",y.kmjf" & iPeriod & " as jf"
-            cSQL += ControlChars.NewLine & ",y.kmdf" & iPeriod & " as df"
+            cSQL += ControlChars.NewLine & ",sum(y.kmjf" & iPeriod & ") as jf"
+            cSQL += ControlChars.NewLine & ",sum(y.kmdf" & iPeriod & ") as df"
             cSQL += ControlChars.NewLine & ",0 as jfsl"
             cSQL += ControlChars.NewLine & ",0 as dfsl"
             cSQL += ControlChars.NewLine & " FROM " & fn_TbName("GL_Kmxx k")
@@ -508,7 +508,6 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
             cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) || '%'"
             cSQL += ControlChars.NewLine & " group by k.kmdm,k.yefx"
-            cSQL += ControlChars.NewLine & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
 
             cSQL += ControlChars.NewLine & ControlChars.NewLine & " Union All" & ControlChars.NewLine
 
@@ -524,8 +523,8 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & ",0 as df"
             ' For quantity rows the period's kmjf and kmdf go into the quantity columns, not
             ' the amount columns.
-            cSQL += ControlChars.NewLine & ",y.kmjf" & iPeriod & " as jfsl"
-            cSQL += ControlChars.NewLine & ",y.kmdf" & iPeriod & " as dfsl"
+            cSQL += ControlChars.NewLine & ",sum(y.kmjf" & iPeriod & ") as jfsl"
+            cSQL += ControlChars.NewLine & ",sum(y.kmdf" & iPeriod & ") as dfsl"
 
             cSQL += ControlChars.NewLine & " FROM " & fn_TbName("GL_Kmxx k")
             cSQL += ControlChars.NewLine & "," & fn_TbName("GL_kmye y")
@@ -533,7 +532,6 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
             cSQL += ControlChars.NewLine & " and (k.gsdm='' or k.gsdm='_' or k.gsdm='SY1')"
             cSQL += ControlChars.NewLine & " and y.kmdm like rtrim(k.kmdm) || '%'"
             cSQL += ControlChars.NewLine & " group by k.kmdm,k.yefx"
-            cSQL += ControlChars.NewLine & " , y.kmjf" & iPeriod & " , y.kmdf" & iPeriod
 
             cSQL += ControlChars.NewLine & ") a"
             cSQL += ControlChars.NewLine & " group by kmdm "
