@@ -38,7 +38,7 @@ Public Class AsyncHelper
         mStartTime = Date.Now
     End Sub
 
-    Public Sub New(ByVal _FrmPara As Form,Optional ByVal iFormStyle As SysProgress.FormStyle = CType(3, SysProgress.FormStyle), Optional ByVal iAviType As SysProgress.AviType = SysProgress.AviType.iFind)
+    Public Sub New(ByVal _FrmPara As Form,Optional ByVal iFormStyle As SysProgress.FormStyle = SysProgress.FormStyle.iLeft_Right Or SysProgress.FormStyle.iShowTime, Optional ByVal iAviType As SysProgress.AviType = SysProgress.AviType.iFind)
 
         WorkerReportsProgress = True
         WorkerSupportsCancellation = True
