@@ -10,7 +10,7 @@ Friend Class DataResolve
 
   Private mConfigMgr As New Config.ConfigData()
 
-  Private Shared mSoftWare As New DataResolve()
+  Private Shared mInstance As New DataResolve()
   Public Structure InPara
     Public ClientCode As String
     Public sFile As String
@@ -22,7 +22,7 @@ Friend Class DataResolve
 
   Public Shared ReadOnly Property Instance() As DataResolve
     Get
-      Return mSoftWare
+      Return mInstance
     End Get
   End Property
 
