@@ -113,8 +113,7 @@ Class XmlCommand
       xs.Serialize(Writer, o, sNamespace)
       xml.Seek(0, SeekOrigin.Begin)
       sr = New StreamReader(xml)
-      Dim ssss As String = sr.ReadToEnd()
-      Return ssss
+      Return sr.ReadToEnd()
     Catch ex As Exception
       Return GetResultXml(ex.Message, "")
     Finally
