@@ -529,7 +529,7 @@ Public Class BalanceService
     Private Function InvokeData(iDataCate As DataCate) As Boolean
         Dim errString As String = "", kjqj As String = "", ztid As String = ""
         Dim returnFlag As Boolean = False
-        Dim _readlog As DataRead
+        Dim _dataRead As DataRead
 
         getRowItemList()
 
@@ -585,10 +585,10 @@ Public Class BalanceService
                 TransferObjects.Instance.Objects.Add(iTableObject.iAcctX)
                 TransferObjects.Instance.Objects.Add(iTableObject.iZHS)
             Case DataCate.iBal
-                _readlog = New DataRead
+                _dataRead = New DataRead
                 ' Balance reads need the period and LstCFLKM passed to DataRead before TranData
                 ' runs.
-                _readlog.UpdateParameter(mParameter.kjqj, mParameter.LstCFLKM)
+                _dataRead.UpdateParameter(mParameter.kjqj, mParameter.LstCFLKM)
 
                 TransferObjects.Instance.Objects.Add(iTableObject.iAcct)
                 TransferObjects.Instance.Objects.Add(iTableObject.iAcctX)
@@ -627,10 +627,10 @@ Public Class BalanceService
                 Return XmlCommand.GetResultXml("", "")
             End If
 
-            Dim _readlog As New DataRead
+            Dim _dataRead As New DataRead
             ' ReadLog reports transfer errors as text. Any text stops the request before the data
             ' is read.
-            ErrMsg = _readlog.ReadLog()
+            ErrMsg = _dataRead.ReadLog()
             If ErrMsg <> "" Then
                 Return XmlCommand.GetResultXml(ErrMsg, "")
             End If
@@ -639,7 +639,7 @@ Public Class BalanceService
                 Case DataCate.iAcct
                     System.Diagnostics.Debug.WriteLine("采集科目表")
 
-                    Dim acct As account = _readlog.ReadAccount()
+                    Dim acct As account = _dataRead.ReadAccount()
 
                     System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
 
@@ -650,7 +650,7 @@ Public Class BalanceService
                     End If
                 Case DataCate.iBal
                     System.Diagnostics.Debug.WriteLine("采集余额")
-                    Dim bal As balance = _readlog.ReadBalance(mParameter.qyid, mParameter.kjqj, mParameter.kmjc)
+                    Dim bal As balance = _dataRead.ReadBalance(mParameter.qyid, mParameter.kjqj, mParameter.kmjc)
 
                     System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
 
@@ -662,7 +662,7 @@ Public Class BalanceService
                 Case DataCate.iVch
                     System.Diagnostics.Debug.WriteLine("采集凭证")
                     ' Vouchers take the raw period string, so a range is passed through unchanged.
-                    Dim vch As voucher = _readlog.ReadVoucher(Core.Common.FormatValue(mParameter.kjqj, iDataFormat.iString, Nothing, -1))
+                    Dim vch As voucher = _dataRead.ReadVoucher(Core.Common.FormatValue(mParameter.kjqj, iDataFormat.iString, Nothing, -1))
 
                     System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
 
@@ -700,8 +700,8 @@ Public Class BalanceService
     ''' list is reported as an empty success reply.
     ''' </summary>
     Public Function getSoftWare() As String Implements IBalanceService.getSoftWare
-        Dim _readlog As New DataRead
-        Dim soft As SoftWare = _readlog.ReadSoftWare()
+        Dim _dataRead As New DataRead
+        Dim soft As SoftWare = _dataRead.ReadSoftWare()
         If soft Is Nothing OrElse soft.Row Is Nothing Then
             Return XmlCommand.GetResultXml("", "")
         Else
