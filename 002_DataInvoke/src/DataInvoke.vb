@@ -469,7 +469,7 @@ Public Class BalanceService
 
         ' Debug.WriteLine only runs in builds with DEBUG defined, so these timings never reach
         ' release callers.
-        System.Diagnostics.Debug.WriteLine(vbCrLf & "采集开始时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+        System.Diagnostics.Debug.WriteLine(vbCrLf & "采集开始时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
         System.Diagnostics.Debug.WriteLine("采集账套列表")
 
         Try
@@ -512,7 +512,7 @@ Public Class BalanceService
                 ztxx.Row.Add(ztxxrow)
             Next index
 
-            System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+            System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
 
             Return XmlCommand.GetResultXml("", XmlCommand.GetXml(Of ztxx)(ztxx))
 
@@ -611,7 +611,7 @@ Public Class BalanceService
     ''' reads the requested kind. A Nothing result becomes an empty success reply.
     ''' </summary>
     Private Function GetData(ByVal str As String, ByVal iDataCate As DataCate) As String
-        System.Diagnostics.Debug.WriteLine(vbCrLf & "采集开始时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+        System.Diagnostics.Debug.WriteLine(vbCrLf & "采集开始时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
 
         Try
 
@@ -641,7 +641,7 @@ Public Class BalanceService
 
                     Dim acct As account = _dataRead.ReadAccount()
 
-                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
 
                     If acct Is Nothing Then
                         Return XmlCommand.GetResultXml("", "")
@@ -652,7 +652,7 @@ Public Class BalanceService
                     System.Diagnostics.Debug.WriteLine("采集余额")
                     Dim bal As balance = _dataRead.ReadBalance(mParameter.qyid, mParameter.kjqj, mParameter.kmjc)
 
-                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
 
                     If bal Is Nothing Then
                         Return XmlCommand.GetResultXml("", "")
@@ -664,7 +664,7 @@ Public Class BalanceService
                     ' Vouchers take the raw period string, so a range is passed through unchanged.
                     Dim vch As voucher = _dataRead.ReadVoucher(Core.Common.FormatValue(mParameter.kjqj, iDataFormat.iString, Nothing, -1))
 
-                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff").ToString)
+                    System.Diagnostics.Debug.WriteLine("采集结束时间： " & Format(Now, "yyyy-MM-dd HH:mm:ss.fff"))
 
                     If vch Is Nothing Then
                         Return XmlCommand.GetResultXml("", "")
