@@ -269,7 +269,7 @@ Public MustInherit Class LibFinCollect
     ''' The periods of the current row, one row each: IntPeriod, StartPeriod and EndPeriod as
     ''' yyyy-MM-dd. Periods are calendar months whatever the arguments say.
     ''' </summary>
-    Protected Function GetPeriodSQL(Optional ByVal PeriodType As Core.Enums.ePeriodType = 0, Optional ByVal Index As Integer = 0) As String
+    Protected Function GetPeriodSQL(Optional ByVal PeriodType As Core.Enums.ePeriodType = Core.Enums.ePeriodType.Month, Optional ByVal Index As Integer = 0) As String
         Dim dt As New DataTable("Period")
         dt.Columns.Add("IntPeriod", GetType(Integer))
         dt.Columns.Add("StartPeriod", GetType(String))
@@ -286,8 +286,8 @@ Public MustInherit Class LibFinCollect
     ''' The current row's definition in one row: Code, Name, CompanyName, Year, BegPeriod and
     ''' EndPeriod. The arguments are not used.
     ''' </summary>
-    Protected Function GetDefineData(Optional ByVal Cate1 As Global.Objects.Define.CodeCate = 0, Optional ByVal Value1 As String = "",
-                                     Optional ByVal Cate2 As Global.Objects.Define.CodeCate = 0, Optional ByVal Value2 As String = "") As String
+    Protected Function GetDefineData(Optional ByVal Cate1 As Global.Objects.Define.CodeCate = Global.Objects.Define.CodeCate.None, Optional ByVal Value1 As String = "",
+                                     Optional ByVal Cate2 As Global.Objects.Define.CodeCate = Global.Objects.Define.CodeCate.None, Optional ByVal Value2 As String = "") As String
         Dim dt As New DataTable("Define")
         dt.Columns.Add("Code", GetType(String))
         dt.Columns.Add("Name", GetType(String))
