@@ -236,13 +236,13 @@ Namespace Core
             Dim text As String = If(sql, mCommandText)
             If Values IsNot Nothing AndAlso Values.Length > 0 Then
                 ' ODBC and OleDb take positional "?" markers, OracleClient takes ":name".
-                Dim marker As Boolean = (mCate = DbCate.SQLServer OrElse mCate = DbCate.SQLite OrElse mCate = DbCate.Oracle)
+                Dim namedMarkers As Boolean = (mCate = DbCate.SQLServer OrElse mCate = DbCate.SQLite OrElse mCate = DbCate.Oracle)
                 Dim names As New List(Of String)
                 For Each m As Match In Regex.Matches(text, "@p(\d+)\b")
-                    If Not marker OrElse Not names.Contains(m.Value) Then names.Add(m.Value)
+                    If Not namedMarkers OrElse Not names.Contains(m.Value) Then names.Add(m.Value)
                 Next
                 If mCate = DbCate.Oracle Then text = Regex.Replace(text, "@p(\d+)\b", ":p$1")
-                If Not marker Then text = Regex.Replace(text, "@p(\d+)\b", "?")
+                If Not namedMarkers Then text = Regex.Replace(text, "@p(\d+)\b", "?")
                 For Each n As String In names
                     Dim p As DbParameter = cmd.CreateParameter()
                     p.ParameterName = If(mCate = DbCate.Oracle, "p" & n.Substring(2), n)
