@@ -219,31 +219,31 @@ Public Class SDCWProSQL657
                             ByRef DisplayName As String, _
                             ByRef DisplayVersion As String)
 
-        Dim that As Microsoft.Win32.RegistryKey = Nothing
-        Dim that1 As Microsoft.Win32.RegistryKey
-        that1 = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strzcb)
+        Dim childkey As Microsoft.Win32.RegistryKey = Nothing
+        Dim rootkey As Microsoft.Win32.RegistryKey
+        rootkey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(strzcb)
         Dim LastName As String
 
 
         '[HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Windows\CurrentVersion\Uninstall\速达财务软件2012 (速达财务软件2012)]
-        If that1 Is Nothing Then
+        If rootkey Is Nothing Then
             ' A missing Uninstall key leaves both ByRef outputs unchanged.
             Exit Sub
         End If
         Dim myKeys As String()
         Try
-            myKeys = that1.GetSubKeyNames()
+            myKeys = rootkey.GetSubKeyNames()
 
             For i As Integer = 0 To myKeys.Length - 1
 
                 LastName = myKeys(i)
-                If that IsNot Nothing Then that.Close()
-                that = that1.OpenSubKey(LastName)
-                If that Is Nothing Then Continue For
+                If childkey IsNot Nothing Then childkey.Close()
+                childkey = rootkey.OpenSubKey(LastName)
+                If childkey Is Nothing Then Continue For
                 Dim CurrentDisplayName As String = ""
                 ' A non-matching key is skipped. A matching key with an empty version still
                 ' overwrites DisplayName, and the scan goes on.
-                CurrentDisplayName = that.GetValue("DisplayName")
+                CurrentDisplayName = childkey.GetValue("DisplayName")
                 '如果有这个软件名字
                 If Not CurrentDisplayName Like LikeName Then
                     Continue For
@@ -251,7 +251,7 @@ Public Class SDCWProSQL657
                 DisplayName = CurrentDisplayName
                 ' A subkey without DisplayVersion gives an empty version, and the scan goes on
                 ' with DisplayName already set.
-                DisplayVersion = Convert.ToString(that.GetValue("DisplayVersion")).Trim
+                DisplayVersion = Convert.ToString(childkey.GetValue("DisplayVersion")).Trim
 
                 If DisplayVersion <> "" Then
                     ' The version is removed from the name and a leading V is dropped.
@@ -267,8 +267,8 @@ Public Class SDCWProSQL657
         Catch
         Finally
             ' The parent key and the last subkey are closed here, including after an exception.
-            If that IsNot Nothing Then that.Close()
-            If that1 IsNot Nothing Then that1.Close()
+            If childkey IsNot Nothing Then childkey.Close()
+            If rootkey IsNot Nothing Then rootkey.Close()
         End Try
 
 
