@@ -797,13 +797,13 @@ Public Class WB_Excel
         Dim BLK As Balance
         Dim iVch As Integer
         For i As Integer = 1 To dt.Rows.Count - 1
-            Dim qc As Double = 0
-            Dim qm As Double = 0
-            Dim ken As Double = 0
-            Dim bed As Double = 0
-            Dim leftyear As Double = 0
+            Dim qcjf As Double = 0
+            Dim qcdf As Double = 0
+            Dim bqjf As Double = 0
+            Dim bqdf As Double = 0
+            Dim bnjf As Double = 0
 
-            Dim ken2 As Double = 0
+            Dim bndf As Double = 0
 
             Dim sDate As String = ""
             Dim sPzzh As String = ""
@@ -883,14 +883,14 @@ Public Class WB_Excel
                         ' The 期初余额, 本期合计 and 本年累计 rows each supply a debit and a credit figure.
                         ' Other summaries inside the block are ignored.
                         If newRowSum = "期初余额" Then
-                            qc = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
-                            qm = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
+                            qcjf = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
+                            qcdf = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
                         ElseIf newRowSum = "本期合计" Then
-                            ken = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
-                            bed = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
+                            bqjf = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
+                            bqdf = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
                         ElseIf newRowSum = "本年累计" Then
-                            leftyear = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
-                            ken2 = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
+                            bnjf = Common.FormatValue(dt.Rows(j)(dictIndex("JFJE")), iDataFormat.iDouble, Nothing, -1)
+                            bndf = Common.FormatValue(dt.Rows(j)(dictIndex("DFJE")), iDataFormat.iDouble, Nothing, -1)
                         End If
                     End If
                     j += 1
@@ -905,13 +905,13 @@ Public Class WB_Excel
                 If curBalance.AcctCode <> "" Then
                     ' The foreign opening debit and credit are stored separately. TransferBalance
                     ' nets them according to the account's direction.
-                    curBalance.B_WB_D = qc
-                    curBalance.B_WB_C = qm
+                    curBalance.B_WB_D = qcjf
+                    curBalance.B_WB_C = qcdf
                     Dim sAcct As Account = GetOutAccount(curBalance.AcctCode)
                     curBalance.FX_Acct_WBBZ = sAcct.wb
                     curBalance.FX_Acct_SFQMTH = 1
-                    curBalance.FX_BAL_WBLJJF = leftyear - ken
-                    curBalance.FX_BAL_WBLJDF = ken2 - bed
+                    curBalance.FX_BAL_WBLJJF = bnjf - bqjf
+                    curBalance.FX_BAL_WBLJDF = bndf - bqdf
                     ' Balance is a Structure, so curBalance is a copy; the new values reach the
                     ' list only through this assignment.
                     listBalance.Item(index) = curBalance
@@ -1007,13 +1007,13 @@ Public Class WB_Excel
     End Sub
     Private Sub AddReadQtyBallRow(ByVal dictIndex As Dictionary(Of String, Integer), ByVal dt As DataTable, ByVal code As String)
         Dim BLK As Balance
-        Dim qc, qm, ken, bed, leftyear As Double
+        Dim qcjf, qcdf, bqjf, bqdf, bnjf As Double
         '科目开始行 
         Dim begirow As Integer
         Dim KMsheet As String = ""
         Dim sDate As String = ""
         Dim BLK_Temp As Balance = Nothing
-        Dim knew As Double
+        Dim bndf As Double
         Dim listv As New List(Of Vch)
         Dim Vchrow As Vch = Nothing
         Dim iVch As Integer
@@ -1023,12 +1023,12 @@ Public Class WB_Excel
         Dim BLK_List As Account
         BLK_List = GetOutAccount(code)
         If BLK_List.AcctCode = "" Then Exit Sub
-        qc = 0
-        qm = 0
-        ken = 0
-        bed = 0
-        leftyear = 0
-        knew = 0
+        qcjf = 0
+        qcdf = 0
+        bqjf = 0
+        bqdf = 0
+        bnjf = 0
+        bndf = 0
         ' Data starts at row 2; rows 0 and 1 are taken as header lines.
         For i As Integer = 2 To dt.Rows.Count - 1
             If Common.FormatValue(dt.Rows(i)(dictIndex("ZY")), iDataFormat.iString, Nothing, -1) = "" OrElse _
@@ -1073,14 +1073,14 @@ Public Class WB_Excel
 
                 Dim newRowSum As String = Common.FormatValue(dt.Rows(i)(dictIndex("ZY")), iDataFormat.iString, Nothing, -1).ToString.Trim
                 If newRowSum = "期初余额" Then
-                    qc = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
-                    qm = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
+                    qcjf = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
+                    qcdf = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
                 ElseIf newRowSum = "本期合计" Then
-                    ken = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
-                    bed = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
+                    bqjf = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
+                    bqdf = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
                 ElseIf newRowSum = "本年累计" Then
-                    leftyear = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
-                    knew = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
+                    bnjf = Common.FormatValue(dt.Rows(i)(dictIndex("JF")), iDataFormat.iDouble, Nothing, -1)
+                    bndf = Common.FormatValue(dt.Rows(i)(dictIndex("DF")), iDataFormat.iDouble, Nothing, -1)
                 End If
             End If
         Next
@@ -1095,11 +1095,11 @@ Public Class WB_Excel
         If BLK_Temp.AcctCode <> "" Then
             ' The opening quantity is the debit minus the credit of the 期初余额 row: 30 and 5 give
             ' 25.
-            BLK_Temp.B_Num = qc - qm
+            BLK_Temp.B_Num = qcjf - qcdf
             BLK_Temp.FX_Acct_SLHSDW = BLK_List.sldw
             BLK_Temp.FX_Acct_SFSLHS = 1
-            BLK_Temp.FX_BAL_SLLJJF = leftyear - ken
-            BLK_Temp.FX_BAL_SLLJDF = knew - bed
+            BLK_Temp.FX_BAL_SLLJJF = bnjf - bqjf
+            BLK_Temp.FX_BAL_SLLJDF = bndf - bqdf
             ' B still holds the index where the search loop exited. The copied Balance reaches the
             ' list only through this assignment.
             listbl.Item(B) = BLK_Temp
