@@ -152,9 +152,9 @@ Public Class SAP_YW
         Return CurrentTransfer.TranData(GetDefineData)
     End Function
     Protected Overrides Function TransferPeriod() As Boolean
-        Dim bIssue As Boolean = False
-        bIssue = CurrentTransfer.TranData(GetPeriodSQL(ePeriodType.Standard, 0))
-        Return bIssue
+        Dim bRes As Boolean = False
+        bRes = CurrentTransfer.TranData(GetPeriodSQL(ePeriodType.Standard, 0))
+        Return bRes
     End Function
     Protected Overrides Function TransferProject() As Boolean
         Dim sSql As String = ""
