@@ -49,7 +49,7 @@ Public Class YDZ_Excel
         '同一个账套，可能有多个工作表，为防止导入重复，记录相同账套的数据（名称和年度，有可能其它项目相同）
         Dim ExistsNames As New List(Of String)
         Dim oRow As FinRowItem
-        Dim sxn As String = ""
+        Dim StrComName As String = ""
         ' HDR=NO makes the first sheet row a data row, so headers are found by scanning cell text.
         ' IMEX=1 reads mixed-type columns as text. Each reader repoints the connection to one file
         ' at a time.
@@ -82,10 +82,10 @@ Public Class YDZ_Excel
                 If Core.Common.CheckEmpty(dt) OrElse dt.Rows.Count < 5 Then
                     Continue For
                 End If
-                sxn = ""
+                StrComName = ""
                 Dim iYear As Integer = 0
                 Dim ye As Integer = 0
-                sxn = FileName.Split("#")(1)
+                StrComName = FileName.Split("#")(1)
                 ' The file name must read 科目余额表#company#..., and the third non-empty "#" part must
                 ' start with four year digits, one separator and two month digits. "YYYY年MM月"
                 ' gives characters 0–3 as the year and 5–6 as the month. A part shorter than seven
@@ -93,23 +93,23 @@ Public Class YDZ_Excel
                 iYear = Core.Common.FormatValue(FileName.Split(New String() {"#"}, StringSplitOptions.RemoveEmptyEntries)(2).Trim().Substring(0, 4), Core.Enums.iDataFormat.iInteger, Nothing, -1)
                 ye = Core.Common.FormatValue(FileName.Split(New String() {"#"}, StringSplitOptions.RemoveEmptyEntries)(2).Trim().Substring(5, 2), Core.Enums.iDataFormat.iInteger, Nothing, -1)
                 ' A year of 0 or an empty company part drops the sheet.
-                If iYear = 0 Or sxn = "" Then
+                If iYear = 0 Or StrComName = "" Then
                     Continue For
                 End If
                 ' One account set per company and year, even when several monthly files of the
                 ' same year are selected.
-                If ExistsNames.Contains(sxn & CStr(iYear)) Then
+                If ExistsNames.Contains(StrComName & CStr(iYear)) Then
                     Continue For
                 Else
-                    ExistsNames.Add(sxn & CStr(iYear))
+                    ExistsNames.Add(StrComName & CStr(iYear))
                 End If
                 ' The month is kept in the row's ExpPara, so GetPeriods uses the month of the set
                 ' being processed.
                 oRow = New FinRowItem()
                 oRow.ExpPara.Add("StartPeriod", ye)
                 oRow.Code = ""
-                oRow.Name = sxn
-                oRow.CompanyName = sxn
+                oRow.Name = StrComName
+                oRow.CompanyName = StrComName
                 oRow.ExpPara.Add(VchList, New List(Of Vch))
                 oRow.ExpPara.Add(BalList, New List(Of Balance))
                 oRow.ExpPara.Add(FAList, New List(Of FA))
