@@ -59,12 +59,12 @@ Public Class AY2000Oracle95
         Dim b As Boolean = False
         Dim sFilePath As String
         If CurrentSearchResult.Parameter <> "" Then
-            sFilePath = CStr(RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+            sFilePath = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
             If sFilePath <> "" Then
                 '从注册表取得连接参数
-                Me.CurrentMainConfig.ConnectParamter.Server = CStr(RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+                Me.CurrentMainConfig.ConnectParamter.Server = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
                 '用户名
-                Me.CurrentMainConfig.ConnectParamter.User = CStr(RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName"))
+                Me.CurrentMainConfig.ConnectParamter.User = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
             Else
                 sFilePath = Me.CurrentSearchResult.Parameter
             End If
@@ -81,7 +81,7 @@ Public Class AY2000Oracle95
     Protected Overrides Function InstallResults() As List(Of Std.SearchParameter)
         Dim results As New List(Of Std.SearchParameter)
         Dim sKey As String, sFilePath As String = ""
-        sFilePath = CStr(RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+        sFilePath = RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
         ' VB compares an empty string or Nothing equal to "", so no entry is added when
         ' ServerName is blank. At most one entry is returned.
         If sFilePath <> "" Then
