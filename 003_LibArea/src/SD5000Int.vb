@@ -102,7 +102,7 @@ Public Class SD5000Int
                 If sVer.Length = 0 OrElse sVer(0) < "2.8" Then
                     If sVer.Length > 0 Then
                         ' The RemoteDBDir value under the net subkey gives the data directory.
-                        sPath = CType(RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\SD5000\net", "RemoteDBDir"), String)
+                        sPath = RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\SD5000\net", "RemoteDBDir")
                         If sPath = "" Then
                             ' When that directory is empty, the Path value of an App Paths entry
                             ' whose key contains SD5000 is used.
@@ -117,7 +117,7 @@ Public Class SD5000Int
                             Exit For
                         End If
                     Else
-                        sPath = CType(RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\SD5000\net", "RemoteDBDir"), String)
+                        sPath = RegistryHelper.GetValue(Microsoft.Win32.Registry.LocalMachine, "Software\SuperData\SD5000\net", "RemoteDBDir")
                     End If
                 End If
             End If
