@@ -162,7 +162,7 @@ Public Class SDCWStdSQL
                     Dim fsc As New FinRowItem
                     ' Code is the zero-based row position, padded to three digits: the first
                     ' set gets '000'. Codes change if sets are added or removed ahead of it.
-                    fsc.Code = Format(CInt(i), "000")
+                    fsc.Code = Format(i, "000")
                     fsc.Name = dt.Rows(i).Item(1)
                     fsc.CompanyName = dt.Rows(i).Item(2)
 
@@ -214,7 +214,7 @@ Public Class SDCWStdSQL
                         dblist = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.NewTreeByObjects, dt.Rows(i).Item(0))
 
                         Dim fsc As New FinRowItem
-                        fsc.Code = Format(CInt(i), "000")
+                        fsc.Code = Format(i, "000")
                         ' This query returns only the database name and the company name, so
                         ' Name and CompanyName both take column 1.
                         fsc.Name = dt.Rows(i).Item(1)
