@@ -526,15 +526,15 @@ Public Class YDZ_Excel
                 ' Ledger sheets are named after the account code. OLE DB wraps a sheet name
                 ' containing a space in single quotes, so splitting on "'" and space leaves the
                 ' code first: "'1002 xx$'" gives "1002".
-                Dim outacct As Account = GetOutAccount(ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                Dim outacct As Account = GetOutAccount(ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 If Core.Common.CheckEmpty(outacct) Then Continue For
                 chDataEngine.CommandText = "select * from [" & ssTable & "]"
                 Dim dtTemp As DataTable = chDataEngine.GetDataTable()
                 If Core.Common.CheckEmpty(dtTemp) Then Continue For
                 ' The key holds company, year and account code, so a later sheet of an account
                 ' already read, in this file or the next, is skipped.
-                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
-                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
+                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 Dict = New Dictionary(Of String, Integer)
                 Dict.Add("RQ", -1)
                 Dict.Add("PZZH", -1)
@@ -564,7 +564,7 @@ Public Class YDZ_Excel
                 If Dict("JFJE") = -1 Then Exit Sub
                 If Dict("DFJE") = -1 Then Exit Sub
                 If Dict("ZY") = -1 Then Exit Sub
-                AddReadForeigncurrencyRow(Dict, dtTemp, ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                AddReadForeigncurrencyRow(Dict, dtTemp, ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
             Next
 
         Next
@@ -674,15 +674,15 @@ Public Class YDZ_Excel
             Dim ssTable As String
             For iTable As Integer = 0 To sTableList.Rows.Count - 1
                 ssTable = CStr(sTableList.Rows(iTable)("TABLE_NAME"))
-                Dim outacct As Account = GetOutAccount(ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                Dim outacct As Account = GetOutAccount(ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 If Core.Common.CheckEmpty(outacct) Then Continue For
                 chDataEngine.CommandText = "select * from [" & ssTable & "]"
                 Dim dtTemp As DataTable = chDataEngine.GetDataTable()
                 If Core.Common.CheckEmpty(dtTemp) Then Continue For
                 ' As in ReadForeigncurrency, the key includes the account code, so only the first
                 ' sheet of each account that gets this far is read.
-                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
-                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                If ExistsNames.Contains(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim()) Then Continue For
+                ExistsNames.Add(CurrentRowItem.CompanyName & "/" & CurrentRowItem.Year & "/" & ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
                 Dict = New Dictionary(Of String, Integer)
                 Dict.Add("RQ", -1)
                 Dict.Add("PZZH", -1)
@@ -708,7 +708,7 @@ Public Class YDZ_Excel
                 If Dict("JF") = -1 Then Exit Sub
                 If Dict("DF") = -1 Then Exit Sub
                 If Dict("ZY") = -1 Then Exit Sub
-                AddReadQtyBallRow(Dict, dtTemp, ssTable.Split(New String() {CType("'", String), " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
+                AddReadQtyBallRow(Dict, dtTemp, ssTable.Split(New String() {"'", " "}, StringSplitOptions.RemoveEmptyEntries)(0).Trim())
             Next
 
         Next
