@@ -1242,7 +1242,7 @@ Public Class YD_Excel
                 ' yyyy-MM-dd with zero padding: 2015-03-01 gives 3. CurrentMonth ends as the
                 ' latest month seen in any voucher.
                 Dim num As Integer = CType(FormatValue(vch.VchDate.Substring(5, 2), iDataFormat.iInteger), Integer)
-                CurrentRowItem.AcctInfo_CurrentMonth = IIf(CType(num > CurrentRowItem.AcctInfo_CurrentMonth, Boolean), num, CurrentRowItem.AcctInfo_CurrentMonth)
+                CurrentRowItem.AcctInfo_CurrentMonth = IIf(num > CurrentRowItem.AcctInfo_CurrentMonth, num, CurrentRowItem.AcctInfo_CurrentMonth)
 
                 vch.Debit = CType(FormatValue(table.Rows(i)(dictIndex("jfje")), iDataFormat.iDouble), Double)
                 vch.Credit = CType(FormatValue(table.Rows(i)(dictIndex("dfje")), iDataFormat.iDouble), Double)
