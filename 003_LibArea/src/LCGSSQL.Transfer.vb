@@ -353,9 +353,9 @@ Partial Public Class LCGSSQL
         sSql = sSql & ",y.ZWFZYS_CPBH" & AppendColName("ProjCode4")
         ' ProjCode1 to ProjCode4 are the fixed dimensions, so segment columns continue from
         ' ProjCode5.
-        For m_Left As Object = 0 To CurrentRowItem.ExpPara("iMaxCount") - 1
-            sSql = sSql & "," & LC_XMBH("y.ZWFZYS_XMBH", m_Left + 1, CInt(CurrentRowItem.ExpPara("iProjLen")))
-            sSql = sSql & AppendColName("ProjCode5".Replace("5", CStr(5 + m_Left)))
+        For n As Object = 0 To CurrentRowItem.ExpPara("iMaxCount") - 1
+            sSql = sSql & "," & LC_XMBH("y.ZWFZYS_XMBH", n + 1, CInt(CurrentRowItem.ExpPara("iProjLen")))
+            sSql = sSql & AppendColName("ProjCode5".Replace("5", CStr(5 + n)))
         Next
         ' The entry's own summary is used unless it is null or empty. In that case the auxiliary
         ' row's YT text is used.
