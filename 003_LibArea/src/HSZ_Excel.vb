@@ -922,8 +922,8 @@ Public Class HSZ_Excel
         vc = New Vch()
         If Common.FormatValue(dr(1), iText) = "" OrElse Common.FormatValue(dr(0), iText) = "" Then Exit Sub
         If Common.FormatValue(dr(1), iText) = "凭证号" Then Exit Sub
-        vc.VchDate = Common.FormatValue(dr(0), 1)
-        vc.VchNO = Common.FormatValue(dr(1), 1)
+        vc.VchDate = Common.FormatValue(dr(0), iText)
+        vc.VchNO = Common.FormatValue(dr(1), iText)
         If Common.FormatValue(dr(1), iText).ToString.Contains("-") Then
             ' A number such as "记-012" keeps the text after the first "-" and becomes 12 through
             ' Integer conversion. That text must be numeric.
