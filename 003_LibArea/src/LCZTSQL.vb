@@ -84,9 +84,9 @@ Public Class LCZTSQL
                 ThisCorp = New FinRowItem
                 ' The column positions match the select order in OnLoadAcct: 0 is the id, 1 is
                 ' "no|name", 2 is the plain name.
-                ThisCorp.Code = FormatValue(AryCorp.Rows(j)(0), 1)
-                ThisCorp.Name = FormatValue(AryCorp.Rows(j)(1), 1)
-                ThisCorp.CompanyName = FormatValue(AryCorp.Rows(j)(2), 1)
+                ThisCorp.Code = FormatValue(AryCorp.Rows(j)(0), Core.Enums.iDataFormat.Str)
+                ThisCorp.Name = FormatValue(AryCorp.Rows(j)(1), Core.Enums.iDataFormat.Str)
+                ThisCorp.CompanyName = FormatValue(AryCorp.Rows(j)(2), Core.Enums.iDataFormat.Str)
                 ThisCorp.ExpPara.Add("DBname", AryDBname.Rows(m_icount)(0))
                 ' Each organisation gets its own connection to its database, built from the same
                 ' server and credentials.
