@@ -179,16 +179,16 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
         For j = 0 To VdtBook.Rows.Count - 1
             TmpBook.ID = VdtBook.Rows(j)(0)
             TmpBook.NAME = VdtBook.Rows(j)(1)
-            TmpBook.DESCRIPTION = FormatValue(VdtBook.Rows(j)(2), 1, Nothing, -1)
-            TmpBook.CURRENCY_CODE = FormatValue(VdtBook.Rows(j)(3), 1, Nothing, -1)
-            TmpBook.CHART_OF_ACCOUNTS_ID = FormatValue(VdtBook.Rows(j)(4), 1, Nothing, -1)
+            TmpBook.DESCRIPTION = FormatValue(VdtBook.Rows(j)(2), Core.Enums.iDataFormat.Text, Nothing, -1)
+            TmpBook.CURRENCY_CODE = FormatValue(VdtBook.Rows(j)(3), Core.Enums.iDataFormat.Text, Nothing, -1)
+            TmpBook.CHART_OF_ACCOUNTS_ID = FormatValue(VdtBook.Rows(j)(4), Core.Enums.iDataFormat.Text, Nothing, -1)
 
             For i = 0 To VBalancCode.Rows.Count - 1
 
                 ' Balancing values belong to one flexfield structure each; only those whose
                 ' structure equals the book's chart of accounts make items, so a book whose chart
                 ' has no balancing values adds nothing.
-                If FormatValue(VBalancCode.Rows(i)(4), 1, Nothing, -1) <> TmpBook.CHART_OF_ACCOUNTS_ID Then                  '不同科目表的值清除
+                If FormatValue(VBalancCode.Rows(i)(4), Core.Enums.iDataFormat.Text, Nothing, -1) <> TmpBook.CHART_OF_ACCOUNTS_ID Then                  '不同科目表的值清除
                     Continue For
                 End If
 
@@ -202,8 +202,8 @@ Public Class Oracle_OracleERP11 : Inherits Std.LibFinCollect
                 rstItem = New Std.FinRowItem
                 ' Code is the balancing segment's segment_num, so all items made from values of
                 ' the same segment share one Code; the value itself travels in vAcct.
-                rstItem.Code = FormatValue(VBalancCode.Rows(i)(0), 1, Nothing, -1)
-                rstItem.Name = VdtBook.Rows(j)(1) & "-" & FormatValue(VBalancCode.Rows(i)(1), 1, Nothing, -1)
+                rstItem.Code = FormatValue(VBalancCode.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1)
+                rstItem.Name = VdtBook.Rows(j)(1) & "-" & FormatValue(VBalancCode.Rows(i)(1), Core.Enums.iDataFormat.Text, Nothing, -1)
                 rstItem.CompanyName = VdtBook.Rows(j)(1)
                 ' T_BOOK is a Structure, so adding it to ExpPara boxes a copy; reassigning TmpBook
                 ' for the next book does not change items already added.
