@@ -86,8 +86,8 @@ Public Class SAP_YW
             ' item Code.
             oTempProvider = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.OutSide, dt.Rows(i).Item(0))
             oTempRowItem = New FinRowItem
-            oTempRowItem.Code = FormatValue(dt.Rows(i).Item(0), 1, Nothing, -1)
-            oTempRowItem.Name = FormatValue(dt.Rows(i).Item(1), 1, Nothing, -1)
+            oTempRowItem.Code = FormatValue(dt.Rows(i).Item(0), iDataFormat.iString, Nothing, -1)
+            oTempRowItem.Name = FormatValue(dt.Rows(i).Item(1), iDataFormat.iString, Nothing, -1)
             oTempRowItem.ItemConn = oTempProvider
             oTarget.Add(oTempRowItem)
         Next
