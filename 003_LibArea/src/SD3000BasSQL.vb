@@ -199,10 +199,10 @@ Public Class SD3000BasSQL
         db.CommandText = sql
         Dim dt As DataTable = db.GetDataTable
         If CheckEmpty(dt) Then Return False
-        FStartYear = FormatValue(Year(CDate(dt.Rows(0)("startdate"))), 2)
-        FStartPeriod = FormatValue(Month(CDate(dt.Rows(0)("startdate"))), 2)
-        FCurrYear = FormatValue(dt.Rows(0)("curryear"), 2)
-        FCurrPeriod = FormatValue(dt.Rows(0)("currmon"), 2)
+        FStartYear = FormatValue(Year(CDate(dt.Rows(0)("startdate"))), iDataFormat.wcs_Int)
+        FStartPeriod = FormatValue(Month(CDate(dt.Rows(0)("startdate"))), iDataFormat.wcs_Int)
+        FCurrYear = FormatValue(dt.Rows(0)("curryear"), iDataFormat.wcs_Int)
+        FCurrPeriod = FormatValue(dt.Rows(0)("currmon"), iDataFormat.wcs_Int)
         OnGetKingDeeOption = True
     End Function
 
@@ -225,7 +225,7 @@ Public Class SD3000BasSQL
         If CheckEmpty(dt) Then Exit Function
         ' Years run from the startdate year up to curryear, inclusive. If curryear is below the
         ' start year, the loop does not run and an empty list is returned.
-        iYear = Year(FormatValue(dt.Rows(0)(0), 6))
+        iYear = Year(FormatValue(dt.Rows(0)(0), iDataFormat.DateTime))
         iNowYear = FormatValue(dt.Rows(0)(1), iDataFormat.wcs_Int)
         ' A start year of 0 or less returns Nothing.
         If iYear <= 0 Then Exit Function
@@ -254,8 +254,8 @@ Public Class SD3000BasSQL
         If CheckEmpty(dt) Then Exit Function
         ' BegMonth receives the year of startdate, and EndMonth receives curryear. Years outside
         ' that range return Nothing.
-        BegMonth = FormatValue(Year(dt.Rows(0).Item(0)), 2)
-        EndMonth = FormatValue(dt.Rows(0).Item(1), 2)
+        BegMonth = FormatValue(Year(dt.Rows(0).Item(0)), iDataFormat.wcs_Int)
+        EndMonth = FormatValue(dt.Rows(0).Item(1), iDataFormat.wcs_Int)
         If Not (nYear >= BegMonth AndAlso nYear <= EndMonth) Then Exit Function
         ' In the start year, periods run from AcctInfo_UseMonth to 12. A start month of 4 gives
         ' 4..12, nine periods. Every other year, including the current year, lists all twelve.
