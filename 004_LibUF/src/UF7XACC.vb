@@ -90,7 +90,7 @@ Public Class UF7XACC
         Common.GetUninstall("用友财务*7.*", swTitle, SearchKey, sguid)
         If swTitle <> "" Then
             Common.GetUninstallPropValue(sguid, "AppRegisterKey", dirStr)
-            sPath = CStr(RegistryHelper.GetValue(Registry.LocalMachine, dirStr & "\CurrentInstPath", ""))
+            sPath = RegistryHelper.GetValue(Registry.LocalMachine, dirStr & "\CurrentInstPath", "")
             ' Trims one trailing backslash so exactly one separator precedes the file name. For
             ' example, "D:\UF\" becomes "D:\UF\ZWSET.MDB".
             If Right(sPath, 1) = "\" Then

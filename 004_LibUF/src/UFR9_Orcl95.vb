@@ -52,11 +52,11 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
         ' Server and User are read from the current user's registry only when no search
         ' parameter was given and a server name is stored there.
         If CurrentSearchResult.Parameter = "" Then
-            dataSource = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+            dataSource = Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
 
             If dataSource <> "" Then
-                CurrentMainConfig.ConnectParamter.Server = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
-                CurrentMainConfig.ConnectParamter.User = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName"))
+                CurrentMainConfig.ConnectParamter.Server = Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
+                CurrentMainConfig.ConnectParamter.User = Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
                 re = True
             Else
                 dataSource = CurrentSearchResult.Parameter
@@ -68,7 +68,7 @@ Public Class UFR9_Orcl95 : Inherits Std.LibFinCollect
     Protected Overrides Function InstallResults() As List(Of Std.SearchParameter)
         Dim re As List(Of SearchParameter) = Nothing
         Dim res As New List(Of SearchParameter)
-        Dim DatasourceName As String = CStr(Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+        Dim DatasourceName As String = Core.RegistryHelper.GetValue(Microsoft.Win32.Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
 
         ' Returns an empty list, not Nothing, when no server name is stored.
         If DatasourceName <> "" Then

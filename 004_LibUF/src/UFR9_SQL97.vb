@@ -65,10 +65,10 @@ Public Class UFR9_SQL97
         Dim vParameter As String
         Dim vServer As String
         If CurrentSearchResult.Parameter = "" Then
-            vServer = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+            vServer = RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
             If vServer <> "" Then
-                CurrentMainConfig.ConnectParamter.Server = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
-                CurrentMainConfig.ConnectParamter.User = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName"))
+                CurrentMainConfig.ConnectParamter.Server = RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
+                CurrentMainConfig.ConnectParamter.User = RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "UserName")
                 vRet = True
             Else
                 vParameter = CurrentSearchResult.Parameter
@@ -89,7 +89,7 @@ Public Class UFR9_SQL97
         Dim vValue As String
         Dim vServername As String
 
-        vServername = CStr(RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName"))
+        vServername = RegistryHelper.GetValue(Registry.CurrentUser, "Anyi2000 for SQLServer", "ServerName")
         If vServername <> "" Then
             vText = "安易2000ERP"
             vValue = vServername
