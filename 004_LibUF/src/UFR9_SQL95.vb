@@ -183,7 +183,7 @@ Public Class UFR9_SQL95
 		Dim sDisplay As String = CType(Me.CurrentRowItem.ExpPara("CompanyName"), String)
 		' This returns the text between the first and second '|', or the whole trimmed value
 		' when there is no '|'. For example, "A|B|C" gives "B".
-		sUserName = CType(If(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay)), String)
+		sUserName = If(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay))
 		Return sUserName
 	End Function
 	Protected Overrides Function GetYears() As System.Collections.Generic.List(Of Integer)

@@ -233,7 +233,7 @@ Public Class UFR9_SQL97
         vStrName = CStr(CurrentRowItem.ExpPara("CompanyName"))
         ' Returns the text after the first '|', trimmed, or the whole value trimmed when there is
         ' no '|'. 'A|B' gives 'B', and 'A|B|C' also gives 'B'.
-        vRet = CStr(If(InStr(vStrName, "|") <> 0, Trim(Split(vStrName, "|")(1)), Trim(vStrName)))
+        vRet = If(InStr(vStrName, "|") <> 0, Trim(Split(vStrName, "|")(1)), Trim(vStrName))
 
         Return vRet
     End Function
