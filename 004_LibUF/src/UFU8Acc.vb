@@ -333,7 +333,7 @@ Public Class UFU8Acc
         fSQL &= vbCrLf & " where cSysID='" & SqlText(sCategory) & "'"
         fSQL &= vbCrLf & " and cName='" & SqlText(sKey) & "'"
         CurrentRowItem.ItemConn.CommandText = fSQL
-        Dim rValue As String = Common.FormatValue(CType(CurrentRowItem.ItemConn.GetValue, Object).ToString, iDataFormat.iString, Nothing, -1)
+        Dim rValue As String = Common.FormatValue(CurrentRowItem.ItemConn.GetValue.ToString, iDataFormat.iString, Nothing, -1)
         If Not rValue = "" Then outVar = rValue
 
         Return outVar
@@ -349,7 +349,7 @@ Public Class UFU8Acc
         fSQL &= vbCrLf & " FROM " & sTable
 
         CurrentRowItem.ItemConn.CommandText = fSQL
-        Dim rValue As String = Common.FormatValue(CType(CurrentRowItem.ItemConn.GetValue, Object).ToString, iDataFormat.iString, Nothing, -1)
+        Dim rValue As String = Common.FormatValue(CurrentRowItem.ItemConn.GetValue.ToString, iDataFormat.iString, Nothing, -1)
         If Not rValue = "" Then outVar = rValue
 
         Return outVar
