@@ -190,7 +190,7 @@ Public Class UF6XDBF
 	''' "za" give "[za09]". The brackets let an alias follow with no space, as in "[zh09]p".
 	''' </summary>
 	Private Function FormatTbName(ByVal s As String) As String
-		Return "[" & s & Format(CurrentRowItem.Year Mod 100, "00").ToString & "]"
+		Return "[" & s & Format(CurrentRowItem.Year Mod 100, "00") & "]"
 	End Function
 	Protected Overrides Function TransferProject() As Boolean
 		Dim strSQL As String = ""
