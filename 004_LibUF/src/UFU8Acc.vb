@@ -10,7 +10,7 @@ Imports Extend
 Public Class UFU8Acc
     Inherits LibFinCollect
     Protected Overrides Sub Initial()
-        CurrentMainConfig.DataBaseType = 0
+        CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSAccess
         ' UFSystem.MDB holds the account list; UFData.mdb is a single account's data file.
         ' GetAccounts chooses between the two by AccountLoadCate.
         CurrentMainConfig.ConnectParamter.SearchFilters.Add(New SearchFilter("用友帐套文件 (UFSystem.MDB)", "UFSystem.MDB", False))
