@@ -301,7 +301,7 @@ Public Class UFNC6X
 
     Protected Overrides Function TransferPeriod() As Boolean
         Dim bResult As Boolean = False
-        bResult = CurrentTransfer.TranData(GetPeriodSQL(0, 0))
+        bResult = CurrentTransfer.TranData(GetPeriodSQL(Enums.ePeriodType.Month, 0))
         Return bResult
     End Function
 
