@@ -148,8 +148,8 @@ Public Class UF6XDBF
 
 	Protected Overrides Function GetYears() As List(Of Integer)
 		Dim re As List(Of Integer) = Nothing
-		Dim buildThis As Integer
-		Dim buildPre As Integer
+		Dim lastYear As Integer
+		Dim firstYear As Integer
 		Dim ls_yy As New List(Of Integer)
 		Dim folder As String = Me.CurrentRowItem.ItemConn.ConnectStringModel.DataBase
 		' Only four-digit year folders within 20 years of today are found. The result spans from
@@ -157,12 +157,12 @@ Public Class UF6XDBF
 		For i = Now.Year - 20 To Now.Year + 20
 			Dim fd = folder & "\" & Format(i, "0000")
 			If Directory.Exists(fd) Then
-				If buildPre = 0 Then buildPre = i
-				buildThis = i
+				If firstYear = 0 Then firstYear = i
+				lastYear = i
 			End If
 		Next
-		If buildPre <> 0 Then
-			For i = buildPre To buildThis
+		If firstYear <> 0 Then
+			For i = firstYear To lastYear
 				ls_yy.Add(i)
 			Next
 		End If
