@@ -60,8 +60,7 @@ Public Class UF6XDBF
 			' Without a parameter, the folder is taken from the desktop shortcut's target. If that
 			' yields nothing, AutoGet fails.
 			If folder = "" Then '从提供的链接提取路径
-				Dim frn = (FileOperator.GetShortcutPath(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "用友会计软件.lnk")))
-				folder = FileOperator.GetParentPath(frn)
+				folder = FileOperator.GetParentPath(FileOperator.GetShortcutPath(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Desktop), "用友会计软件.lnk")))
 
 			End If
 			If folder = "" Then
