@@ -207,7 +207,7 @@ Public Class UFNC2
         Dim llsRet As List(Of Integer) = Nothing
 
         Dim endYear As Integer, begYear As Integer
-        Dim periods As List(Of Integer)
+        Dim years As List(Of Integer)
 
         Dim dt As DataTable = Nothing
         Dim sSQL As String = ""
@@ -224,13 +224,13 @@ Public Class UFNC2
 
         begYear = dt.Rows(0)(0)
         endYear = dt.Rows(dt.Rows.Count - 1)(1)
-        periods = New List(Of Integer)
+        years = New List(Of Integer)
 
         For i As Integer = begYear To endYear
-            periods.Add(i)
+            years.Add(i)
         Next
 
-        llsRet = periods
+        llsRet = years
 
         Return llsRet
     End Function
