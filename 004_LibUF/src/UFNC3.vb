@@ -206,13 +206,13 @@ Public Class UFNC3
         Dim EndYear As Integer = CType(dt.Rows(dt.Rows.Count - 1)(1), Integer)
         ' The key of the earliest fiscal year is kept; period queries look up the chosen year's key.
         CurrentRowItem.ExpPara("m_PK_AccPeriod") = dt.Rows(0)(0)
-        Dim InitCodes As New List(Of Integer)
+        Dim InitYears As New List(Of Integer)
         ' Every year in the range is listed, including years with no period row: 2008 and 2011
         ' give 2008, 2009, 2010 and 2011.
         For i As Integer = BegYear To EndYear
-            InitCodes.Add(i)
+            InitYears.Add(i)
         Next
-        result = InitCodes
+        result = InitYears
         Return result
     End Function
 
