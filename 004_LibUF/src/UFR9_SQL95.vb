@@ -128,7 +128,7 @@ Public Class UFR9_SQL95
 		Dim lstReturn As New List(Of Std.FinRowItem)
 		Dim sSQL As String = ""
 		Dim dta As DataTable
-		Dim iRow As FinRowItem
+		Dim rowItem As FinRowItem
 
 		' The account-set list is read from the anyisys catalog. If that list is empty, the
 		' code searches the server on master for databases that contain GL_ZTCS.
@@ -153,25 +153,25 @@ Public Class UFR9_SQL95
 		End If
 
 		For i As Integer = 0 To dta.Rows.Count - 1
-			iRow = New FinRowItem
-			iRow.Code = FormatValue(dta.Rows(i).Item(0))
-			iRow.Name = FormatValue(dta.Rows(i).Item(2))
+			rowItem = New FinRowItem
+			rowItem.Code = FormatValue(dta.Rows(i).Item(0))
+			rowItem.Name = FormatValue(dta.Rows(i).Item(2))
 			If Me.AccountLoadCate = LoadCate.Master Then
-				iRow.ExpPara.Add("mDBName", dta.Rows(i).Item(3))
-				iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(3)))
+				rowItem.ExpPara.Add("mDBName", dta.Rows(i).Item(3))
+				rowItem.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(3)))
 			Else
-				iRow.ExpPara.Add("mDBName", dta.Rows(i).Item(2))
-				iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(2)))
+				rowItem.ExpPara.Add("mDBName", dta.Rows(i).Item(2))
+				rowItem.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(dta.Rows(i).Item(2)))
 			End If
 			' IIf evaluates all its arguments, so xGetCompanyName runs twice here. Each run
 			' moves MainConn to the catalog held in mDBName. CompanyName becomes
 			' "code|company", or just the code when no company name is found.
-			iRow.ExpPara.Add("CompanyName", IIf(Me.xGetCompanyName(iRow.ExpPara("mDBName")) <> "", dta.Rows(i).Item(1) & "|" & xGetCompanyName(iRow.ExpPara("mDBName")), dta.Rows(i).Item(1)))
-			iRow.ExpPara.Add("m_PK_Corp ", 0)
-			iRow.ExpPara.Add("iMaxProjectCount ", 0)
-			iRow.ExpPara.Add("vProj", 0)
-			iRow.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(iRow.ExpPara("mDBName")))
-			lstReturn.Add(iRow)
+			rowItem.ExpPara.Add("CompanyName", IIf(Me.xGetCompanyName(rowItem.ExpPara("mDBName")) <> "", dta.Rows(i).Item(1) & "|" & xGetCompanyName(rowItem.ExpPara("mDBName")), dta.Rows(i).Item(1)))
+			rowItem.ExpPara.Add("m_PK_Corp ", 0)
+			rowItem.ExpPara.Add("iMaxProjectCount ", 0)
+			rowItem.ExpPara.Add("vProj", 0)
+			rowItem.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Catalog, FormatValue(rowItem.ExpPara("mDBName")))
+			lstReturn.Add(rowItem)
 		Next
 
 		lst = lstReturn
@@ -179,12 +179,12 @@ Public Class UFR9_SQL95
 		Return lst
 	End Function
 	Protected Overrides Function GetCompanyName() As String
-		Dim sUserName As String = ""
+		Dim sCompanyName As String = ""
 		Dim sDisplay As String = CType(Me.CurrentRowItem.ExpPara("CompanyName"), String)
 		' This returns the text between the first and second '|', or the whole trimmed value
 		' when there is no '|'. For example, "A|B|C" gives "B".
-		sUserName = If(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay))
-		Return sUserName
+		sCompanyName = If(InStr(sDisplay, "|") <> 0, Trim(Split(sDisplay, "|")(1)), Trim(sDisplay))
+		Return sCompanyName
 	End Function
 	Protected Overrides Function GetYears() As System.Collections.Generic.List(Of Integer)
 		Dim lst As List(Of Integer) = Nothing
