@@ -127,14 +127,14 @@ Public Class UFR9_SQL97
     ''' </summary>
     Private Function xGetCompanyName(ByVal sDBName As String) As String
         Dim vRet As String = ""
-        Dim vName As String
+        Dim vSQL As String
 
         If sDBName = "" Then Return vRet
         CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.OnlyDataBase, CStr(Common.FormatValue(sDBName, Enums.iDataFormat.Text, Nothing, -1)))
 
-        vName = "select ZTMC from " & fn_TbName("GL_ZTCS")
+        vSQL = "select ZTMC from " & fn_TbName("GL_ZTCS")
 
-        vRet = GetSQLValues(vName)
+        vRet = GetSQLValues(vSQL)
 
         Return vRet
     End Function
