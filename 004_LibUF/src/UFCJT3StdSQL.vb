@@ -6,22 +6,22 @@ Public Class UFCJT3StdSQL
         Dim ParameterList As List(Of Std.SearchParameter) = Nothing
 #Region "查找畅捷通T+标准版"
         Dim displayVersion As String = ""
-        Dim state As String = ""
+        Dim displayName As String = ""
 
         Dim list As New List(Of Std.SearchParameter)
 
         If list.Count = 0 Then
             ' The 64-bit uninstall view is searched first; the Wow6432Node view is searched only
             ' when the first result is not the standard edition.
-            SearchRegedit("Software\Microsoft\Windows\CurrentVersion\Uninstall", "*畅捷通T+*", state, displayVersion)
-            If state <> "" And state.Contains("标准版") Then
+            SearchRegedit("Software\Microsoft\Windows\CurrentVersion\Uninstall", "*畅捷通T+*", displayName, displayVersion)
+            If displayName <> "" And displayName.Contains("标准版") Then
                 ' The version is stripped of its leading V, so "Name" and "12.3" give "Name
                 ' V12.3".
-                list.Add(New Std.SearchParameter(IIf(displayVersion = "", state, state & " V" & displayVersion), ""))
+                list.Add(New Std.SearchParameter(IIf(displayVersion = "", displayName, displayName & " V" & displayVersion), ""))
             Else
-                SearchRegedit("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall", "*畅捷通T+*", state, displayVersion)
-                If state <> "" And state.Contains("标准版") Then
-                    list.Add(New Std.SearchParameter(IIf(displayVersion = "", state, state & " V" & displayVersion), ""))
+                SearchRegedit("SOFTWARE\Wow6432Node\Microsoft\Windows\CurrentVersion\Uninstall", "*畅捷通T+*", displayName, displayVersion)
+                If displayName <> "" And displayName.Contains("标准版") Then
+                    list.Add(New Std.SearchParameter(IIf(displayVersion = "", displayName, displayName & " V" & displayVersion), ""))
                 End If
             End If
         End If
@@ -47,12 +47,12 @@ Public Class UFCJT3StdSQL
                 If LocalKey IsNot Nothing Then LocalKey.Close()
                 LocalKey = kn.OpenSubKey(subkeyName)
                 If LocalKey Is Nothing Then Continue For
-                Dim state As String = ""
-                state = CType(LocalKey.GetValue("DisplayName"), String)
+                Dim name As String = ""
+                name = CType(LocalKey.GetValue("DisplayName"), String)
                 ' Entries whose DisplayName does not match the pattern or lacks the edition name,
                 ' including those without one, are skipped.
-                If Not state Like LikeName OrElse Not state.Contains("标准版") Then Continue For
-                DisplayName = state
+                If Not name Like LikeName OrElse Not name.Contains("标准版") Then Continue For
+                DisplayName = name
                 ' A match with an empty version keeps the loop going, so a later match may
                 ' overwrite it.
                 DisplayVersion = LocalKey.GetValue("DisplayVersion", "").ToString().Trim()
