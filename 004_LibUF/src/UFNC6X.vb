@@ -120,7 +120,7 @@ Public Class UFNC6X
 
         Dim sSQL As String = ""
         Dim DBTemptable As DataTable
-        Dim CORPtable As DataTable
+        Dim GROUPtable As DataTable
         Dim REStable1 As DataTable
         Dim REStable2 As DataTable
 
@@ -154,11 +154,11 @@ Public Class UFNC6X
             sSQL = sSQL & vbNewLine & " from " & GetTbName("ORG_GROUP", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
             sSQL = sSQL & vbNewLine & " order by 1"
             Me.CurrentMainConfig.MainConn.CommandText = sSQL
-            CORPtable = Me.CurrentMainConfig.MainConn.GetDataTable
+            GROUPtable = Me.CurrentMainConfig.MainConn.GetDataTable
             sSQL = ""
-            If Common.CheckEmpty(CORPtable) Then Continue For
+            If Common.CheckEmpty(GROUPtable) Then Continue For
             '获取账务核算本位币信息
-            For j = 0 To CORPtable.Rows.Count - 1
+            For j = 0 To GROUPtable.Rows.Count - 1
                 sSQL = "select CODE"
                 sSQL = sSQL & vbNewLine & " ,NAME"
                 sSQL = sSQL & vbNewLine & " ,PK_CORP"
@@ -168,7 +168,7 @@ Public Class UFNC6X
                     sSQL = sSQL & vbNewLine & " ,CODE + '|' + NAME"
                 End If
                 sSQL = sSQL & vbNewLine & " from " & GetTbName("org_corp", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
-                sSQL = sSQL & vbNewLine & " where PK_GROUP = '" & SqlValue(CORPtable.Rows(j)(2)) & "'"
+                sSQL = sSQL & vbNewLine & " where PK_GROUP = '" & SqlValue(GROUPtable.Rows(j)(2)) & "'"
                 sSQL = sSQL & vbNewLine & " order by 1"
                 Me.CurrentMainConfig.MainConn.CommandText = sSQL
                 REStable1 = Me.CurrentMainConfig.MainConn.GetDataTable
@@ -194,7 +194,7 @@ Public Class UFNC6X
                     sSQL = sSQL & vbNewLine & " from " & GetTbName("org_accountingbook A", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
                     sSQL = sSQL & vbNewLine & " , " & GetTbName("org_setofbook B", Common.FormatValue(DBTemptable.Rows(i)(0), Core.Enums.iDataFormat.Text, Nothing, -1))
                     sSQL = sSQL & vbNewLine & " WHERE A.pk_setofbook=B.pk_setofbook "
-                    sSQL = sSQL & vbNewLine & " AND A.PK_Group='" & SqlValue(CORPtable.Rows(j)(2)) & "'"
+                    sSQL = sSQL & vbNewLine & " AND A.PK_Group='" & SqlValue(GROUPtable.Rows(j)(2)) & "'"
                     ' A book belongs to the corp when its pk_relorg is the corp key or its code
                     ' starts with the corp code. Corp 01 therefore also picks up books 01 and
                     ' 0102.
