@@ -109,7 +109,7 @@ Public Class AY3xDBF
             rowItem.Name = dtRows.Rows(ItemRowCount)(1)
             rowItem.CompanyName = dtRows.Rows(ItemRowCount)(2)
             ' Each ledger gets its own provider, pointed at the folder of its path column.
-            mdb = DirectCast(ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(dtRows.Rows(ItemRowCount)(3).ToString.Trim)), Core.DataProvider)
+            mdb = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(dtRows.Rows(ItemRowCount)(3).ToString.Trim))
             rowItem.ItemConn = mdb
             rowItem.ExpPara.Add("path", dtRows.Rows(ItemRowCount)(3).ToString.Trim)
             rows.Add(rowItem)
@@ -124,7 +124,7 @@ Public Class AY3xDBF
         Dim bReturn As DataTable = Nothing
         ' MainConn is repointed to the folder holding a_dwdm before the query, because DBF tables
         ' are opened from that folder.
-        CurrentMainConfig.MainConn = DirectCast(ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(sFile)), Core.DataProvider)
+        CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(sFile))
         Dim sText As String = "select DWDM"
         ' The name column joins code and name, so code 001 with name A reads "001|A".
         sText &= ",DWDM+'|'+DWMC"
