@@ -87,7 +87,7 @@ Public Class AY3xDBF
         bReturn = Nothing
         Dim rows As New List(Of FinRowItem)
         If CheckEmpty(CurrentMainConfig.ConnectParamter.DataBase) Then Exit Function
-        Dim ItemRowCount As Integer
+        Dim ItemRowIndex As Integer
         Dim rowItem As FinRowItem
         Dim dtRows As DataTable = Nothing
         Dim mdb As DataProvider
@@ -103,15 +103,15 @@ Public Class AY3xDBF
 
         ' Both loaders must return code, name, company and path in columns 0 to 3, because they
         ' are read here by position.
-        For ItemRowCount = 0 To dtRows.Rows.Count - 1
+        For ItemRowIndex = 0 To dtRows.Rows.Count - 1
             rowItem = New FinRowItem
-            rowItem.Code = dtRows.Rows(ItemRowCount)(0)
-            rowItem.Name = dtRows.Rows(ItemRowCount)(1)
-            rowItem.CompanyName = dtRows.Rows(ItemRowCount)(2)
+            rowItem.Code = dtRows.Rows(ItemRowIndex)(0)
+            rowItem.Name = dtRows.Rows(ItemRowIndex)(1)
+            rowItem.CompanyName = dtRows.Rows(ItemRowIndex)(2)
             ' Each ledger gets its own provider, pointed at the folder of its path column.
-            mdb = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(dtRows.Rows(ItemRowCount)(3).ToString.Trim))
+            mdb = ConnectService.Instance.CreateProviderFrom(CurrentMainConfig.MainConn, ConnectService.UpdateCate.Path, Path.GetDirectoryName(dtRows.Rows(ItemRowIndex)(3).ToString.Trim))
             rowItem.ItemConn = mdb
-            rowItem.ExpPara.Add("path", dtRows.Rows(ItemRowCount)(3).ToString.Trim)
+            rowItem.ExpPara.Add("path", dtRows.Rows(ItemRowIndex)(3).ToString.Trim)
             rows.Add(rowItem)
         Next
 
