@@ -87,7 +87,7 @@ Public Class GrandA3
 
         ' Only for DbCate value 6 is the first part kept as the database; for every other type
         ' only the type is taken.
-        If CLng(aryDataParamter(1)) = 6 Then
+        If CLng(aryDataParamter(1)) = DataProvider.DbCate.vBaseDB Then
             Me.CurrentMainConfig.ConnectParamter.DataBase = aryDataParamter(0)
         End If
 

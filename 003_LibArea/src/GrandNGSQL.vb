@@ -56,7 +56,7 @@ Public Class GrandNGSQL
         Dim sPara As Object
         sPara = Split(CurrentSearchResult.Parameter, "|")
         Me.CurrentMainConfig.DataBaseType = sPara(1)
-        If CLng(sPara(1)) = 6 Then
+        If CLng(sPara(1)) = Core.DataProvider.DbCate.AnyWhere Then
             Me.CurrentMainConfig.ConnectParamter.DataBase = sPara(0)
         End If
 

@@ -88,7 +88,7 @@ Public Class Grandi6SQL
         ' parameter.
         CurrentMainConfig.DataBaseType = CInt(arrPara(1))
         ' The first part is copied into the database setting only for type code 6.
-        If CLng(arrPara(1)) = 6 Then
+        If CLng(arrPara(1)) = DataProvider.DbCate.I6 Then
             CurrentMainConfig.ConnectParamter.DataBase = CStr(arrPara(0))
         End If
         Return False
