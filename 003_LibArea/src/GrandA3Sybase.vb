@@ -14,7 +14,7 @@ Public Class GrandA3Sybase
     Protected Overrides Sub Initial()
         ' The checker codes are grouped by range: 1xx for ledger tables, 2xx for inventory and 4xx
         ' for fixed assets. The same table can be listed under several codes.
-        CurrentMainConfig.DataBaseType = 3
+        CurrentMainConfig.DataBaseType = DataProvider.DbCate.Sybase
         '总账检查项
         CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(104, "fg_acco"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Std.Checker(105, "fg_acco"))
