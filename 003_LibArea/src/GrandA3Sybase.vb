@@ -418,13 +418,13 @@ Public Class GrandA3Sybase
     ''' empty table throws.
     ''' </summary>
     Private Function A3_Option(ByVal sID As String) As String
-        Dim bTmp As DataTable
+        Dim dtTmp As DataTable
         Dim sTmp As String
 
         sTmp = "select title from gl_def where id = " & sID
         CurrentRowItem.ItemConn.CommandText = sTmp
-        bTmp = CurrentRowItem.ItemConn.GetDataTable
-        Return bTmp.Rows(0)(0)
+        dtTmp = CurrentRowItem.ItemConn.GetDataTable
+        Return dtTmp.Rows(0)(0)
     End Function
     Protected Overrides Function TransferDefine() As Boolean
         Return CurrentTransfer.TranData(GetDefineData)
