@@ -175,7 +175,7 @@ Public Class Grandi6Sybase
 
         ' Type 6 takes its connection target from the search parameter instead of querying a
         ' server. All three loaders return the same eight columns, which are read by name below.
-        If Me.CurrentMainConfig.DataBaseType = 6 Then
+        If Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.I6 Then
             '数据文件定义
             Tbl = Me.OnLoadDataFile(Split(Me.CurrentSearchResult.Parameter, "|")(0))
         ElseIf Me.AccountLoadCate = StdEnum.LoadCate.Simple Then
@@ -314,7 +314,7 @@ Public Class Grandi6Sybase
 
         ' Types 1 and 3 list databases from master. A database counts as a ledger only if it has a
         ' user table named ACCPER.
-        If Me.CurrentMainConfig.DataBaseType = 1 Or Me.CurrentMainConfig.DataBaseType = 3 Then
+        If Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.SQLServer Or Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Sybase Then
             Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Me.CurrentMainConfig.DataBaseType, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
 
             CurrentSQL = " Select name "
@@ -344,8 +344,8 @@ Public Class Grandi6Sybase
             ' With no candidate database, an empty table with the full column set is returned.
             If CurrentSQL = "" Then Return FResult
 
-        ElseIf Me.CurrentMainConfig.DataBaseType = 2 Then
-            Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(2, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
+        ElseIf Me.CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
+            Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Core.DataProvider.DbCate.Oracle, "master", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
 
             ' Oracle ledgers are the schemas that own an ACCPER table.
             CurrentSQL = " select distinct OWNER "
@@ -391,9 +391,9 @@ Public Class Grandi6Sybase
         Dim SDT As DataTable = Nothing
 
         '创建主连接
-        If CurrentMainConfig.DataBaseType = 2 Then
+        If CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
             '创建主连接
-            Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(2, "NGSoft", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
+            Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Core.DataProvider.DbCate.Oracle, "NGSoft", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
         Else
             '创建主连接
             Me.CurrentMainConfig.MainConn = Core.ConnectService.Instance.CreateProvider(Me.CurrentMainConfig.DataBaseType, "NGSoft", Me.CurrentMainConfig.ConnectParamter.Server, Me.CurrentMainConfig.ConnectParamter.User, Me.CurrentMainConfig.ConnectParamter.Password)
@@ -402,7 +402,7 @@ Public Class Grandi6Sybase
         ' Catalogue tables get the NGSoft prefix only for Oracle; other types resolve them in the
         ' connection's database. fn_TBName uses m_DBName, which only this method assigns, for the
         ' catalogue query.
-        m_DBName = IIf(CurrentMainConfig.DataBaseType = 2, "NGSoft", "")
+        m_DBName = IIf(CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle, "NGSoft", "")
 
         cSql = "SELECT DISTINCT u.ucode"
         cSql &= ",u.uname"
@@ -466,7 +466,7 @@ Public Class Grandi6Sybase
     ''' "ngusers u".
     ''' </summary>
     Private Function fn_TBName(ByVal sTableName As String, Optional ByVal sAliasName As String = "") As String
-        If CurrentMainConfig.DataBaseType = 2 Then
+        If CurrentMainConfig.DataBaseType = Core.DataProvider.DbCate.Oracle Then
             If m_DBName = "" Then
                 fn_TBName = CStr(CurrentRowItem.ExpPara("Database")) & "." & sTableName
             Else
