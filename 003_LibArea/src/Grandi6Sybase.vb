@@ -332,8 +332,8 @@ Public Class Grandi6Sybase
 
                 ' The name is used twice: once as a quoted literal with quotes doubled, and once
                 ' as a bracketed identifier with ] doubled. A database named a]b becomes [a]]b].
-                CurrentSQL &= " select '" & SqlText(CStr(Core.Common.FormatValue(Tbl.Rows(Dbi)(0), 1, Nothing, -1))) & "' n1"
-                CurrentSQL &= " from [" & Replace(CStr(Core.Common.FormatValue(Tbl.Rows(Dbi)(0), 1, Nothing, -1)), "]", "]]") & "].dbo.sysobjects "
+                CurrentSQL &= " select '" & SqlText(CStr(Core.Common.FormatValue(Tbl.Rows(Dbi)(0), Enums.iDataFormat.Str, Nothing, -1))) & "' n1"
+                CurrentSQL &= " from [" & Replace(CStr(Core.Common.FormatValue(Tbl.Rows(Dbi)(0), Enums.iDataFormat.Str, Nothing, -1)), "]", "]]") & "].dbo.sysobjects "
                 CurrentSQL &= " where upper(name) ='ACCPER' and type ='U'"
             Next
 
@@ -440,10 +440,10 @@ Public Class Grandi6Sybase
         For i As Integer = 0 To SDT.Rows.Count - 1
 
             ' Rows with an empty user code are skipped.
-            If Core.Common.FormatValue(SDT.Rows(i)(0), 1, Nothing, -1) <> "" Then
-                ZtBh = Core.Common.FormatValue(SDT.Rows(i)(0), 1, Nothing, -1)
-                ZtName = Core.Common.FormatValue(SDT.Rows(i)(1), 1, Nothing, -1)
-                DBSource = Core.Common.FormatValue(SDT.Rows(i)(2), 1, Nothing, -1)
+            If Core.Common.FormatValue(SDT.Rows(i)(0), Enums.iDataFormat.Str, Nothing, -1) <> "" Then
+                ZtBh = Core.Common.FormatValue(SDT.Rows(i)(0), Enums.iDataFormat.Str, Nothing, -1)
+                ZtName = Core.Common.FormatValue(SDT.Rows(i)(1), Enums.iDataFormat.Str, Nothing, -1)
+                DBSource = Core.Common.FormatValue(SDT.Rows(i)(2), Enums.iDataFormat.Str, Nothing, -1)
 
                 R = NewDT.NewRow
                 R("ZtBh") = ZtBh
