@@ -665,164 +665,164 @@ Public Class GrandNGAnyWhere
 #Region "往来单位，个人信息"
 
     Protected Overrides Function TransferProject() As Boolean
-        Dim arrSQL As String = ""
-        arrSQL = ""
+        Dim sSQL As String = ""
+        sSQL = ""
         ' Only the first SELECT names the columns. The D, E and P branches must keep the same
         ' order and count.
-        arrSQL &= vbCrLf & " SELECT 'C'" & AppendColName("ProjTypeCode")
+        sSQL &= vbCrLf & " SELECT 'C'" & AppendColName("ProjTypeCode")
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
             ' C codes are dqh and dwdm joined together, the same form used for ProjCode1 in
             ' vouchers and for column 2 of the balance query.
-            arrSQL &= vbCrLf & ",dqh || dwdm" & AppendColName("ProjCode")
+            sSQL &= vbCrLf & ",dqh || dwdm" & AppendColName("ProjCode")
         Else
-            arrSQL &= vbCrLf & ",dqh + dwdm" & AppendColName("ProjCode")
+            sSQL &= vbCrLf & ",dqh + dwdm" & AppendColName("ProjCode")
         End If
-        arrSQL &= vbCrLf & ",dwmc" & AppendColName("ProjName")
-        arrSQL &= vbCrLf & ",''" & AppendColName("ProjParentCode")
-        arrSQL &= vbCrLf & ",1" & AppendColName("ProjLevel")
-        arrSQL &= vbCrLf & ",1" & AppendColName("ProjIsDetail")
-        arrSQL &= vbCrLf & " from " & fn_TBName("dwtx")
+        sSQL &= vbCrLf & ",dwmc" & AppendColName("ProjName")
+        sSQL &= vbCrLf & ",''" & AppendColName("ProjParentCode")
+        sSQL &= vbCrLf & ",1" & AppendColName("ProjLevel")
+        sSQL &= vbCrLf & ",1" & AppendColName("ProjIsDetail")
+        sSQL &= vbCrLf & " from " & fn_TBName("dwtx")
 
-        arrSQL &= vbCrLf & " union all"
+        sSQL &= vbCrLf & " union all"
 
-        arrSQL &= vbCrLf & " SELECT 'D'"
-        arrSQL &= vbCrLf & ",dm"
-        arrSQL &= vbCrLf & ",xm"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
+        sSQL &= vbCrLf & " SELECT 'D'"
+        sSQL &= vbCrLf & ",dm"
+        sSQL &= vbCrLf & ",xm"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
 
-        arrSQL &= vbCrLf & " union all"
+        sSQL &= vbCrLf & " union all"
 
-        arrSQL &= vbCrLf & " SELECT 'E'"
-        arrSQL &= vbCrLf & ",dm"
-        arrSQL &= vbCrLf & ",xm"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_gr")
+        sSQL &= vbCrLf & " SELECT 'E'"
+        sSQL &= vbCrLf & ",dm"
+        sSQL &= vbCrLf & ",xm"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & " from " & fn_TBName("z_gr")
 
-        arrSQL &= vbCrLf & " union all"
+        sSQL &= vbCrLf & " union all"
 
-        arrSQL &= vbCrLf & " SELECT 'P'"
-        arrSQL &= vbCrLf & ",dm"
-        arrSQL &= vbCrLf & ",mc"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & ",1"
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_items")
+        sSQL &= vbCrLf & " SELECT 'P'"
+        sSQL &= vbCrLf & ",dm"
+        sSQL &= vbCrLf & ",mc"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & ",1"
+        sSQL &= vbCrLf & " from " & fn_TBName("z_items")
 
 
         ' Columns are sorted by position because the union branches carry no names.
-        arrSQL &= vbCrLf & " order  by 1,2"
+        sSQL &= vbCrLf & " order  by 1,2"
 
         ' UCase changes the whole statement, string literals included. Any literal added to an
         ' Access query must already be upper case or not depend on case.
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
 
     Protected Overrides Function TransferProjectType() As Boolean
-        Dim arrSQL As String = ""
-        arrSQL = ""
+        Dim sSQL As String = ""
+        sSQL = ""
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.SQLAnyWhere Then
-            arrSQL &= vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
-            arrSQL &= vbCrLf & " ,'Customer'" & AppendColName("ProjTypeName")
-            arrSQL &= vbCrLf & " from " & fn_TBName("dwtx")
+            sSQL &= vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
+            sSQL &= vbCrLf & " ,'Customer'" & AppendColName("ProjTypeName")
+            sSQL &= vbCrLf & " from " & fn_TBName("dwtx")
 
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'D','Department'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'E','Employee'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_gr")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'D','Department'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'E','Employee'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_gr")
 
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'P','Project'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_items")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'P','Project'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_items")
 
         Else
-            arrSQL &= vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
-            arrSQL &= vbCrLf & " ,'往来核算'" & AppendColName("ProjTypeName")
-            arrSQL &= vbCrLf & " from " & fn_TBName("dwtx")
+            sSQL &= vbCrLf & " SELECT distinct 'C'" & AppendColName("ProjTypeCode")
+            sSQL &= vbCrLf & " ,'往来核算'" & AppendColName("ProjTypeName")
+            sSQL &= vbCrLf & " from " & fn_TBName("dwtx")
 
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'D','部门核算'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'E','人员核算'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_gr")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'D','部门核算'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_bmry")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'E','人员核算'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_gr")
 
-            arrSQL &= vbCrLf & " union all"
-            arrSQL &= vbCrLf & " SELECT distinct 'P','项目核算'"
-            arrSQL &= vbCrLf & " from " & fn_TBName("z_items")
+            sSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " SELECT distinct 'P','项目核算'"
+            sSQL &= vbCrLf & " from " & fn_TBName("z_items")
 
         End If
-        arrSQL &= vbCrLf & " order by 1"
+        sSQL &= vbCrLf & " order by 1"
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
 
     Protected Overrides Function TransferAccount() As Boolean
-        Dim arrSQL As String = ""
-        arrSQL = "SELECT k.kmdm" & AppendColName("AcctCode")
-        arrSQL &= vbCrLf & ",k.kmmc" & AppendColName("AcctName")
+        Dim sSQL As String = ""
+        sSQL = "SELECT k.kmdm" & AppendColName("AcctCode")
+        sSQL &= vbCrLf & ",k.kmmc" & AppendColName("AcctName")
         ' AcctCate is the first character of kmdm.
-        arrSQL &= vbCrLf & "," & GetSQLSubString(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "k.kmdm", 1, "1") & AppendColName("AcctCate")
-        arrSQL &= vbCrLf & "," & NG_DC("k") & AppendColName("AcctDC")
+        sSQL &= vbCrLf & "," & GetSQLSubString(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "k.kmdm", 1, "1") & AppendColName("AcctCate")
+        sSQL &= vbCrLf & "," & NG_DC("k") & AppendColName("AcctDC")
 
         ' AcctProjCount is the number of flags set: C for kmxz 3 or 5, E for 6, D for a nonzero
         ' bm, and P when z_projkm has rows. For example, kmxz '3' with bm 1 and z_projkm rows
         ' gives 3.
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-            arrSQL &= vbCrLf & ",decode(k.kmxz,'3',1,'5',1,'6',1,0)"
+            sSQL &= vbCrLf & ",decode(k.kmxz,'3',1,'5',1,'6',1,0)"
             ' decode treats both a null bm and a zero bm as 0.
-            arrSQL &= vbCrLf & "+decode(k.bm,null,0,0,0,1)"
-            arrSQL &= vbCrLf & "+decode(max(p.dm),null,0,1)" & AppendColName("AcctProjCount")
-            arrSQL &= vbCrLf & ",decode(k.kmxz,'3','C','5','C','')" & AppendColName("AcctProjTypeCode1")
-            arrSQL &= vbCrLf & ",decode(k.kmxz,'6','E','')" & AppendColName("AcctProjTypeCode2")
-            arrSQL &= vbCrLf & ",decode(k.bm,null,'',0,'','D')" & AppendColName("AcctProjTypeCode3")
-            arrSQL &= vbCrLf & ",decode(max(p.dm),null,'','P')" & AppendColName("AcctProjTypeCode4")
+            sSQL &= vbCrLf & "+decode(k.bm,null,0,0,0,1)"
+            sSQL &= vbCrLf & "+decode(max(p.dm),null,0,1)" & AppendColName("AcctProjCount")
+            sSQL &= vbCrLf & ",decode(k.kmxz,'3','C','5','C','')" & AppendColName("AcctProjTypeCode1")
+            sSQL &= vbCrLf & ",decode(k.kmxz,'6','E','')" & AppendColName("AcctProjTypeCode2")
+            sSQL &= vbCrLf & ",decode(k.bm,null,'',0,'','D')" & AppendColName("AcctProjTypeCode3")
+            sSQL &= vbCrLf & ",decode(max(p.dm),null,'','P')" & AppendColName("AcctProjTypeCode4")
 
         Else
 
-            arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "1", "0"})
-            arrSQL &= vbCrLf & "+" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='6'", "1", "0"})
-            arrSQL &= vbCrLf & "+" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.bm<>0", "1", "0"})
+            sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "1", "0"})
+            sSQL &= vbCrLf & "+" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='6'", "1", "0"})
+            sSQL &= vbCrLf & "+" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.bm<>0", "1", "0"})
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL &= vbCrLf & "+(select iif(Count(*)>0,1,0) from " & fn_TBName("z_projkm", "p")
-                arrSQL &= vbCrLf & " where p.kmdm=k.kmdm)" & AppendColName("AcctProjCount")
+                sSQL &= vbCrLf & "+(select iif(Count(*)>0,1,0) from " & fn_TBName("z_projkm", "p")
+                sSQL &= vbCrLf & " where p.kmdm=k.kmdm)" & AppendColName("AcctProjCount")
             Else
-                arrSQL &= vbCrLf & " +(case when (select max(p.dm) from " & fn_TBName("z_projkm", "p") & " where p.kmdm=k.kmdm) is null then 0 else 1 end)" & AppendColName("AcctProjCount")
+                sSQL &= vbCrLf & " +(case when (select max(p.dm) from " & fn_TBName("z_projkm", "p") & " where p.kmdm=k.kmdm) is null then 0 else 1 end)" & AppendColName("AcctProjCount")
             End If
 
 
-            arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "'C'"}) & AppendColName("AcctProjTypeCode1")
-            arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='6'", "'E'"}) & AppendColName("AcctProjTypeCode2")
-            arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.bm<>0", "'D'"}) & AppendColName("AcctProjTypeCode3")
+            sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='3' or k.kmxz='5' or (select max(dqh+dwdm) from z_proj where kmdm = k.kmdm) is not null", "'C'"}) & AppendColName("AcctProjTypeCode1")
+            sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.kmxz='6'", "'E'"}) & AppendColName("AcctProjTypeCode2")
+            sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.bm<>0", "'D'"}) & AppendColName("AcctProjTypeCode3")
 
             ' distinct leaves at most one 'P' per account, so this scalar subquery returns a
             ' single value.
-            arrSQL &= vbCrLf & ",(select distinct 'P' from " & fn_TBName("z_projkm", "p") & " where k.kmdm=p.kmdm)" & AppendColName("AcctProjTypeCode4")
+            sSQL &= vbCrLf & ",(select distinct 'P' from " & fn_TBName("z_projkm", "p") & " where k.kmdm=p.kmdm)" & AppendColName("AcctProjTypeCode4")
         End If
-        arrSQL &= vbCrLf & " From " & fn_TBName("km", "k")
-        arrSQL &= vbCrLf & " left join "
-        arrSQL &= vbCrLf & fn_TBName("z_projkm", "p")
-        arrSQL &= vbCrLf & " on k.kmdm=p.kmdm "
+        sSQL &= vbCrLf & " From " & fn_TBName("km", "k")
+        sSQL &= vbCrLf & " left join "
+        sSQL &= vbCrLf & fn_TBName("z_projkm", "p")
+        sSQL &= vbCrLf & " on k.kmdm=p.kmdm "
         ' The left join to z_projkm repeats a km row once per matching row. Grouping returns one
         ' row per account.
-        arrSQL &= vbCrLf & " group by k.kmdm,k.kmmc,k.kmxz,k.bm,k.yefx"
+        sSQL &= vbCrLf & " group by k.kmdm,k.kmmc,k.kmxz,k.bm,k.yefx"
 
-        arrSQL &= vbCrLf & " Order by k.kmdm"
+        sSQL &= vbCrLf & " Order by k.kmdm"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
@@ -995,7 +995,7 @@ L0:
     End Function
 
     Protected Overrides Function TransferBalance() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         Dim sJJE1 As String = ""
         Dim sSL1 As String = ""
         Dim i As Integer
@@ -1006,18 +1006,18 @@ L0:
             sJJE1 &= " + " & N2Z("h.jfe" & Format(i, "00"), "0") & " - " & N2Z("h.dfe" & Format(i, "00"), "0")
             sSL1 &= " + " & N2Z("s.ssl" & Format(i, "00"), "0") & " - " & N2Z("s.fsl" & Format(i, "00"), "0")
         Next
-        arrSQL = "SELECT k.kmdm" & AppendColName("AcctCode")
+        sSQL = "SELECT k.kmdm" & AppendColName("AcctCode")
         For i = 1 To 4
-            arrSQL &= vbCrLf & ",''"
+            sSQL &= vbCrLf & ",''"
             Select Case i
                 Case 1
-                    arrSQL &= vbCrLf & AppendColName("AcctProjTypeCode1")
+                    sSQL &= vbCrLf & AppendColName("AcctProjTypeCode1")
                 Case 2
-                    arrSQL &= vbCrLf & AppendColName("AcctProjTypeCode2")
+                    sSQL &= vbCrLf & AppendColName("AcctProjTypeCode2")
                 Case 3
-                    arrSQL &= vbCrLf & AppendColName("AcctProjTypeCode3")
+                    sSQL &= vbCrLf & AppendColName("AcctProjTypeCode3")
                 Case 4
-                    arrSQL &= vbCrLf & AppendColName("AcctProjTypeCode4")
+                    sSQL &= vbCrLf & AppendColName("AcctProjTypeCode4")
             End Select
         Next
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
@@ -1025,95 +1025,95 @@ L0:
             ' This is the opening balance at BegPeriod. It is ncye signed by jhd, plus jlje minus
             ' dlje, plus every earlier month's jfe minus dfe, all multiplied by the NG_DC sign of
             ' the account.
-            arrSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * decode(h.jhd,'1',1,-1) + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
-            arrSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * decode(s.sf,1,1,-1)  + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
+            sSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * decode(h.jhd,'1',1,-1) + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
+            sSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * decode(s.sf,1,1,-1)  + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
         Else
-            arrSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"h.jhd='1'", "1", "-1"}) & " + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
-            arrSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"s.sf=1", "1", "-1"}) & " + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
+            sSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"h.jhd='1'", "1", "-1"}) & " + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
+            sSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"s.sf=1", "1", "-1"}) & " + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
         End If
-        arrSQL &= vbCrLf & " from "
+        sSQL &= vbCrLf & " from "
         ' The inner join drops any km row with no hz row. The left join keeps accounts that have
         ' no slhz row, and N2Z turns their quantities into 0.
-        arrSQL &= vbCrLf & " (" & fn_TBName("km", "k")
-        arrSQL &= vbCrLf & " inner join " & fn_TBName("hz", "h") & " on k.kmdm=h.kmdm"
-        arrSQL &= vbCrLf & ") left join " & fn_TBName("slhz", "s") & " on k.kmdm=s.kmdm"
+        sSQL &= vbCrLf & " (" & fn_TBName("km", "k")
+        sSQL &= vbCrLf & " inner join " & fn_TBName("hz", "h") & " on k.kmdm=h.kmdm"
+        sSQL &= vbCrLf & ") left join " & fn_TBName("slhz", "s") & " on k.kmdm=s.kmdm"
 
 
         '----数量往来核算--------------------------------------'
-        arrSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
+        sSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
         ' Later UNION ALL branches take their column names from the first SELECT. Position is
         ' therefore what matters. Column 2 takes dqh+dwdm, 3 a person code, 4 a bmry or dm value,
         ' and 5 a dm from z_proj.
-        arrSQL &= vbCrLf & " SELECT k.kmdm"
+        sSQL &= vbCrLf & " SELECT k.kmdm"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-            arrSQL &= vbCrLf & ",d.dqh||d.dwdm"
+            sSQL &= vbCrLf & ",d.dqh||d.dwdm"
         Else
-            arrSQL &= vbCrLf & ",d.dqh+d.dwdm"
+            sSQL &= vbCrLf & ",d.dqh+d.dwdm"
         End If
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",d.bmry"
-        arrSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",d.bmry"
+        sSQL &= vbCrLf & ",''"
 
-        arrSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
+        sSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL &= vbCrLf & ",0"
+            sSQL &= vbCrLf & ",0"
         Else
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
+                sSQL &= vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
             Else
-                arrSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
+                sSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
             End If
         End If
 
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_dwwl", "d")
-        arrSQL &= vbCrLf & "," & fn_TBName("km", "k")
+        sSQL &= vbCrLf & " from " & fn_TBName("z_dwwl", "d")
+        sSQL &= vbCrLf & "," & fn_TBName("km", "k")
         ' The kmxz and bm filters split the accounts among the four detail branches. Codes 3 and 5
         ' go to z_dwwl, code 6 to z_grwl, the rest with bm=1 to bmhz, and the rest with bm not 1
         ' or null to z_proj. No account is summed in two of them.
-        arrSQL &= vbCrLf & " where (k.kmxz='3' or k.kmxz='5')"
+        sSQL &= vbCrLf & " where (k.kmxz='3' or k.kmxz='5')"
         ' Only months before the opening period count. With BegPeriod = 4, the rows for months 1
         ' to 3 are summed.
-        arrSQL &= vbCrLf & " and d.mon < " & CurrentRowItem.BegPeriod
-        arrSQL &= vbCrLf & " and k.kmdm=d.kmdm"
-        arrSQL &= vbCrLf & " group by k.kmdm,d.dqh,d.dwdm,d.bmry"
+        sSQL &= vbCrLf & " and d.mon < " & CurrentRowItem.BegPeriod
+        sSQL &= vbCrLf & " and k.kmdm=d.kmdm"
+        sSQL &= vbCrLf & " group by k.kmdm,d.dqh,d.dwdm,d.bmry"
 
         '----数量个人核算--------------------------------------'
-        arrSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
-        arrSQL &= vbCrLf & " SELECT k.kmdm"
+        sSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
+        sSQL &= vbCrLf & " SELECT k.kmdm"
 
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",d.xm"
-        arrSQL &= vbCrLf & ",e.bmry"
-        arrSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",d.xm"
+        sSQL &= vbCrLf & ",e.bmry"
+        sSQL &= vbCrLf & ",''"
 
-        arrSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
+        sSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL &= vbCrLf & ",0"
+            sSQL &= vbCrLf & ",0"
         Else
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
+                sSQL &= vbCrLf & ",sum(decode(d.j,null,1, -1) * d.sl)"
             Else
-                arrSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
+                sSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
             End If
 
 
         End If
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_grwl", "d")
-        arrSQL &= vbCrLf & "," & fn_TBName("km", "k")
-        arrSQL &= vbCrLf & "," & fn_TBName("z_gr", "e")
-        arrSQL &= vbCrLf & " where k.kmxz='6'"
-        arrSQL &= vbCrLf & " and d.mon < " & CurrentRowItem.BegPeriod
-        arrSQL &= vbCrLf & " and k.kmdm=d.kmdm"
-        arrSQL &= vbCrLf & " and d.xm=e.dm"
-        arrSQL &= vbCrLf & " group by k.kmdm,d.xm,e.bmry"
+        sSQL &= vbCrLf & " from " & fn_TBName("z_grwl", "d")
+        sSQL &= vbCrLf & "," & fn_TBName("km", "k")
+        sSQL &= vbCrLf & "," & fn_TBName("z_gr", "e")
+        sSQL &= vbCrLf & " where k.kmxz='6'"
+        sSQL &= vbCrLf & " and d.mon < " & CurrentRowItem.BegPeriod
+        sSQL &= vbCrLf & " and k.kmdm=d.kmdm"
+        sSQL &= vbCrLf & " and d.xm=e.dm"
+        sSQL &= vbCrLf & " group by k.kmdm,d.xm,e.bmry"
 
         '----自定义核算,项目核算--------------------------------------'
-        arrSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
-        arrSQL &= vbCrLf & " SELECT d.kmdm"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",d.dm"
-        arrSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
+        sSQL &= vbCrLf & " SELECT d.kmdm"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",d.dm"
+        sSQL &= vbCrLf & ",''"
 
         sJJE1 = ""
         sSL1 = ""
@@ -1123,68 +1123,68 @@ L0:
         Next
 
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-            arrSQL &= vbCrLf & ",(" & N2Z("d.ncye", "0") & " * decode(d.jhd,'1',1,-1) + " & N2Z("d.jlje", "0") & " - " & N2Z("d.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & ""
-            arrSQL &= vbCrLf & ",(" & N2Z("d.ncjcsl", "0") & " * decode(k.sf,1,1,-1)  + " & N2Z("d.sljsl", "0") & " - " & N2Z("d.fljsl", "0") & sSL1 & ")"
+            sSQL &= vbCrLf & ",(" & N2Z("d.ncye", "0") & " * decode(d.jhd,'1',1,-1) + " & N2Z("d.jlje", "0") & " - " & N2Z("d.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & ""
+            sSQL &= vbCrLf & ",(" & N2Z("d.ncjcsl", "0") & " * decode(k.sf,1,1,-1)  + " & N2Z("d.sljsl", "0") & " - " & N2Z("d.fljsl", "0") & sSL1 & ")"
         Else
 
-            arrSQL &= vbCrLf & ",(" & N2Z("d.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.jhd='1'", "1", "-1"}) & " + " & N2Z("d.jlje", "0") & " - " & N2Z("d.dlje", "0") & sJJE1 & ") *" & NG_DC("k")
-            arrSQL &= vbCrLf & ",(" & N2Z("d.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.sf=1", "1", "-1"}) & " + " & N2Z("d.sljsl", "0") & " - " & N2Z("d.fljsl", "0") & sSL1 & ")"
+            sSQL &= vbCrLf & ",(" & N2Z("d.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.jhd='1'", "1", "-1"}) & " + " & N2Z("d.jlje", "0") & " - " & N2Z("d.dlje", "0") & sJJE1 & ") *" & NG_DC("k")
+            sSQL &= vbCrLf & ",(" & N2Z("d.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"k.sf=1", "1", "-1"}) & " + " & N2Z("d.sljsl", "0") & " - " & N2Z("d.fljsl", "0") & sSL1 & ")"
         End If
-        arrSQL &= vbCrLf & " from " & fn_TBName("bmhz", "d")
-        arrSQL &= vbCrLf & "," & fn_TBName("km", "k")
-        arrSQL &= vbCrLf & " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
-        arrSQL &= vbCrLf & " and k.bm=1"
-        arrSQL &= vbCrLf & " and k.kmdm=d.kmdm"
+        sSQL &= vbCrLf & " from " & fn_TBName("bmhz", "d")
+        sSQL &= vbCrLf & "," & fn_TBName("km", "k")
+        sSQL &= vbCrLf & " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
+        sSQL &= vbCrLf & " and k.bm=1"
+        sSQL &= vbCrLf & " and k.kmdm=d.kmdm"
 
 
         '----部门核算无末级-------------------------------------------
-        arrSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
+        sSQL &= vbCrLf & vbCrLf & " union all" & vbCrLf
 
-        arrSQL &= vbCrLf & " SELECT k.kmdm"
+        sSQL &= vbCrLf & " SELECT k.kmdm"
 
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",''"
-        arrSQL &= vbCrLf & ",d.dm"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",''"
+        sSQL &= vbCrLf & ",d.dm"
 
-        arrSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
+        sSQL &= vbCrLf & ",sum((" & N2Z("d.j", "0") & " - " & N2Z("d.d", "0") & ") * " & NG_DC("k") & ")"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-            arrSQL &= vbCrLf & ",sum(decode(d.j,null,1,-1) * d.sl)"
+            sSQL &= vbCrLf & ",sum(decode(d.j,null,1,-1) * d.sl)"
         Else
-            arrSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
+            sSQL &= vbCrLf & ",sum(" & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"d.j is null", "1", " -1"}) & " * d.sl)"
 
         End If
-        arrSQL &= vbCrLf & " from " & fn_TBName("z_proj", "d")
-        arrSQL &= vbCrLf & "," & fn_TBName("km", "k")
-        arrSQL &= vbCrLf & " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
-        arrSQL &= vbCrLf & " and (k.bm<>1 or k.bm is null)"
+        sSQL &= vbCrLf & " from " & fn_TBName("z_proj", "d")
+        sSQL &= vbCrLf & "," & fn_TBName("km", "k")
+        sSQL &= vbCrLf & " where k.kmxz<>'6' and k.kmxz<>'3' and k.kmxz<>'5'"
+        sSQL &= vbCrLf & " and (k.bm<>1 or k.bm is null)"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
             ' The cut-off is the first day of the opening period. Year 2019 with BegPeriod 4 gives
             ' pzrq < 2019-04-01.
-            arrSQL &= vbCrLf & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "','yyyy-mm-dd')"
+            sSQL &= vbCrLf & " and d.pzrq < TO_DATE('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "','yyyy-mm-dd')"
         ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL &= vbCrLf & " and d.pzrq < CDate('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "')"
+            sSQL &= vbCrLf & " and d.pzrq < CDate('" & Format(DateSerial(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1), "yyyy-MM-dd") & "')"
         Else
-            arrSQL &= vbCrLf & " and d.pzrq < '" & GetBegDate(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1) & "'"
+            sSQL &= vbCrLf & " and d.pzrq < '" & GetBegDate(CurrentRowItem.Year, CurrentRowItem.BegPeriod, 1) & "'"
         End If
 
-        arrSQL &= vbCrLf & " and k.kmdm=d.kmdm"
-        arrSQL &= vbCrLf & " group by k.kmdm,d.dm"
+        sSQL &= vbCrLf & " and k.kmdm=d.kmdm"
+        sSQL &= vbCrLf & " group by k.kmdm,d.dm"
 
-        arrSQL &= vbCrLf & vbCrLf & " Order By 1"
+        sSQL &= vbCrLf & vbCrLf & " Order By 1"
 
         ' This completes the sort as "Order By 1,2,3,4,5", that is the account code and then the
         ' four code columns.
         For i = 1 To 4
-            arrSQL &= vbCrLf & "," & (i + 1)
+            sSQL &= vbCrLf & "," & (i + 1)
         Next
 
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
     ''' <summary>
     ''' The default is SQL text and may be another column. N2Z("p.proj","x.proj") falls back to
@@ -1199,15 +1199,15 @@ L0:
     ''' movement. The function returns False as soon as one TranData call fails.
     ''' </summary>
     Protected Overrides Function TransferBalanceFull() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         Dim sJJE, sWBJE, sJJEbg, sWBJEbg As String
         Dim sJJE1, sSL1 As String
         Dim i, k As Integer
 
         For i = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
 
-            arrSQL = "SELECT k.kmdm " & AppendColName("Code")
-            arrSQL &= vbCrLf & "," & i & AppendColName("IntPeriod")
+            sSQL = "SELECT k.kmdm " & AppendColName("Code")
+            sSQL &= vbCrLf & "," & i & AppendColName("IntPeriod")
 
             sWBJE = ""
             sJJE = ""
@@ -1230,27 +1230,27 @@ L0:
             sWBJE = N2Z("s.fsl" & Format(i, "00"), "0")
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
 
-                arrSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * decode(h.jhd,'1',1,-1) + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
-                arrSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * decode(s.sf,1,1,-1)  + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
+                sSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * decode(h.jhd,'1',1,-1) + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
+                sSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * decode(s.sf,1,1,-1)  + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
 
             Else
-                arrSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"h.jhd='1'", "1", "-1"}) & " + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
-                arrSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"s.sf=1", "1", "-1"}) & " + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
+                sSQL &= vbCrLf & ",(" & N2Z("h.ncye", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"h.jhd='1'", "1", "-1"}) & " + " & N2Z("h.jlje", "0") & " - " & N2Z("h.dlje", "0") & sJJE1 & ") *" & NG_DC("k") & AppendColName("BegBal")
+                sSQL &= vbCrLf & ",(" & N2Z("s.ncjcsl", "0") & " * " & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"s.sf=1", "1", "-1"}) & " + " & N2Z("s.sljsl", "0") & " - " & N2Z("s.fljsl", "0") & sSL1 & ")" & AppendColName("BegQty")
 
             End If
-            arrSQL &= vbCrLf & "," & sJJEbg & AppendColName("DebitBal")
-            arrSQL &= vbCrLf & "," & sJJE & AppendColName("CreditBal")
-            arrSQL &= vbCrLf & "," & sWBJEbg & AppendColName("DebitQty")
-            arrSQL &= vbCrLf & "," & sWBJE & AppendColName("CreditQty")
+            sSQL &= vbCrLf & "," & sJJEbg & AppendColName("DebitBal")
+            sSQL &= vbCrLf & "," & sJJE & AppendColName("CreditBal")
+            sSQL &= vbCrLf & "," & sWBJEbg & AppendColName("DebitQty")
+            sSQL &= vbCrLf & "," & sWBJE & AppendColName("CreditQty")
 
-            arrSQL &= vbCrLf & " from "
-            arrSQL &= vbCrLf & " (" & fn_TBName("km", "k")
-            arrSQL &= vbCrLf & " inner join " & fn_TBName("hz", "h") & " on k.kmdm=h.kmdm"
-            arrSQL &= vbCrLf & ") left join " & fn_TBName("slhz", "s") & " on k.kmdm=s.kmdm"
+            sSQL &= vbCrLf & " from "
+            sSQL &= vbCrLf & " (" & fn_TBName("km", "k")
+            sSQL &= vbCrLf & " inner join " & fn_TBName("hz", "h") & " on k.kmdm=h.kmdm"
+            sSQL &= vbCrLf & ") left join " & fn_TBName("slhz", "s") & " on k.kmdm=s.kmdm"
 
-            arrSQL &= vbCrLf & vbCrLf & " Order By 1"
+            sSQL &= vbCrLf & vbCrLf & " Order By 1"
 
-            If Not Me.CurrentTransfer.TranData(arrSQL) Then Return False
+            If Not Me.CurrentTransfer.TranData(sSQL) Then Return False
         Next
         Return True
     End Function
@@ -1262,126 +1262,126 @@ L0:
         Dim iPZType As Integer
         '----凭证表ment--'
         Dim iPeriod As Integer
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         ' The type mode is read once and applies to every period block.
         iPZType = NG_PZTypeID() '----判断凭证分类方式
 
-        arrSQL = ""
+        sSQL = ""
         For iPeriod = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
 
             ' UNION ALL goes only between period blocks, so the first block starts the statement.
             If iPeriod > CurrentRowItem.BegPeriod Then
-                arrSQL &= vbCrLf & vbCrLf & " UNION ALL " & vbCrLf
+                sSQL &= vbCrLf & vbCrLf & " UNION ALL " & vbCrLf
             End If
 
-            arrSQL &= vbCrLf & " Select NULL" & AppendColName("Flag")
-            arrSQL &= vbCrLf & ",p.pzrq" & AppendColName("MakeDate")
+            sSQL &= vbCrLf & " Select NULL" & AppendColName("Flag")
+            sSQL &= vbCrLf & ",p.pzrq" & AppendColName("MakeDate")
             ' The period is written in as a literal, so each block's rows carry the number of the
             ' table they came from.
-            arrSQL &= vbCrLf & "," & iPeriod & AppendColName("IntPeriod")
+            sSQL &= vbCrLf & "," & iPeriod & AppendColName("IntPeriod")
             ' Access rows carry an empty voucher type, no z_pzxm join, and 0 in place of x.id.
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
 
-                arrSQL &= vbCrLf & ",''"
+                sSQL &= vbCrLf & ",''"
             Else
                 ' Mode 5 takes the type name from pzlxzdy by dm. Oracle reads it through the
                 ' outer-joined alias t, and the other types use a subquery.
                 If (iPZType <> 5) Then
-                    arrSQL &= vbCrLf & "," & NG_PZType(iPZType)
+                    sSQL &= vbCrLf & "," & NG_PZType(iPZType)
                 Else
                     If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                        arrSQL &= vbCrLf & ",t.mc"
+                        sSQL &= vbCrLf & ",t.mc"
                     Else
-                        arrSQL &= vbCrLf & ",(select mc from " & fn_TBName("pzlxzdy") & " where dm=p.pzlx)"
+                        sSQL &= vbCrLf & ",(select mc from " & fn_TBName("pzlxzdy") & " where dm=p.pzlx)"
                     End If
                 End If
             End If
 
             '----凭证字---------------------'
-            arrSQL &= vbCrLf & AppendColName("VchGroup")
-            arrSQL &= vbCrLf & " ,p.pzh" & AppendColName("GroupNum")
-            arrSQL &= vbCrLf & " ,p.fj" & AppendColName("AttachmentCount")
+            sSQL &= vbCrLf & AppendColName("VchGroup")
+            sSQL &= vbCrLf & " ,p.pzh" & AppendColName("GroupNum")
+            sSQL &= vbCrLf & " ,p.fj" & AppendColName("AttachmentCount")
             '----会计科目代码复合字段变换（include科目关联项目信息）-------------------'
-            arrSQL &= vbCrLf & " ,p.kmdm" & AppendColName("AcctCode")
+            sSQL &= vbCrLf & " ,p.kmdm" & AppendColName("AcctCode")
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & " ,p.dqh || p.dwdm"
+                sSQL &= vbCrLf & " ,p.dqh || p.dwdm"
             Else
-                arrSQL &= vbCrLf & " ,p.dqh + p.dwdm"
+                sSQL &= vbCrLf & " ,p.dqh + p.dwdm"
             End If
-            arrSQL &= vbCrLf & AppendColName("ProjCode1")
-            arrSQL &= vbCrLf & " ,p.lxr" & AppendColName("ProjCode2")
-            arrSQL &= vbCrLf & " ,p.bmry" & AppendColName("ProjCode3")
+            sSQL &= vbCrLf & AppendColName("ProjCode1")
+            sSQL &= vbCrLf & " ,p.lxr" & AppendColName("ProjCode2")
+            sSQL &= vbCrLf & " ,p.bmry" & AppendColName("ProjCode3")
 
             If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.MSAccess Then
-                arrSQL &= vbCrLf & " ," & N2Z("p.proj", "x.proj")
+                sSQL &= vbCrLf & " ," & N2Z("p.proj", "x.proj")
             Else
-                arrSQL &= vbCrLf & " ,p.proj"
+                sSQL &= vbCrLf & " ,p.proj"
             End If
-            arrSQL &= vbCrLf & AppendColName("ProjCode4")
+            sSQL &= vbCrLf & AppendColName("ProjCode4")
 
-            arrSQL &= vbCrLf & " ,p.zy" & AppendColName("Summary")
+            sSQL &= vbCrLf & " ,p.zy" & AppendColName("Summary")
 
             If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.MSAccess Then
                 ' Amounts come from z_pzxm when that row has them, and fall back to the z_pz row
                 ' otherwise. For ProjCode4 it is the other way round: p.proj comes first and
                 ' x.proj is the fallback.
-                arrSQL &= vbCrLf & " ," & N2Z("x.j", "p.j") & AppendColName("DebitBal")
-                arrSQL &= vbCrLf & " ," & N2Z("x.d", "p.d") & AppendColName("CreditBal")
+                sSQL &= vbCrLf & " ," & N2Z("x.j", "p.j") & AppendColName("DebitBal")
+                sSQL &= vbCrLf & " ," & N2Z("x.d", "p.d") & AppendColName("CreditBal")
                 If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
                     ' Quantity goes only to the side whose amount is present. A line with a null
                     ' p.j reports 0 as DebitQty.
-                    arrSQL &= vbCrLf & " ,decode(p.j,null,0,p.sl)" & AppendColName("DebitQty")
-                    arrSQL &= vbCrLf & " ,decode(p.d,null,0,p.sl)" & AppendColName("CreditQty")
+                    sSQL &= vbCrLf & " ,decode(p.j,null,0,p.sl)" & AppendColName("DebitQty")
+                    sSQL &= vbCrLf & " ,decode(p.d,null,0,p.sl)" & AppendColName("CreditQty")
                 Else
-                    arrSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.j is null", "0", "p.sl"}) & AppendColName("DebitQty")
-                    arrSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.d is null", "0", "p.sl"}) & AppendColName("CreditQty")
+                    sSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.j is null", "0", "p.sl"}) & AppendColName("DebitQty")
+                    sSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.d is null", "0", "p.sl"}) & AppendColName("CreditQty")
 
                 End If
             Else
 
-                arrSQL &= vbCrLf & " ,p.j" & AppendColName("DebitBal")
-                arrSQL &= vbCrLf & " ,p.d" & AppendColName("CreditBal")
-                arrSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.j is null", "0", "p.sl"}) & AppendColName("DebitQty")
-                arrSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.d is null", "0", "p.sl"}) & AppendColName("CreditQty")
+                sSQL &= vbCrLf & " ,p.j" & AppendColName("DebitBal")
+                sSQL &= vbCrLf & " ,p.d" & AppendColName("CreditBal")
+                sSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.j is null", "0", "p.sl"}) & AppendColName("DebitQty")
+                sSQL &= vbCrLf & " ," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"p.d is null", "0", "p.sl"}) & AppendColName("CreditQty")
 
 
             End If
             '----取制单人名称----*'
-            arrSQL &= vbCrLf & " ,p.zdy" & AppendColName("MakeUser")
+            sSQL &= vbCrLf & " ,p.zdy" & AppendColName("MakeUser")
             '----取凭证行id-------------------------'
-            arrSQL &= vbCrLf & " ,p.id"
+            sSQL &= vbCrLf & " ,p.id"
             '则取@凭证行信息表id----------------*'
             If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.MSAccess Then
-                arrSQL &= vbCrLf & " ,x.id"
+                sSQL &= vbCrLf & " ,x.id"
             Else
-                arrSQL &= vbCrLf & " ,0"
+                sSQL &= vbCrLf & " ,0"
             End If
 
 
             ' Each period has its own table, z_pz01 to z_pz12. The constant period number written
             ' into IntPeriod is therefore the only thing that tells the unioned blocks apart.
-            arrSQL &= vbCrLf & " From " & fn_TBName("z_pz" & Format(iPeriod, "00"), "p")
+            sSQL &= vbCrLf & " From " & fn_TBName("z_pz" & Format(iPeriod, "00"), "p")
 
             If CurrentRowItem.ExpPara("DBType") <> DataProvider.DbCate.MSAccess Then
                 If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                    arrSQL &= vbCrLf & "," & fn_TBName("z_pzxm", "x")
-                    arrSQL &= vbCrLf & "," & fn_TBName("pzlxzdy", "t")
-                    arrSQL &= vbCrLf & " where p.pzh=x.pzh(+)"
-                    arrSQL &= vbCrLf & " and p.pzlx=x.pzlx(+)"
-                    arrSQL &= vbCrLf & " and p.id2=x.id2(+)"
+                    sSQL &= vbCrLf & "," & fn_TBName("z_pzxm", "x")
+                    sSQL &= vbCrLf & "," & fn_TBName("pzlxzdy", "t")
+                    sSQL &= vbCrLf & " where p.pzh=x.pzh(+)"
+                    sSQL &= vbCrLf & " and p.pzlx=x.pzlx(+)"
+                    sSQL &= vbCrLf & " and p.id2=x.id2(+)"
                     ' With Oracle's (+) syntax the period filter has to carry (+) too. A plain
                     ' x.mon = n here would drop every p row that has no z_pzxm match.
-                    arrSQL &= vbCrLf & " and x.mon(+)=" & iPeriod
-                    arrSQL &= vbCrLf & " and p.pzlx=t.dm(+)"
+                    sSQL &= vbCrLf & " and x.mon(+)=" & iPeriod
+                    sSQL &= vbCrLf & " and p.pzlx=t.dm(+)"
                 Else
 
-                    arrSQL &= vbCrLf & " left join " & fn_TBName("z_pzxm", "x")
-                    arrSQL &= vbCrLf & " on p.pzh=x.pzh"
-                    arrSQL &= vbCrLf & " and p.pzlx=x.pzlx"
-                    arrSQL &= vbCrLf & " and p.id2=x.id2"
+                    sSQL &= vbCrLf & " left join " & fn_TBName("z_pzxm", "x")
+                    sSQL &= vbCrLf & " on p.pzh=x.pzh"
+                    sSQL &= vbCrLf & " and p.pzlx=x.pzlx"
+                    sSQL &= vbCrLf & " and p.id2=x.id2"
                     ' The period test sits in the ON clause rather than a WHERE. This way p rows
                     ' with no z_pzxm match are still returned.
-                    arrSQL &= vbCrLf & " and x.mon=" & iPeriod
+                    sSQL &= vbCrLf & " and x.mon=" & iPeriod
                 End If
             End If
         Next
@@ -1389,12 +1389,12 @@ L0:
         ' Columns are counted by position: 2 is MakeDate, 4 the voucher type, 5 GroupNum, 18 p.id
         ' and 19 x.id. Lines are sorted by date, type and number, then by the two ids in
         ' descending order.
-        arrSQL &= vbCrLf & " order by 2,4,5,18 desc,19 desc"
+        sSQL &= vbCrLf & " order by 2,4,5,18 desc,19 desc"
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
 
 #End Region
@@ -1402,126 +1402,126 @@ L0:
 #Region "转入 存货资料"
 
     Protected Overrides Function TransferICCate() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
 
         ' Each inventory transfer first checks that its table exists. When it does not, an empty
         ' query is sent.
         If Me.fn_Check(fn_TBName("kc_chlb"), "*") Then
-            arrSQL = "SELECT dm" & AppendColName("ICCode")
-            arrSQL &= vbCrLf & ",mc" & AppendColName("ICName")
-            arrSQL &= vbCrLf & ",''" & AppendColName("ICParent")
-            arrSQL &= vbCrLf & ",1" & AppendColName("ICLevel")
-            arrSQL &= vbCrLf & ",1" & AppendColName("ICIsDetail")
-            arrSQL &= vbCrLf & " From " & fn_TBName("kc_chlb")
-            arrSQL &= vbCrLf & " Order by dm"
+            sSQL = "SELECT dm" & AppendColName("ICCode")
+            sSQL &= vbCrLf & ",mc" & AppendColName("ICName")
+            sSQL &= vbCrLf & ",''" & AppendColName("ICParent")
+            sSQL &= vbCrLf & ",1" & AppendColName("ICLevel")
+            sSQL &= vbCrLf & ",1" & AppendColName("ICIsDetail")
+            sSQL &= vbCrLf & " From " & fn_TBName("kc_chlb")
+            sSQL &= vbCrLf & " Order by dm"
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
 
     Protected Overrides Function TransferICType() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         If Me.fn_Check(fn_TBName("kc_chlb"), "*") Then
 
-            arrSQL = "SELECT dm" & AppendColName("ICTypeCode")
-            arrSQL &= vbCrLf & ",mc" & AppendColName("ICTypeName")
-            arrSQL &= vbCrLf & " From " & fn_TBName("kc_chlb")
-            arrSQL &= vbCrLf & " Order by dm"
+            sSQL = "SELECT dm" & AppendColName("ICTypeCode")
+            sSQL &= vbCrLf & ",mc" & AppendColName("ICTypeName")
+            sSQL &= vbCrLf & " From " & fn_TBName("kc_chlb")
+            sSQL &= vbCrLf & " Order by dm"
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
     End Function
 
     Protected Overrides Function TransferICItem() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
 
         If Me.fn_Check(fn_TBName("kc_dm"), "*") Then
-            arrSQL = "SELECT dm" & AppendColName("ICItemCode")
-            arrSQL &= vbCrLf & ",mc" & AppendColName("ICItemName")
-            arrSQL &= vbCrLf & ",chlb" & AppendColName("ICCateCode")
+            sSQL = "SELECT dm" & AppendColName("ICItemCode")
+            sSQL &= vbCrLf & ",mc" & AppendColName("ICItemName")
+            sSQL &= vbCrLf & ",chlb" & AppendColName("ICCateCode")
             ' Category and type are both taken from chlb, because TransferICCate and
             ' TransferICType list the same kc_chlb codes.
-            arrSQL &= vbCrLf & ",chlb" & AppendColName("ICTypeCode")
-            arrSQL &= vbCrLf & ",gg" & AppendColName("ICItemModel")
-            arrSQL &= vbCrLf & ",dw" & AppendColName("ICItemUnit")
-            arrSQL &= vbCrLf & ",dj_j" & AppendColName("PlanPrice")
-            arrSQL &= vbCrLf & ",0" & AppendColName("SalePrice")
-            arrSQL &= vbCrLf & ",0" & AppendColName("BuyPrice")
+            sSQL &= vbCrLf & ",chlb" & AppendColName("ICTypeCode")
+            sSQL &= vbCrLf & ",gg" & AppendColName("ICItemModel")
+            sSQL &= vbCrLf & ",dw" & AppendColName("ICItemUnit")
+            sSQL &= vbCrLf & ",dj_j" & AppendColName("PlanPrice")
+            sSQL &= vbCrLf & ",0" & AppendColName("SalePrice")
+            sSQL &= vbCrLf & ",0" & AppendColName("BuyPrice")
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
                 ' PriceFlag maps ffid 1 to 1, 2 to 3, 4 to 2, 5 to 4 and 7 to 6. Any other ffid
                 ' gives 2.
-                arrSQL &= vbCrLf & ",decode(ffid,1,1,2,3,4,2,5,4,7,6,2)"
+                sSQL &= vbCrLf & ",decode(ffid,1,1,2,3,4,2,5,4,7,6,2)"
             Else
-                arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"ffid = 1", "1", "ffid = 2", "3", "ffid = 4", "2", "ffid = 5", "4", "ffid = 7", "6", "2"})
+                sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"ffid = 1", "1", "ffid = 2", "3", "ffid = 4", "2", "ffid = 5", "4", "ffid = 7", "6", "2"})
             End If
-            arrSQL &= vbCrLf & AppendColName("PriceFlag")
-            arrSQL &= vbCrLf & " FROM " & fn_TBName("kc_dm")
-            arrSQL &= vbCrLf & " where ckdm='00'"
-            arrSQL &= vbCrLf & " and islb=0 "
-            arrSQL &= vbCrLf & " Order by dm "
+            sSQL &= vbCrLf & AppendColName("PriceFlag")
+            sSQL &= vbCrLf & " FROM " & fn_TBName("kc_dm")
+            sSQL &= vbCrLf & " where ckdm='00'"
+            sSQL &= vbCrLf & " and islb=0 "
+            sSQL &= vbCrLf & " Order by dm "
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
 
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
 
     End Function
 
     Protected Overrides Function TransferICStock() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         If Me.fn_Check(fn_TBName("kc_ck"), "*") Then
-            arrSQL = "SELECT dm" & AppendColName("ICStockCode")
-            arrSQL &= vbCrLf & ",mc" & AppendColName("ICStockName")
-            arrSQL &= vbCrLf & " FROM " & fn_TBName("kc_ck")
+            sSQL = "SELECT dm" & AppendColName("ICStockCode")
+            sSQL &= vbCrLf & ",mc" & AppendColName("ICStockName")
+            sSQL &= vbCrLf & " FROM " & fn_TBName("kc_ck")
             ' The '00' code that the item and balance queries require for ckdm is left out of the
             ' stock list.
-            arrSQL &= vbCrLf & " Where dm<>'00' "
-            arrSQL &= vbCrLf & " Order by dm"
+            sSQL &= vbCrLf & " Where dm<>'00' "
+            sSQL &= vbCrLf & " Order by dm"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
     Protected Overrides Function TransferICBussType() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
 
         If Me.fn_Check(fn_TBName("kc_yt"), "*") Then
 
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL = "Select '01' || dm"
+                sSQL = "Select '01' || dm"
             Else
                 ' The prefix keeps codes from kc_ly ('01' plus dm, flag 0) and kc_yt ('02' plus
                 ' dm, flag 1) apart, even when both tables use the same dm.
-                arrSQL = "Select '01' + dm"
+                sSQL = "Select '01' + dm"
             End If
-            arrSQL &= vbCrLf & AppendColName("ICBussCode")
-            arrSQL &= vbCrLf & ",mc" & AppendColName("ICBussName")
-            arrSQL &= vbCrLf & ",0" & AppendColName("ICBussTypeFlag")
-            arrSQL &= vbCrLf & " from " & fn_TBName("kc_ly")
+            sSQL &= vbCrLf & AppendColName("ICBussCode")
+            sSQL &= vbCrLf & ",mc" & AppendColName("ICBussName")
+            sSQL &= vbCrLf & ",0" & AppendColName("ICBussTypeFlag")
+            sSQL &= vbCrLf & " from " & fn_TBName("kc_ly")
 
-            arrSQL &= vbCrLf & " union all"
+            sSQL &= vbCrLf & " union all"
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & " Select '02' || dm"
+                sSQL &= vbCrLf & " Select '02' || dm"
             Else
-                arrSQL &= vbCrLf & " Select '02' + dm"
+                sSQL &= vbCrLf & " Select '02' + dm"
             End If
-            arrSQL &= vbCrLf & ",mc"
-            arrSQL &= vbCrLf & ",1"
-            arrSQL &= vbCrLf & " from " & fn_TBName("kc_yt")
+            sSQL &= vbCrLf & ",mc"
+            sSQL &= vbCrLf & ",1"
+            sSQL &= vbCrLf & " from " & fn_TBName("kc_yt")
 
-            arrSQL &= vbCrLf & " order by 1"
+            sSQL &= vbCrLf & " order by 1"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
 
     End Function
@@ -1532,13 +1532,13 @@ L0:
     ''' </summary>
     Protected Overrides Function TransferICBal() As Boolean
         '-----存货余额--------------------------'
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         Dim i, k As Integer
 
         If Me.fn_Check(fn_TBName("kc_dm"), "*") Then
             For k = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
                 If k > CurrentRowItem.BegPeriod Then
-                    arrSQL &= vbCrLf & vbCrLf & " union all " & vbCrLf
+                    sSQL &= vbCrLf & vbCrLf & " union all " & vbCrLf
                 End If
                 Dim sSL1, sJJE1, sJJE As String
                 ' The inventory columns are numbered without padding (ssl1, jje1), unlike the
@@ -1584,137 +1584,137 @@ L0:
 
                 ' This period's receipt and issue columns are returned as stored, so a null stays
                 ' null. The closing figures wrap the same columns in N2Z and treat null as 0.
-                arrSQL &= vbCrLf & "SELECT " & k & AppendColName("ICBalPeriod")
-                arrSQL &= vbCrLf & ",dm" & AppendColName("ICItemCode")
+                sSQL &= vbCrLf & "SELECT " & k & AppendColName("ICBalPeriod")
+                sSQL &= vbCrLf & ",dm" & AppendColName("ICItemCode")
 
                 '----起初数量-----------------------------------------'
-                arrSQL &= vbCrLf & "" & vbCrLf & "," & sSL1 & AppendColName("ICBegQty")
+                sSQL &= vbCrLf & "" & vbCrLf & "," & sSL1 & AppendColName("ICBegQty")
                 '----起初金额-----------------------------------------'
-                arrSQL &= vbCrLf & "" & vbCrLf & "," & sJJE1 & AppendColName("ICBegBal")
+                sSQL &= vbCrLf & "" & vbCrLf & "," & sJJE1 & AppendColName("ICBegBal")
                 '----------累计数量-----------------------------------------'
-                arrSQL &= vbCrLf & ",0" & AppendColName("ICSumRecQty")
+                sSQL &= vbCrLf & ",0" & AppendColName("ICSumRecQty")
                 '----------累计金额-----------------------------------------'
-                arrSQL &= vbCrLf & ",0" & AppendColName("ICSumRecBal")
+                sSQL &= vbCrLf & ",0" & AppendColName("ICSumRecBal")
                 '----------累计数量-----------------------------------------'
-                arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendQty")
+                sSQL &= vbCrLf & ",0" & AppendColName("ICSumSendQty")
                 '----------累计金额-----------------------------------------'
-                arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendBal")
+                sSQL &= vbCrLf & ",0" & AppendColName("ICSumSendBal")
 
                 '----本期数量-----------------------------------------'
-                arrSQL &= vbCrLf & "" & vbCrLf & ",ssl" & k & AppendColName("ICRecQty")
+                sSQL &= vbCrLf & "" & vbCrLf & ",ssl" & k & AppendColName("ICRecQty")
                 '----本期金额-----------------------------------------'
-                arrSQL &= vbCrLf & ",jje" & k & AppendColName("ICRecBal")
+                sSQL &= vbCrLf & ",jje" & k & AppendColName("ICRecBal")
                 '----------本期数量-----------------------------------------'
-                arrSQL &= vbCrLf & ",fsl" & k & AppendColName("ICSendQty")
+                sSQL &= vbCrLf & ",fsl" & k & AppendColName("ICSendQty")
                 '----本期金额-----------------------------------------'
-                arrSQL &= vbCrLf & ",dje" & k & AppendColName("ICSendBal")
+                sSQL &= vbCrLf & ",dje" & k & AppendColName("ICSendBal")
                 '----结存数量-----------------------------------------'
-                arrSQL &= vbCrLf & "" & vbCrLf & "," & sSL1 & "+" & N2Z("ssl" & k, "0") & "-" & N2Z("fsl" & k, "0") & AppendColName("ICEndQty")
+                sSQL &= vbCrLf & "" & vbCrLf & "," & sSL1 & "+" & N2Z("ssl" & k, "0") & "-" & N2Z("fsl" & k, "0") & AppendColName("ICEndQty")
                 '----结存金额-----------------------------------------'
-                arrSQL &= vbCrLf & "" & vbCrLf & "," & sJJE1 & "+" & N2Z("jje" & k, "0") & "-" & N2Z("dje" & k, "0") & AppendColName("ICEndBal")
+                sSQL &= vbCrLf & "" & vbCrLf & "," & sJJE1 & "+" & N2Z("jje" & k, "0") & "-" & N2Z("dje" & k, "0") & AppendColName("ICEndBal")
 
                 '----差异金额-----------------------------------------'
                 If Me.CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
                     ' Difference columns are filled only for ffid = 1, and every other ffid
                     ' reports 0. The opening difference is the running amount minus the running
                     ' *_j amount.
-                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & ",0)" & AppendColName("ICBegDiff")
-                    arrSQL &= vbCrLf & ",0" & AppendColName("ICSumRecDiff")
-                    arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ",0)" & AppendColName("ICRecDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ",0)" & AppendColName("ICSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & "),0)" & AppendColName("ICEndDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & ",0)" & AppendColName("ICBegDiff")
+                    sSQL &= vbCrLf & ",0" & AppendColName("ICSumRecDiff")
+                    sSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ",0)" & AppendColName("ICRecDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ",0)" & AppendColName("ICSendDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & ",decode(ffid,1," & sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & "),0)" & AppendColName("ICEndDiff")
                 Else
-                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE}) & AppendColName("ICBegDiff")
-                    arrSQL &= vbCrLf & ",0" & AppendColName("ICSumRecDiff")
-                    arrSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0")}) & AppendColName("ICRecDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0")}) & AppendColName("ICSendDiff")
-                    arrSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ")"}) & AppendColName("ICEndDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE}) & AppendColName("ICBegDiff")
+                    sSQL &= vbCrLf & ",0" & AppendColName("ICSumRecDiff")
+                    sSQL &= vbCrLf & ",0" & AppendColName("ICSumSendDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0")}) & AppendColName("ICRecDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0")}) & AppendColName("ICSendDiff")
+                    sSQL &= vbCrLf & "" & vbCrLf & "," & GetSQLCase(Me.CurrentRowItem.ExpPara("DBType"), New String() {"ffid<>1", "0", sJJE1 & "-" & sJJE & "+(" & N2Z("jje" & k, "0") & "-" & N2Z("jje_j" & k, "0") & ")-(" & N2Z("dje" & k, "0") & "-" & N2Z("dje_j" & k, "0") & ")"}) & AppendColName("ICEndDiff")
 
                 End If
 
                 '----查询数据---------------'
-                arrSQL &= vbCrLf & vbCrLf & " FROM " & fn_TBName("kc_dm")
+                sSQL &= vbCrLf & vbCrLf & " FROM " & fn_TBName("kc_dm")
                 ' The ckdm and islb filters match TransferICItem, so balances cover the same item
                 ' rows.
-                arrSQL &= vbCrLf & " WHERE ckdm='00' "
-                arrSQL &= vbCrLf & " and islb=0"
+                sSQL &= vbCrLf & " WHERE ckdm='00' "
+                sSQL &= vbCrLf & " and islb=0"
 
             Next
             ' The sort is by period, then item code.
-            arrSQL &= vbCrLf & " ORDER BY 1,2"
+            sSQL &= vbCrLf & " ORDER BY 1,2"
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
     Protected Overrides Function TransferICList() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         Dim iPeriod As Integer
 
-        arrSQL = ""
+        sSQL = ""
 
         For iPeriod = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             If iPeriod > CurrentRowItem.BegPeriod Then
-                arrSQL &= vbCrLf & vbCrLf & " union all " & vbCrLf
+                sSQL &= vbCrLf & vbCrLf & " union all " & vbCrLf
             End If
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
                 ' This gives every list line a key inside its own million-wide block. For example,
                 ' period 3 with id 25 gives 3*1000000-25+1 = 2999976. Ids from 1 to 1000000 in
                 ' period p land between (p-1)*1000000+1 and p*1000000, so periods never overlap.
-                arrSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - TO_NUMBER(b.id) + 1"
+                sSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - TO_NUMBER(b.id) + 1"
             ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - CLng(b.id) + 1"
+                sSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - CLng(b.id) + 1"
             Else
-                arrSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - Convert(int,b.id) + 1"
+                sSQL &= vbCrLf & "SELECT " & iPeriod & " * 1000000 - Convert(int,b.id) + 1"
             End If '----明细号-------------'
-            arrSQL &= vbCrLf & AppendColName("ICListID")
+            sSQL &= vbCrLf & AppendColName("ICListID")
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & ",decode(m.pzlx,'1','01'||m.lydm,'02'||m.ytdm)"
+                sSQL &= vbCrLf & ",decode(m.pzlx,'1','01'||m.lydm,'02'||m.ytdm)"
             Else
                 ' This yields the same '01'/'02'-prefixed codes that TransferICBussType produces.
                 ' A list line therefore points at a business type code that exists.
-                arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"m.pzlx='1'", "'01'+m.lydm", "'02'+m.ytdm"})
+                sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"m.pzlx='1'", "'01'+m.lydm", "'02'+m.ytdm"})
             End If
-            arrSQL &= vbCrLf & AppendColName("ICTypeCode")
+            sSQL &= vbCrLf & AppendColName("ICTypeCode")
 
 
             '主表----------------'
-            arrSQL &= vbCrLf & ",m.ckpzh" & AppendColName("ICListNo")
-            arrSQL &= vbCrLf & ",m.pzrq" & AppendColName("ICListDate")
+            sSQL &= vbCrLf & ",m.ckpzh" & AppendColName("ICListNo")
+            sSQL &= vbCrLf & ",m.pzrq" & AppendColName("ICListDate")
             '----出货仓库代码----'
-            arrSQL &= vbCrLf & ",m.ckdm" & AppendColName("ICStockCode")
+            sSQL &= vbCrLf & ",m.ckdm" & AppendColName("ICStockCode")
             '----入货仓库代码----' 
-            arrSQL &= vbCrLf & ",'' " & AppendColName("ICSendStockCode")
+            sSQL &= vbCrLf & ",'' " & AppendColName("ICSendStockCode")
 
             '----收发单位名称--'
-            arrSQL &= vbCrLf & ",c.dwmc" & AppendColName("ICCustomName")
-            arrSQL &= vbCrLf & ",b.dm" & AppendColName("ICItemCode")
+            sSQL &= vbCrLf & ",c.dwmc" & AppendColName("ICCustomName")
+            sSQL &= vbCrLf & ",b.dm" & AppendColName("ICItemCode")
 
             '----存货单价存贮-'
-            arrSQL &= vbCrLf & ",b.dj" & AppendColName("ICPrice")
+            sSQL &= vbCrLf & ",b.dj" & AppendColName("ICPrice")
             '----存货数量存贮-'
-            arrSQL &= vbCrLf & ",b.sl" & AppendColName("ICQty")
+            sSQL &= vbCrLf & ",b.sl" & AppendColName("ICQty")
             '----存货金额存贮-'
-            arrSQL &= vbCrLf & ",b.je" & AppendColName("ICAmount")
+            sSQL &= vbCrLf & ",b.je" & AppendColName("ICAmount")
             '----计算价格存贮-'
-            arrSQL &= vbCrLf & ",b.dj_j" & AppendColName("ICPlanPrice")
+            sSQL &= vbCrLf & ",b.dj_j" & AppendColName("ICPlanPrice")
             '----计算金额存贮-'
-            arrSQL &= vbCrLf & ",b.je_j" & AppendColName("ICPlanAmount")
+            sSQL &= vbCrLf & ",b.je_j" & AppendColName("ICPlanAmount")
             '----摘要存贮-'
-            arrSQL &= vbCrLf & ",m.note" & AppendColName("ICSummary")
+            sSQL &= vbCrLf & ",m.note" & AppendColName("ICSummary")
             '----制单人存贮-'
-            arrSQL &= vbCrLf & ",m.jzy" & AppendColName("ICMaker")
+            sSQL &= vbCrLf & ",m.jzy" & AppendColName("ICMaker")
             '----实际月份存贮-'
-            arrSQL &= vbCrLf & ",m.smon"
+            sSQL &= vbCrLf & ",m.smon"
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
                 ' If any one of these table checks fails for any period, the whole list is
@@ -1722,25 +1722,25 @@ L0:
                 If Me.fn_Check(fn_TBName("kc_dj"), "*") And Me.fn_Check(fn_TBName("kc_mx" & Format(iPeriod, "00"), "b"), "*") And Me.fn_Check(fn_TBName("dwtx", "c"), "*") Then
                     ' Access requires a chain of several joins to be nested in parentheses. The
                     ' same rule explains the bracketed joins in the balance queries.
-                    arrSQL &= vbCrLf & " FROM (" & fn_TBName("kc_dj") & " m"
-                    arrSQL &= vbCrLf & "  inner join " & fn_TBName("kc_mx" & Format(iPeriod, "00"), "b") & " on m.pzlx = b.pzlx and m.pzh = b.pzh"
-                    arrSQL &= vbCrLf & ") left join " & fn_TBName("dwtx", "c") & " on m.dqh = c.dqh and m.dwdm = c.dwdm"
-                    arrSQL &= vbCrLf & " where m.smon = '" & Format(iPeriod, "00") & "'"
+                    sSQL &= vbCrLf & " FROM (" & fn_TBName("kc_dj") & " m"
+                    sSQL &= vbCrLf & "  inner join " & fn_TBName("kc_mx" & Format(iPeriod, "00"), "b") & " on m.pzlx = b.pzlx and m.pzh = b.pzh"
+                    sSQL &= vbCrLf & ") left join " & fn_TBName("dwtx", "c") & " on m.dqh = c.dqh and m.dwdm = c.dwdm"
+                    sSQL &= vbCrLf & " where m.smon = '" & Format(iPeriod, "00") & "'"
                 Else
                     Return Me.CurrentTransfer.TranData("")
                 End If
             Else
                 If (Me.fn_Check(fn_TBName("kc_dj"), "*") And Me.fn_Check(fn_TBName("kc_mx" & Format(iPeriod, "00"), "b"), "*") And Me.fn_Check(fn_TBName("dwtx", "c"), "*")) Then
-                    arrSQL &= vbCrLf & " FROM " & fn_TBName("kc_dj") & " m"
-                    arrSQL &= vbCrLf & " inner join " & fn_TBName("kc_mx" & Format(iPeriod, "00"), "b")
-                    arrSQL &= vbCrLf & " on m.pzlx = b.pzlx and m.pzh = b.pzh "
+                    sSQL &= vbCrLf & " FROM " & fn_TBName("kc_dj") & " m"
+                    sSQL &= vbCrLf & " inner join " & fn_TBName("kc_mx" & Format(iPeriod, "00"), "b")
+                    sSQL &= vbCrLf & " on m.pzlx = b.pzlx and m.pzh = b.pzh "
                     ' Repeating the smon test inside each ON clause keeps it part of the join. The
                     ' Access branch applies it in WHERE instead.
-                    arrSQL &= vbCrLf & " and m.smon = '" & Format(iPeriod, "00") & "'"
-                    arrSQL &= vbCrLf & " left join " & fn_TBName("dwtx", "c")
-                    arrSQL &= vbCrLf & " on m.dqh = c.dqh and m.dwdm = c.dwdm"
-                    arrSQL &= vbCrLf & " and m.smon = '" & Format(iPeriod, "00") & "'"
-                    arrSQL &= vbCrLf & " where m.jzbz=1 "
+                    sSQL &= vbCrLf & " and m.smon = '" & Format(iPeriod, "00") & "'"
+                    sSQL &= vbCrLf & " left join " & fn_TBName("dwtx", "c")
+                    sSQL &= vbCrLf & " on m.dqh = c.dqh and m.dwdm = c.dwdm"
+                    sSQL &= vbCrLf & " and m.smon = '" & Format(iPeriod, "00") & "'"
+                    sSQL &= vbCrLf & " where m.jzbz=1 "
 
                 Else
                     Return Me.CurrentTransfer.TranData("")
@@ -1748,12 +1748,12 @@ L0:
             End If
         Next
         ' Column 16 is m.smon, 3 ICListNo, 2 ICTypeCode and 1 ICListID.
-        arrSQL &= vbCrLf & " Order By 16,3,2,1 "
+        sSQL &= vbCrLf & " Order By 16,3,2,1 "
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
 
     End Function
@@ -1762,8 +1762,8 @@ L0:
     ''' No purchase data is read, and an empty query is sent.
     ''' </summary>
     Protected Overrides Function TransferIC_Buy() As Boolean
-        Dim arrSQL As String = ""
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Dim sSQL As String = ""
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
@@ -1771,8 +1771,8 @@ L0:
     ''' No sales data is read, and an empty query is sent.
     ''' </summary>
     Protected Overrides Function TransferIC_Sale() As Boolean
-        Dim arrSQL As String = ""
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Dim sSQL As String = ""
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
@@ -1781,7 +1781,7 @@ L0:
 #Region "工资数据"
 
     Protected Overrides Function TransferWage() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         ' All three wage tables must exist. Otherwise an empty query is sent.
         If (Me.fn_Check(fn_TBName("gz_data", "d"), "*") And Me.fn_Check(fn_TBName("gz_class", "c"), "*") And Me.fn_Check(fn_TBName("gz_kx", "k"), "*")) Then
             ' NG_GZ must succeed first, because it fills vCase, which the item-value column is
@@ -1790,64 +1790,64 @@ L0:
                 Dim i As Double
                 Dim iMax As Double
 
-                arrSQL = "select d.mon" & AppendColName("WageMonth")
+                sSQL = "select d.mon" & AppendColName("WageMonth")
 
-                arrSQL &= vbCrLf & ",d.numb" & AppendColName("UserCode")
-                arrSQL &= vbCrLf & ",d.name" & AppendColName("UserName")
-                arrSQL &= vbCrLf & ",c.classname" & AppendColName("UserType")
-                arrSQL &= vbCrLf & ",1" & AppendColName("HasTax")
-                arrSQL &= vbCrLf & ",k.mc" & AppendColName("ItemName")
+                sSQL &= vbCrLf & ",d.numb" & AppendColName("UserCode")
+                sSQL &= vbCrLf & ",d.name" & AppendColName("UserName")
+                sSQL &= vbCrLf & ",c.classname" & AppendColName("UserType")
+                sSQL &= vbCrLf & ",1" & AppendColName("HasTax")
+                sSQL &= vbCrLf & ",k.mc" & AppendColName("ItemName")
 
                 If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                    arrSQL &= vbCrLf & ",decode(k.seq"
+                    sSQL &= vbCrLf & ",decode(k.seq"
 
                     ' For the example vCase with UBound 4, iMax is 2. The loop emits "3,d.item03"
                     ' and "7,d.item07" in turn, and Val(Right("d.item03",2)) gives 3.
                     iMax = UBound(vCase) / 2
                     For i = 0 To iMax - 1
-                        arrSQL &= vbCrLf & "," & Val(Right(vCase(i * 2 + 1), 2)) & "," & vCase(i * 2 + 1)
+                        sSQL &= vbCrLf & "," & Val(Right(vCase(i * 2 + 1), 2)) & "," & vCase(i * 2 + 1)
                     Next
-                    arrSQL &= vbCrLf & ",0)" & AppendColName("ItemValue") '项目值
+                    sSQL &= vbCrLf & ",0)" & AppendColName("ItemValue") '项目值
 
                 Else
                     ' GetSQLCase receives the whole vCase array. The trailing "0" is the value
                     ' used when no seq matches.
-                    arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), vCase) & AppendColName("ItemValue")
+                    sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), vCase) & AppendColName("ItemValue")
 
                 End If
-                arrSQL &= vbCrLf & " from " & fn_TBName("gz_data", "d")
-                arrSQL &= vbCrLf & " ," & fn_TBName("gz_class", "c")
-                arrSQL &= vbCrLf & " ," & fn_TBName("gz_kx", "k")
+                sSQL &= vbCrLf & " from " & fn_TBName("gz_data", "d")
+                sSQL &= vbCrLf & " ," & fn_TBName("gz_class", "c")
+                sSQL &= vbCrLf & " ," & fn_TBName("gz_kx", "k")
                 If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
 
                     ' d.mon is compared as a number here but as text in the BETWEEN below.
-                    arrSQL &= vbCrLf & " where TO_NUMBER(d.mon)=k.mon"
+                    sSQL &= vbCrLf & " where TO_NUMBER(d.mon)=k.mon"
                 Else
                     If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                        arrSQL &= vbCrLf & " where CLng(d.mon)=k.mon"
+                        sSQL &= vbCrLf & " where CLng(d.mon)=k.mon"
                     Else
-                        arrSQL &= vbCrLf & " where convert(int,d.mon)=k.mon"
+                        sSQL &= vbCrLf & " where convert(int,d.mon)=k.mon"
                     End If
                 End If
-                arrSQL &= vbCrLf & " and d.classdm=c.classdm"
+                sSQL &= vbCrLf & " and d.classdm=c.classdm"
                 ' The id < 81 filter must stay in step with NG_GZ so every seq reaching the CASE
                 ' has a pair.
-                arrSQL &= vbCrLf & " and k.id < 81"
-                arrSQL &= vbCrLf & " and not k.mc is null"
+                sSQL &= vbCrLf & " and k.id < 81"
+                sSQL &= vbCrLf & " and not k.mc is null"
                 ' Both bounds are zero-padded so the text comparison follows month order. Without
                 ' padding, '3' would sort after '10'.
-                arrSQL &= vbCrLf & " and d.mon between '" & Format(CurrentRowItem.BegPeriod, "00") & "' and '" & Format(CurrentRowItem.EndPeriod, "00") & "'"
+                sSQL &= vbCrLf & " and d.mon between '" & Format(CurrentRowItem.BegPeriod, "00") & "' and '" & Format(CurrentRowItem.EndPeriod, "00") & "'"
                 ' The sort is by month, employee number, name, class and item name, then seq.
-                arrSQL &= vbCrLf & " order by 1,2,3,4,5,k.seq"
+                sSQL &= vbCrLf & " order by 1,2,3,4,5,k.seq"
 
                 If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                    arrSQL = UCase(arrSQL)
+                    sSQL = UCase(sSQL)
 
                 End If
 
             End If
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
 
     End Function
@@ -1858,7 +1858,7 @@ L0:
 #Region "固定资产数据"
 
     Protected Overrides Function TransferFA_Cate() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         Dim rst As New DataTable()
 
         Dim j As Integer
@@ -1866,15 +1866,15 @@ L0:
         ' This reads the code-length row (id = 1) that sLen and the parent and level expressions
         ' depend on.
         If Me.fn_Check(fn_TBName("gd_jzbz"), "*") Then
-            arrSQL = "select * "
-            arrSQL &= vbCrLf & " from " & fn_TBName("gd_jzbz", "z")
-            arrSQL &= vbCrLf & " where z.id = 1"
+            sSQL = "select * "
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_jzbz", "z")
+            sSQL &= vbCrLf & " where z.id = 1"
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
 
-            CurrentRowItem.ItemConn.CommandText = arrSQL
+            CurrentRowItem.ItemConn.CommandText = sSQL
             rst = CurrentRowItem.ItemConn.GetDataTable()
             If IsNothing(rst) = False AndAlso rst.Rows.Count <> 0 Then
                 iMaxLen = 0
@@ -1896,88 +1896,88 @@ L0:
         End If
 
         If Me.fn_Check(fn_TBName("gd_jzbz"), "*") Then
-            arrSQL = "select d.dm" & AppendColName("FACode")
-            arrSQL &= vbCrLf & ",d.mc" & AppendColName("FAName")
+            sSQL = "select d.dm" & AppendColName("FACode")
+            sSQL &= vbCrLf & ",d.mc" & AppendColName("FAName")
             ' Parent and level are worked out from d.dm using the lengths in sLen.
-            arrSQL &= vbCrLf & "," & GetParentCode(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "d.dm", sLen, "") & AppendColName("FAParent")
-            arrSQL &= vbCrLf & "," & GetCodeLevel(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "d.dm", sLen, "") & AppendColName("FALevel")
+            sSQL &= vbCrLf & "," & GetParentCode(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "d.dm", sLen, "") & AppendColName("FAParent")
+            sSQL &= vbCrLf & "," & GetCodeLevel(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "d.dm", sLen, "") & AppendColName("FALevel")
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
                 ' The count includes the category itself because its dm matches its own prefix. A
                 ' count above 1 means deeper codes exist, so the row is not a detail (0).
-                arrSQL &= vbCrLf & ",(select iif(count(*)>1,0,1) "
+                sSQL &= vbCrLf & ",(select iif(count(*)>1,0,1) "
             Else
-                arrSQL &= vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
+                sSQL &= vbCrLf & ",(select case when count(*)>1 then 0 else 1 end "
             End If
-            arrSQL &= vbCrLf & " from " & fn_TBName("gd_kp")
-            arrSQL &= vbCrLf & " where islb = 1"
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_kp")
+            sSQL &= vbCrLf & " where islb = 1"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
-                arrSQL &= vbCrLf & " and dm like d.dm||'%')"
+                sSQL &= vbCrLf & " and dm like d.dm||'%')"
             Else
-                arrSQL &= vbCrLf & " and dm like d.dm+'%')"
+                sSQL &= vbCrLf & " and dm like d.dm+'%')"
             End If
-            arrSQL &= vbCrLf & AppendColName("FAIsDetail")
-            arrSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "d")
-            arrSQL &= vbCrLf & " where d.islb = 1"
+            sSQL &= vbCrLf & AppendColName("FAIsDetail")
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "d")
+            sSQL &= vbCrLf & " where d.islb = 1"
 
 
-            arrSQL &= vbCrLf & " order by 1"
+            sSQL &= vbCrLf & " order by 1"
         Else
-            arrSQL = ""
+            sSQL = ""
         End If
 
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
 
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
 
     Protected Overrides Function TransferFA_Card() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         If (Me.fn_Check(fn_TBName("gd_jzbz"), "*") And Me.fn_Check(fn_TBName("gd_zjff"), "*")) Then
 
             ' FACate is the parent of the card's own code, derived with the sLen levels built in
             ' TransferFA_Cate.
-            arrSQL = "select " & GetParentCode(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "c.dm", sLen, "") & AppendColName("FACate")
-            arrSQL &= vbCrLf & ",c.dm" & AppendColName("FACardNO")
-            arrSQL &= vbCrLf & ",c.bm" & AppendColName("FACode")
-            arrSQL &= vbCrLf & ",c.mc" & AppendColName("FAName")
-            arrSQL &= vbCrLf & ",c.gg" & AppendColName("FAModel")
-            arrSQL &= vbCrLf & ",c.dw" & AppendColName("FAUnit")
-            arrSQL &= vbCrLf & ",c.num" & AppendColName("FAQty")
-            arrSQL &= vbCrLf & ",c.dt2" & AppendColName("FADate")
-            arrSQL &= vbCrLf & ",z.mc" & AppendColName("FADeprMethod")
+            sSQL = "select " & GetParentCode(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), "c.dm", sLen, "") & AppendColName("FACate")
+            sSQL &= vbCrLf & ",c.dm" & AppendColName("FACardNO")
+            sSQL &= vbCrLf & ",c.bm" & AppendColName("FACode")
+            sSQL &= vbCrLf & ",c.mc" & AppendColName("FAName")
+            sSQL &= vbCrLf & ",c.gg" & AppendColName("FAModel")
+            sSQL &= vbCrLf & ",c.dw" & AppendColName("FAUnit")
+            sSQL &= vbCrLf & ",c.num" & AppendColName("FAQty")
+            sSQL &= vbCrLf & ",c.dt2" & AppendColName("FADate")
+            sSQL &= vbCrLf & ",z.mc" & AppendColName("FADeprMethod")
             ' The stored useful life in years is reported in months. For example, 5 years gives
             ' 60.
-            arrSQL &= vbCrLf & ",c.yj_years*12" & AppendColName("FAYear")
-            arrSQL &= vbCrLf & ",c.yz" & AppendColName("FAOrgValue")
-            arrSQL &= vbCrLf & ",c.ljzj" & AppendColName("FASumDepr")
+            sSQL &= vbCrLf & ",c.yj_years*12" & AppendColName("FAYear")
+            sSQL &= vbCrLf & ",c.yz" & AppendColName("FAOrgValue")
+            sSQL &= vbCrLf & ",c.ljzj" & AppendColName("FASumDepr")
 
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSOracle Then
                 ' A zero original value reports a rate of 0 instead of dividing by zero.
-                arrSQL &= vbCrLf & ",decode(c.yz,0,0,c.yjcz/c.yz)"
+                sSQL &= vbCrLf & ",decode(c.yz,0,0,c.yjcz/c.yz)"
             Else
-                arrSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"c.yz=0", "0", "c.yjcz/c.yz"})
+                sSQL &= vbCrLf & "," & GetSQLCase(CType(CurrentRowItem.ExpPara("DBType"), DataProvider.DbCate), New String() {"c.yz=0", "0", "c.yjcz/c.yz"})
             End If
-            arrSQL &= vbCrLf & AppendColName("FARate")
-            arrSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "c")
-            arrSQL &= vbCrLf & " ," & fn_TBName("gd_zjff", "z")
+            sSQL &= vbCrLf & AppendColName("FARate")
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_kp", "c")
+            sSQL &= vbCrLf & " ," & fn_TBName("gd_zjff", "z")
             ' Each card is joined to its depreciation method by zj. Cards with no matching method
             ' are not listed.
-            arrSQL &= vbCrLf & " where c.zj = z.id"
-            arrSQL &= vbCrLf & " and c.islb = 0"
-            arrSQL &= vbCrLf & " order by 1,2"
+            sSQL &= vbCrLf & " where c.zj = z.id"
+            sSQL &= vbCrLf & " and c.islb = 0"
+            sSQL &= vbCrLf & " order by 1,2"
 
         Else
-            arrSQL = ""
+            sSQL = ""
 
         End If
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-            arrSQL = UCase(arrSQL)
+            sSQL = UCase(sSQL)
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 
@@ -1986,28 +1986,28 @@ L0:
     ''' The period filter compares MON numerically with BegPeriod and EndPeriod.
     ''' </summary>
     Protected Overrides Function TransferFA_Depreciation() As Boolean
-        Dim arrSQL As String = ""
+        Dim sSQL As String = ""
         If Me.fn_Check(fn_TBName("gd_mx"), "*") Then
-            arrSQL = "select MON" & AppendColName("FAPeriod")
-            arrSQL &= vbCrLf & ",DT" & AppendColName("FADate")
-            arrSQL &= vbCrLf & ",DM" & AppendColName("FACardNo")
-            arrSQL &= vbCrLf & ",ZJ_YZ" & AppendColName("FABegOrgValue")
-            arrSQL &= vbCrLf & ",ZJ_YZJL" & AppendColName("FACurRate")
-            arrSQL &= vbCrLf & ",ZJ" & AppendColName("FACurDepr")
-            arrSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
-            arrSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
-            arrSQL &= vbCrLf & " from " & fn_TBName("gd_mx")
-            arrSQL &= vbCrLf & " where gdyy=11"
-            arrSQL &= vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
+            sSQL = "select MON" & AppendColName("FAPeriod")
+            sSQL &= vbCrLf & ",DT" & AppendColName("FADate")
+            sSQL &= vbCrLf & ",DM" & AppendColName("FACardNo")
+            sSQL &= vbCrLf & ",ZJ_YZ" & AppendColName("FABegOrgValue")
+            sSQL &= vbCrLf & ",ZJ_YZJL" & AppendColName("FACurRate")
+            sSQL &= vbCrLf & ",ZJ" & AppendColName("FACurDepr")
+            sSQL &= vbCrLf & ",''" & AppendColName("FAGroup")
+            sSQL &= vbCrLf & ",''" & AppendColName("FAGroupNum")
+            sSQL &= vbCrLf & " from " & fn_TBName("gd_mx")
+            sSQL &= vbCrLf & " where gdyy=11"
+            sSQL &= vbCrLf & " and MON between " & CurrentRowItem.BegPeriod & " and " & CurrentRowItem.EndPeriod
 
-            arrSQL &= vbCrLf & " order by 1,3"
+            sSQL &= vbCrLf & " order by 1,3"
             If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.MSAccess Then
-                arrSQL = UCase(arrSQL)
+                sSQL = UCase(sSQL)
             End If
         Else
-            arrSQL = ""
+            sSQL = ""
         End If
-        Return Me.CurrentTransfer.TranData(arrSQL)
+        Return Me.CurrentTransfer.TranData(sSQL)
 
     End Function
 #End Region
