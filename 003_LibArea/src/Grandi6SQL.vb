@@ -105,36 +105,36 @@ Public Class Grandi6SQL
         Dim ConfigFile As String = I6Reg_Path & "\DBcnt\Database.ini"
         If System.IO.File.Exists(ConfigFile) Then
             myResult = "i6-URP国际版"
-            Dim ST As String = ""
+            Dim sParameter As String = ""
             ' Fullname names the ini section that holds ServerName for the MSS, SYB and ORA
             ' vendors.
-            Dim Mid As String = FileOperator.ReadProFile(ConfigFile, "Database", "Fullname")
-            Dim SR As String = ""
+            Dim sFullname As String = FileOperator.ReadProFile(ConfigFile, "Database", "Fullname")
+            Dim sServer As String = ""
             ' Only the first three upper-case letters of Vendor are compared.
             Select Case Left(UCase(FileOperator.ReadProFile(ConfigFile, "Database", "Vendor")), 3)
                 Case "ASA"
                     myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.I6) + ")"
                     ' ASA installs get the fixed marker "NGSOFT" instead of a server name.
                     ' OnLoadDataFile checks for that marker.
-                    SR = "NGSOFT"
-                    ST = SR & "|" & CStr(DataProvider.DbCate.I6)
+                    sServer = "NGSOFT"
+                    sParameter = sServer & "|" & CStr(DataProvider.DbCate.I6)
                 Case "MSS"
                     myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.MSSQL) + ")"
-                    SR = FileOperator.ReadProFile(ConfigFile, Mid, "ServerName")
-                    ST = SR & "|" & CStr(DataProvider.DbCate.MSSQL)
+                    sServer = FileOperator.ReadProFile(ConfigFile, sFullname, "ServerName")
+                    sParameter = sServer & "|" & CStr(DataProvider.DbCate.MSSQL)
                 Case "SYB"
                     myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.Sybase) + ")"
-                    SR = FileOperator.ReadProFile(ConfigFile, Mid, "ServerName")
-                    ST = SR & "|" & CStr(DataProvider.DbCate.Sybase)
+                    sServer = FileOperator.ReadProFile(ConfigFile, sFullname, "ServerName")
+                    sParameter = sServer & "|" & CStr(DataProvider.DbCate.Sybase)
                 Case "ORA"
                     myResult = myResult + "@(" + SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.Oracle) + ")"
-                    SR = FileOperator.ReadProFile(ConfigFile, Mid, "ServerName")
-                    ST = SR & "|" & CStr(DataProvider.DbCate.Oracle)
+                    sServer = FileOperator.ReadProFile(ConfigFile, sFullname, "ServerName")
+                    sParameter = sServer & "|" & CStr(DataProvider.DbCate.Oracle)
             End Select
             ' myResult is already non-empty at this point, so an entry is added even for an
             ' unrecognised vendor. Its parameter is then empty, and AutoGet ignores empty
             ' parameters.
-            If myResult <> "" Then List.Add(New SearchParameter(myResult, ST))
+            If myResult <> "" Then List.Add(New SearchParameter(myResult, sParameter))
         End If
         Return List
     End Function
