@@ -129,24 +129,24 @@ Public Class Grandi6Sybase
             ' 6, MSS 1, SYB 3 and ORA 2.
             DataBaseType = Left(UCase(FileOperator.ReadProFile(DBFileName, "Database", "Vendor")), 3)
             If DataBaseType = "ASA" Then
-                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(6) & ")"
+                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(Core.DataProvider.DbCate.I6) & ")"
                 ' An ASA install uses the fixed server name NGSOFT instead of reading ServerName
                 ' from the file.
                 ServerName = "NGSOFT"
                 ' ItemParam takes the "server|type" form that AutoGet splits on "|".
-                ItemParam = ServerName & "|" & 6
+                ItemParam = ServerName & "|" & Core.DataProvider.DbCate.I6
             ElseIf DataBaseType = "MSS" Then
-                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(1) & ")"
+                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(Core.DataProvider.DbCate.SQLServer) & ")"
                 ServerName = FileOperator.ReadProFile(DBFileName, DataBaseFullName, "ServerName")
-                ItemParam = ServerName & "|" & 1
+                ItemParam = ServerName & "|" & Core.DataProvider.DbCate.SQLServer
             ElseIf DataBaseType = "SYB" Then
-                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(3) & ")"
+                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(Core.DataProvider.DbCate.Sybase) & ")"
                 ServerName = FileOperator.ReadProFile(DBFileName, DataBaseFullName, "ServerName")
-                ItemParam = ServerName & "|" & 3
+                ItemParam = ServerName & "|" & Core.DataProvider.DbCate.Sybase
             ElseIf DataBaseType = "ORA" Then
-                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(2) & ")"
+                ItemName &= "@(" & SQLOperator.GetDatabaseDisplayName(Core.DataProvider.DbCate.Oracle) & ")"
                 ServerName = FileOperator.ReadProFile(DBFileName, DataBaseFullName, "ServerName")
-                ItemParam = ServerName & "|" & 2
+                ItemParam = ServerName & "|" & Core.DataProvider.DbCate.Oracle
             End If
 
             ' ItemName already holds the product label here, so an entry is added even when Vendor
