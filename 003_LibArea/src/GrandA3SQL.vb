@@ -135,7 +135,7 @@ Public Class GrandA3SQL
                 sServer = FileOperator.ReadProFile(sFile, FullName, "ServerName")
                 ' Gives "server|1". AutoGet reads index 1 as the database type, and 1 is
                 ' DbCate.MSS per Initial.
-                fullnameInfo = sServer & "|" & 1
+                fullnameInfo = sServer & "|" & DataProvider.DbCate.MSS
             End If
             ' Database is already set, so an entry is added even when the vendor is not MSS. Its
             ' parameter is then empty, and AutoGet exits early.
