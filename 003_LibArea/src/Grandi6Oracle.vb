@@ -105,14 +105,14 @@ Public Class Grandi6Oracle
         ' that holds DBcnt\Database.ini.
         Dim sRoot As String = RegistryHelper.GetValue(Registry.LocalMachine, "SOFTWARE\NG\i6Client", "Root")
         Dim server As String
-        Dim dbType As String
+        Dim dbParam As String
         If sRoot = "" Then
             sRoot = RegistryHelper.GetValue(Registry.LocalMachine, "SOFTWARE\NG\i6MidServer", "Root")
         End If
         sIniFile = sRoot & "\DBcnt\Database.ini"
         If File.Exists(sIniFile) Then
             sName = "i6-URP国际版"
-            dbType = ""
+            dbParam = ""
             ' Fullname names the ini section that holds ServerName for the server-based vendors.
             Dim sSupercat As String = FileOperator.ReadProFile(sIniFile, "Database", "Fullname")
             server = ""
@@ -124,23 +124,23 @@ Public Class Grandi6Oracle
                     server = "NGSOFT"
                     ' The parameter built here is split on "|" in AutoGet: server first, then the
                     ' numeric type.
-                    dbType = server & "|" & DataProvider.DbCate.I6
+                    dbParam = server & "|" & DataProvider.DbCate.I6
                 Case "MSS"
                     sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.sqlServer) & ")"
                     server = FileOperator.ReadProFile(sIniFile, sSupercat, "ServerName")
-                    dbType = server & "|" & DataProvider.DbCate.sqlServer
+                    dbParam = server & "|" & DataProvider.DbCate.sqlServer
                 Case "SYB"
                     sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.Sybase) & ")"
                     server = FileOperator.ReadProFile(sIniFile, sSupercat, "ServerName")
-                    dbType = server & "|" & DataProvider.DbCate.Sybase
+                    dbParam = server & "|" & DataProvider.DbCate.Sybase
                 Case "ORA"
                     sName = sName & "@(" & Core.SQLOperator.GetDatabaseDisplayName(DataProvider.DbCate.oracle) & ")"
                     server = FileOperator.ReadProFile(sIniFile, sSupercat, "ServerName")
-                    dbType = server & "|" & DataProvider.DbCate.oracle
+                    dbParam = server & "|" & DataProvider.DbCate.oracle
             End Select
 
             If sName <> "" Then
-                theRe.Add(New SearchParameter(sName, dbType))
+                theRe.Add(New SearchParameter(sName, dbParam))
             End If
         End If
 
