@@ -854,7 +854,7 @@ LoadDataFile:
         Dim sClientCreditBalFieldName As String
         Dim sClientCreditQtyFieldName As String
         '############################################################################################
-        For lngIntPeriod As Integer = CInt(CurrentRowItem.BegPeriod) To CInt(CurrentRowItem.EndPeriod)
+        For lngIntPeriod As Integer = CurrentRowItem.BegPeriod To CurrentRowItem.EndPeriod
             sSQL = "SELECT p.ac_code " & AppendColName("Code")
             sSQL &= vbCrLf & "," & lngIntPeriod & AppendColName("IntPeriod")
             '----------------------------------------- 期初
