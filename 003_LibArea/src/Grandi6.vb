@@ -193,8 +193,7 @@ Public Class Grandi6
 
     Private Function OnLoadDataFile(ByVal sFile As String) As DataTable
         Dim deData As New DataTable
-        Dim dtEmp As DataTable = Nothing
-        OnLoadDataFile = dtEmp
+        OnLoadDataFile = Nothing
         Dim dtSys As New DataTable
         dtSys.TableName = "FileData"
         dtSys.Columns.Add("ZtBh")
@@ -331,8 +330,7 @@ Public Class Grandi6
 
     Function OnLoadAcct() As DataTable
         Dim deData As New DataTable
-        Dim dtAcct As DataTable = Nothing
-        OnLoadAcct = dtAcct
+        OnLoadAcct = Nothing
 
         Dim sAcctCode As String, sAcctName As String, sDatabase As String
         Dim drCorp As DataRow
