@@ -116,7 +116,7 @@ Public Class AY2000Oracle97
     ''' <returns></returns>
     ''' <remarks></remarks>
     Protected Overrides Function GetAccounts() As System.Collections.Generic.List(Of Std.FinRowItem)
-        Dim B As DataTable
+        Dim dt As DataTable
         Dim i As Integer
         Dim Count As Integer
         Dim tempAccount As FinRowItem
@@ -134,54 +134,54 @@ Public Class AY2000Oracle97
             sql += " FROM  anyisys.AnyiGL"
             sql += " ORDER BY 1"
             Me.CurrentMainConfig.MainConn.CommandText = sql
-            B = Me.CurrentMainConfig.MainConn.GetDataTable
+            dt = Me.CurrentMainConfig.MainConn.GetDataTable
             ' When the listing table returns nothing, the method switches to master and enumerates
             ' the databases that contain GL_ZTCS.
-            If (Common.CheckEmpty(B)) Then
+            If (Common.CheckEmpty(dt)) Then
                 Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, "master")
-                B = SQLOperator.GetDataBases(Me.CurrentMainConfig.MainConn, "GL_ZTCS")
-                If Common.CheckEmpty(B) Then
+                dt = SQLOperator.GetDataBases(Me.CurrentMainConfig.MainConn, "GL_ZTCS")
+                If Common.CheckEmpty(dt) Then
                     Count = 0
                 Else
-                    Count = B.Rows.Count
+                    Count = dt.Rows.Count
                 End If
                 For i = 0 To Count - 1
                     tempAccount = New FinRowItem
-                    tempAccount.Code = Common.FormatValue(B.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
-                    tempAccount.Name = Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
-                    tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
-                    tempAccount.ExpPara.Add("dbname", Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
+                    tempAccount.Code = Common.FormatValue(dt.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
+                    tempAccount.Name = Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
+                    tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
+                    tempAccount.ExpPara.Add("dbname", Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
                     tempAccount.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, CStr(tempAccount.ExpPara.Item("dbname")))
                     AccountList.Add(tempAccount)
                 Next
             Else
-                Count = B.Rows.Count
+                Count = dt.Rows.Count
                 For i = 0 To Count - 1
                     tempAccount = New FinRowItem
 
-                    tempAccount.Code = Common.FormatValue(B.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
-                    tempAccount.Name = Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
-                    tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
+                    tempAccount.Code = Common.FormatValue(dt.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
+                    tempAccount.Name = Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
+                    tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
                     ' In this branch dbname comes from column 3, the database name in the listing.
-                    tempAccount.ExpPara.Add("dbname", Common.FormatValue(B.Rows(i).Item(3), DataType:=Enums.iDataFormat.iString))
+                    tempAccount.ExpPara.Add("dbname", Common.FormatValue(dt.Rows(i).Item(3), DataType:=Enums.iDataFormat.iString))
                     tempAccount.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, CStr(tempAccount.ExpPara.Item("dbname")))
                     AccountList.Add(tempAccount)
                 Next
             End If
         Else
-            B = SQLOperator.GetDataBases(Me.CurrentMainConfig.MainConn, "GL_ZTCS")
+            dt = SQLOperator.GetDataBases(Me.CurrentMainConfig.MainConn, "GL_ZTCS")
 
-            If Common.CheckEmpty(B) Then
+            If Common.CheckEmpty(dt) Then
                 Count = 0
             Else
-                Count = B.Rows.Count
+                Count = dt.Rows.Count
             End If
             For i = 0 To Count - 1
                 tempAccount = New FinRowItem
-                tempAccount.Code = Common.FormatValue(B.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
-                tempAccount.Name = Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
-                tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
-                tempAccount.ExpPara.Add("dbname", Common.FormatValue(B.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
+                tempAccount.Code = Common.FormatValue(dt.Rows(i).Item(0), DataType:=Enums.iDataFormat.iString)
+                tempAccount.Name = Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString)
+                tempAccount.ExpPara.Add("CompanyName", Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
+                tempAccount.ExpPara.Add("dbname", Common.FormatValue(dt.Rows(i).Item(2), DataType:=Enums.iDataFormat.iString))
                 tempAccount.ItemConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.Database, CStr(tempAccount.ExpPara.Item("dbname")))
                 AccountList.Add(tempAccount)
 
