@@ -576,15 +576,15 @@ Public Class GrandNGAcctBakTextCVS
         If CurrentRowItem.ItemConn.ProviderType = DataProvider.DbCate.Cate_Pervasive Then
 
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then 'SK'"
                     NG_PZType += " when p.pzlx='2' then 'FK'"
                     NG_PZType += " else 'ZZ'"
                     NG_PZType += " end "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then 'XS' "
                     NG_PZType += " when p.pzlx='2' then 'XF' "
@@ -592,7 +592,7 @@ Public Class GrandNGAcctBakTextCVS
                     NG_PZType += " when p.pzlx='4' then 'YF' "
                     NG_PZType += " else 'ZZ' "
                     NG_PZType += " end"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then 'XJ' "
                     NG_PZType += " when p.pzlx='2' then 'YH' "
@@ -603,42 +603,42 @@ Public Class GrandNGAcctBakTextCVS
 
         ElseIf CurrentRowItem.ItemConn.ProviderType = DataProvider.DbCate.Cate_Access_41 Then
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType += " iif(pzlx='1','SK',iif(pzlx='2','FK','ZZ')) "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType += " iif(pzlx='1','XS',iif(pzlx='2','XF',iif(pzlx='3','YS',iif(pzlx='4','YF','ZZ'))))"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType += " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
 
             End Select
         ElseIf CurrentRowItem.ItemConn.ProviderType = DataProvider.DbCate.Cate_DBF Then
             Select Case iPZTypeID
 
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " '记账' "
 
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " decode(p.pzlx,'1','收款','2','付款','转帐')"
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " decode(p.pzlx,'1','现收','2','现付','3','银收','4','银付','转帐')"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " decode(p.pzlx,'1','现金','2','银行','转帐')"
 
             End Select
         Else
 
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " '记账' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then '收款'"
                     NG_PZType += " when p.pzlx='2' then '付款'"
                     NG_PZType += " else '转帐'"
                     NG_PZType += " end "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then '现收' "
                     NG_PZType += " when p.pzlx='2' then '现付' "
@@ -647,7 +647,7 @@ Public Class GrandNGAcctBakTextCVS
                     NG_PZType += " else '转帐' "
                     NG_PZType += " end"
 
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " case "
                     NG_PZType += " when p.pzlx='1' then '现金' "
                     NG_PZType += " when p.pzlx='2' then '银行' "

@@ -1097,17 +1097,17 @@ Nothing_GW:
         If CurrentRowItem.ExpPara.Item("DBType") = DataProvider.DbCate.AnyWhere Then
 
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     '记账
                     sReturn = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
 
                     sReturn = " case "
                     sReturn &= " when p.pzlx='1' then 'SK'"
                     sReturn &= " when p.pzlx='2' then 'FK'"
                     sReturn &= " else 'ZZ'"
                     sReturn &= " end "
-                Case 3
+                Case eNGPzType.xianshou
 
                     sReturn = " case "
                     sReturn &= " when p.pzlx='1' then 'XS' "
@@ -1117,7 +1117,7 @@ Nothing_GW:
                     sReturn &= " else 'ZZ' "
                     sReturn &= " end"
 
-                Case 4
+                Case eNGPzType.xianyin
                     '现银
 
                     sReturn = " case "
@@ -1130,15 +1130,15 @@ Nothing_GW:
         ElseIf CurrentRowItem.ExpPara.Item("DBType") = DataProvider.DbCate.FlowGrid Then
 
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     '记账
                     sReturn = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
                     ' sReturn is still empty here, so &= works as a plain assignment.
                     sReturn &= " iif(pzlx='1','SK',iif(pzlx='2','FK','ZZ')) "
-                Case 3
+                Case eNGPzType.xianshou
                     sReturn &= " iif(pzlx='1','XS',iif(pzlx='2','XF',iif(pzlx='3','YS',iif(pzlx='4','YF','ZZ'))))"
-                Case 4
+                Case eNGPzType.xianyin
                     '现银
                     sReturn &= " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
             End Select
@@ -1147,27 +1147,27 @@ Nothing_GW:
 
             Select Case iPZTypeID
 
-                Case 1
+                Case eNGPzType.jiezhang
                     sReturn = " '记账' "
-                Case 2
+                Case eNGPzType.shoufu
                     sReturn = " decode(p.pzlx,'1','收款','2','付款','转帐')"
-                Case 3
+                Case eNGPzType.xianshou
                     sReturn = " decode(p.pzlx,'1','现收','2','现付','3','银收','4','银付','转帐')"
-                Case 4
+                Case eNGPzType.xianyin
                     sReturn = " decode(p.pzlx,'1','现金','2','银行','转帐')"
             End Select
 
         Else
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     sReturn = " '记账' "
-                Case 2
+                Case eNGPzType.shoufu
                     sReturn = " case "
                     sReturn &= " when p.pzlx='1' then '收款'"
                     sReturn &= " when p.pzlx='2' then '付款'"
                     sReturn &= " else '转帐'"
                     sReturn &= " end "
-                Case 3
+                Case eNGPzType.xianshou
                     sReturn = " case "
                     sReturn &= " when p.pzlx='1' then '现收' "
                     sReturn &= " when p.pzlx='2' then '现付' "
@@ -1175,7 +1175,7 @@ Nothing_GW:
                     sReturn &= " when p.pzlx='4' then '银付' "
                     sReturn &= " else '转帐' "
                     sReturn &= " end"
-                Case 4
+                Case eNGPzType.xianyin
                     sReturn = " case "
                     sReturn &= " when p.pzlx='1' then '现金' "
                     sReturn &= " when p.pzlx='2' then '银行' "

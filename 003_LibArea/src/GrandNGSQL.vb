@@ -830,15 +830,15 @@ Err_:
         NG_PZType = ""
         If CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.AnyWhere Then
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'SK'"
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'FK'"
                     NG_PZType = NG_PZType & " else 'ZZ'"
                     NG_PZType = NG_PZType & " end "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'XS' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'XF' "
@@ -846,7 +846,7 @@ Err_:
                     NG_PZType = NG_PZType & " when p.pzlx='4' then 'YF' "
                     NG_PZType = NG_PZType & " else 'ZZ' "
                     NG_PZType = NG_PZType & " end"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then 'XJ' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then 'YH' "
@@ -855,37 +855,37 @@ Err_:
             End Select
         ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.FoxPro Then
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " 'JZ' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = NG_PZType & " iif(pzlx='1','SK',iif(pzlx='2','FK','ZZ')) "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = NG_PZType & " iif(pzlx='1','XS',iif(pzlx='2','XF',iif(pzlx='3','YS',iif(pzlx='4','YF','ZZ'))))"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = NG_PZType & " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
             End Select
         ElseIf CurrentRowItem.ExpPara("DBType") = DataProvider.DbCate.Oracle Then
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " '记账' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " decode(p.pzlx,'1','收款','2','付款','转帐')"
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " decode(p.pzlx,'1','现收','2','现付','3','银收','4','银付','转帐')"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " decode(p.pzlx,'1','现金','2','银行','转帐')"
             End Select
         Else
             Select Case iPZTypeID
-                Case 1
+                Case eNGPzType.jiezhang
                     NG_PZType = " '记账' "
-                Case 2
+                Case eNGPzType.shoufu
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then '收款'"
                     NG_PZType = NG_PZType & " when p.pzlx='2' then '付款'"
                     NG_PZType = NG_PZType & " else '转帐'"
                     NG_PZType = NG_PZType & " end "
-                Case 3
+                Case eNGPzType.xianshou
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then '现收' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then '现付' "
@@ -893,7 +893,7 @@ Err_:
                     NG_PZType = NG_PZType & " when p.pzlx='4' then '银付' "
                     NG_PZType = NG_PZType & " else '转帐' "
                     NG_PZType = NG_PZType & " end"
-                Case 4
+                Case eNGPzType.xianyin
                     NG_PZType = " case "
                     NG_PZType = NG_PZType & " when p.pzlx='1' then '现金' "
                     NG_PZType = NG_PZType & " when p.pzlx='2' then '银行' "

@@ -935,15 +935,15 @@ errLine:
 
 		If CurrentRowItem.ExpPara("DBType") = objProvider.DbCate.AnyWhere Then
 			Select Case iPZTypeID
-				Case 1
+				Case eNGPzType.jiezhang
 					sResult = " 'JZ' "
-				Case 2
+				Case eNGPzType.shoufu
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then 'SK'"
 					sResult = sResult & " when p.pzlx='2' then 'FK'"
 					sResult = sResult & " else 'ZZ'"
 					sResult = sResult & " end "
-				Case 3
+				Case eNGPzType.xianshou
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then 'XS' "
 					sResult = sResult & " when p.pzlx='2' then 'XF' "
@@ -951,7 +951,7 @@ errLine:
 					sResult = sResult & " when p.pzlx='4' then 'YF' "
 					sResult = sResult & " else 'ZZ' "
 					sResult = sResult & " end"
-				Case 4
+				Case eNGPzType.xianyin
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then 'XJ' "
 					sResult = sResult & " when p.pzlx='2' then 'YH' "
@@ -960,37 +960,37 @@ errLine:
 			End Select
 		ElseIf CurrentRowItem.ExpPara("DBType") = objProvider.DbCate.FoxPro Then
 			Select Case iPZTypeID
-				Case 1
+				Case eNGPzType.jiezhang
 					sResult = " 'JZ' "
-				Case 2
+				Case eNGPzType.shoufu
 					sResult = sResult & " iif(pzlx='1','SK',iif(pzlx='2','FK','ZZ')) "
-				Case 3
+				Case eNGPzType.xianshou
 					sResult = sResult & " iif(pzlx='1','XS',iif(pzlx='2','XF',iif(pzlx='3','YS',iif(pzlx='4','YF','ZZ'))))"
-				Case 4
+				Case eNGPzType.xianyin
 					sResult = sResult & " iif(pzlx='1','XJ',iif(pzlx='2','YH','ZZ'))  "
 			End Select
 		ElseIf CurrentRowItem.ExpPara("DBType") = objProvider.DbCate.Oracle Then
 			Select Case iPZTypeID
-				Case 1
+				Case eNGPzType.jiezhang
 					sResult = " '记账' "
-				Case 2
+				Case eNGPzType.shoufu
 					sResult = " decode(p.pzlx,'1','收款','2','付款','转帐')"
-				Case 3
+				Case eNGPzType.xianshou
 					sResult = " decode(p.pzlx,'1','现收','2','现付','3','银收','4','银付','转帐')"
-				Case 4
+				Case eNGPzType.xianyin
 					sResult = " decode(p.pzlx,'1','现金','2','银行','转帐')"
 			End Select
 		Else
 			Select Case iPZTypeID
-				Case 1
+				Case eNGPzType.jiezhang
 					sResult = " '记账' "
-				Case 2
+				Case eNGPzType.shoufu
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then '收款'"
 					sResult = sResult & " when p.pzlx='2' then '付款'"
 					sResult = sResult & " else '转帐'"
 					sResult = sResult & " end "
-				Case 3
+				Case eNGPzType.xianshou
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then '现收' "
 					sResult = sResult & " when p.pzlx='2' then '现付' "
@@ -998,7 +998,7 @@ errLine:
 					sResult = sResult & " when p.pzlx='4' then '银付' "
 					sResult = sResult & " else '转帐' "
 					sResult = sResult & " end"
-				Case 4
+				Case eNGPzType.xianyin
 					sResult = " case "
 					sResult = sResult & " when p.pzlx='1' then '现金' "
 					sResult = sResult & " when p.pzlx='2' then '银行' "
