@@ -70,7 +70,7 @@ Public Class GrandNGSQL
     Protected Overrides Function InstallResults() As System.Collections.Generic.List(Of Std.SearchParameter)
         InstallResults = Nothing
 
-        Dim InstallResults3 As New List(Of Std.SearchParameter)
+        Dim list As New List(Of Std.SearchParameter)
 
         Dim sSource As String '数据来源
         Dim sServer As String
@@ -116,11 +116,11 @@ Public Class GrandNGSQL
             End If
             If sName <> "" Then
                 sName = "新中大 NG/SE@(" & sName & ")"
-                InstallResults3.Add(New Std.SearchParameter(sName, sValue))
+                list.Add(New Std.SearchParameter(sName, sValue))
             End If
         End If
 
-        Return InstallResults3
+        Return list
     End Function
 
     ''' <summary>
