@@ -130,7 +130,7 @@ tag:
                     accountItem.AcctInfo_UseYear = Common.FormatValue(dt1.Rows(I).Item(3), iDataFormat.intData)  '启用年度
 
                     ' Sets whose open period cannot be read are left out of the list entirely.
-                    If GetPeriodOptionx(dbProvider, accountItem.AcctInfo_CurrentYear, accountItem.AcctInfo_CurrentMonth) = False Then
+                    If GetCurrentPeriodOption(dbProvider, accountItem.AcctInfo_CurrentYear, accountItem.AcctInfo_CurrentMonth) = False Then
                         Continue For
                     End If
 
@@ -225,7 +225,7 @@ tag:
     ''' Same current-period lookup as GetPeriodOption but without the start period, which in this
     ''' mode comes from EAP_Account.
     ''' </summary>
-    Private Function GetPeriodOptionx(ByVal db As Core.DataProvider, ByRef currentYear As Integer, ByRef currentPeriod As Integer) As Boolean
+    Private Function GetCurrentPeriodOption(ByVal db As Core.DataProvider, ByRef currentYear As Integer, ByRef currentPeriod As Integer) As Boolean
         Dim blnOK As Boolean = False
         Dim dt As DataTable
 
