@@ -15,6 +15,8 @@ Imports System.Collections.Generic
 ''' 科目余额表_2022年01月_己公司, 科目余额表_2023年03月_庚公司, 科目表_己庚, 2022凭证表, 2023凭证表
 ''' (YQDZ_Excel): 1001 of 己公司 (2022) and 庚公司 (2023), the chart (1001, 1122, 6001), and one voucher
 ''' a year, 1122 debit 500 for customer C01, named 客户甲 in 2022 and 客户乙 in 2023.
+''' 科目余额表-2023年第1期-甲公司 and -乙公司, 科目列表-2013小企业 (WB_Excel): 1001 debit and 4001 credit,
+''' 100 for 甲公司 and 300 for 乙公司; the chart leaves 1001's 余额方向 blank.
 ''' The calls share DataResolve's singleton and jchl.db with BalanceServiceTests, one at a time.
 ''' </summary>
 Public Class ExcelPlugInTests
@@ -65,6 +67,22 @@ Public Class ExcelPlugInTests
         Dim lst = Rows(mService.getVoucher(Request("YQDZ_Excel", "科目余额表_2022年01月_己公司.xlsx;科目余额表_2023年03月_庚公司.xlsx;科目表_己庚.xlsx;2022凭证表.xlsx;2023凭证表.xlsx",
             "<ztdm>" & sCode & "</ztdm><kjqj>" & sCode.Substring(1) & "</kjqj>")), "voucher")
         Assert.Equal(sName, lst.Single(Function(r) r.Element("FAcctID").Value = "1122").Element("FZHS").Element("Row").Element("FZHSName").Value)
+    End Sub
+
+    Private Function WBOpening(ByVal sCode As String, ByVal sAcct As String) As String
+        Dim lst = Rows(mService.getBalance(Request("WB_Excel", "科目列表-2013小企业.xlsx;科目余额表-2023年第1期-甲公司.xlsx;科目余额表-2023年第1期-乙公司.xlsx",
+            "<ztdm>" & sCode & "</ztdm><kjqj>202301</kjqj>")), "balance")
+        Return lst.Single(Function(r) r.Element("FAcctCode").Value = sAcct).Element("FQCYE").Value
+    End Function
+
+    <Fact>
+    Public Sub WB_TwoCompanies_EachReadsItsOwnBalanceFile()
+        Assert.Equal("300", WBOpening("-2023-2", "4001"))
+    End Sub
+
+    <Fact>
+    Public Sub WB_BlankDirection_IsDebitAsInTheChart()
+        Assert.Equal("100", WBOpening("-2023", "1001"))
     End Sub
 
     <Theory>

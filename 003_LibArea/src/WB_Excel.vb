@@ -219,6 +219,10 @@ Public Class WB_Excel
                 '不处理不相关的文件
                 Continue For
             End If
+            ' Only the file of the row's company and year is read, named as GetAccounts reads it:
+            ' 科目余额表-<year>年第<period>期-<company>.
+            Dim filename() As String = sFile.Split(New String() {"-"}, StringSplitOptions.RemoveEmptyEntries)
+            If filename.Length <> 3 OrElse filename(2).Trim <> CurrentRowItem.CompanyName OrElse Not filename(1).StartsWith(CurrentRowItem.Year & "年") Then Continue For
 
             '创建conn
             Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.iDataBased, sFilePath)
@@ -1859,14 +1863,14 @@ Public Class WB_Excel
             End If
             ' The opening balance is net debit, signed by direction. A 贷 account with B_D 0 and
             ' B_C 300 gives 300. A 借 account with B_D 200 and B_C 50 gives 150. Any direction
-            ' other than 借 counts as credit here.
-            drTemp.Item("BegBal") = (BLlist(i).B_D - BLlist(i).B_C) * (IIf(R.AcctDC = "借", 1, -1))
+            ' other than 贷, a blank one too, counts as debit, as TransferAccount sends it.
+            drTemp.Item("BegBal") = (BLlist(i).B_D - BLlist(i).B_C) * (IIf(R.AcctDC = "贷", -1, 1))
             drTemp.Item("BegQty") = BLlist(i).B_Num
             drTemp.Item("FX_CurNO") = BLlist(i).FX_Acct_WBBZ
             drTemp.Item("FX_CurName") = BLlist(i).FX_Acct_WBBZ
             ' Foreign opening amounts are netted and signed the same way as the local opening
             ' balance.
-            drTemp.Item("FX_BAmount_s") = (BLlist(i).B_WB_D - BLlist(i).B_WB_C) * (IIf(R.AcctDC = "借", 1, -1))
+            drTemp.Item("FX_BAmount_s") = (BLlist(i).B_WB_D - BLlist(i).B_WB_C) * (IIf(R.AcctDC = "贷", -1, 1))
             drTemp.Item("FX_LJ_JF") = BLlist(i).FX_BAL_LJJF
             drTemp.Item("FX_LJ_DF") = BLlist(i).FX_BAL_LJDF
             drTemp.Item("FX_LJ_JF_WB") = BLlist(i).FX_BAL_WBLJJF
