@@ -788,7 +788,7 @@ Public Class AY8xSQL
         ' This takes the debit foreign amount when it is positive, otherwise the credit foreign
         ' amount.
         str_SQL &= vbCrLf & ",case when b.jfwb>0 then b.jfwb  else b.dfwb end " & Me.AppendColName("FX_Amount_s")
-        str_SQL &= vbCrLf & ",m.mon" & Me.AppendColName("FX_Rate")
+        str_SQL &= vbCrLf & ",aw.wbfl" & Me.AppendColName("FX_Rate")
         str_SQL &= vbCrLf & ",k.jldw" & Me.AppendColName("FX_UnitID")
 
         ' The first 8 characters of pzh are the voucher group, trimmed, and the rest is the
