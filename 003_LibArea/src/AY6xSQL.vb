@@ -10,7 +10,7 @@ Imports Extend
 Public Class AY6xSQL
     Inherits LibFinCollect
     Protected Overrides Sub Initial()
-        CurrentMainConfig.DataBaseType = DataProvider.DbCate.SqlCE
+        CurrentMainConfig.DataBaseType = DataProvider.DbCate.SQLServer
         'Add Check Items
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(104, "a_km"))
         CurrentMainConfig.CheckService.GLChecker.Add(New Checker(105, "a_kmye"))
