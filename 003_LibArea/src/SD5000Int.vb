@@ -610,6 +610,8 @@ L0:
         sql &= " inner Join AA_CREDITEM B on M.CREDID = B.CREDID"
         sql &= " inner join AL_SUBJECT S on B.SubjectID=S.SubjectID "
         sql &= " Where m.credyearmonth < '" & Format(CurrentRowItem.Year, "0000") & Format(i, "00") & "'"
+        ' Accounts with a dimension already have their opening from the first part.
+        sql &= " and not (S.TOTRADER=1 or S.TODEPARTMENT=1 or S.TOEMP=1 or S.TOGOODS=1 or S.TOPROJECT=1)"
         sql &= " Group By s.subCode"
 
         sql &= " Union all "
