@@ -3,6 +3,8 @@ Imports Core.Enums
 Imports Std
 Partial Public Class LCGSSQL
     Inherits LibFinCollect
+    ''' <summary>The owner of the tables in the database OnLoadAcct last read.</summary>
+    Private mOwner As String
     Protected Overrides Sub Initial()
         CurrentMainConfig.DataBaseType = DataProvider.DbCate.MSSQL
         Me.CurrentMainConfig.CheckService.GLChecker.Add(New Checker(104, "ZWKMZD"))
@@ -63,10 +65,11 @@ Partial Public Class LCGSSQL
                 m_New.Code = Common.FormatValue(rsSqlTmp.Rows(m)(0), iDataFormat.Str, Nothing, -1)
                 m_New.Name = Common.FormatValue(rsSqlTmp.Rows(m)(1), iDataFormat.Str, Nothing, -1)
                 m_New.CompanyName = Common.FormatValue(rsSqlTmp.Rows(m)(2), iDataFormat.Str, Nothing, -1)
-                ' These keys are placeholders. GetPeriods fills m_KJRL and m_KMTX,
+                ' DBname holds the owner that qualifies every table name, as OnLoadAcct found it.
+                ' The other keys are placeholders. GetPeriods fills m_KJRL and m_KMTX,
                 ' TransferProjectType fills iProjLen, TransferAccount fills vProj, and
                 ' TransferDefine fills iMaxCount.
-                m_New.ExpPara.Add("DBname", rsTmp.Rows(n)(0))
+                m_New.ExpPara.Add("DBname", mOwner)
                 m_New.ExpPara.Add("m_KJRL", "")
                 m_New.ExpPara.Add("m_KMTX", "")
                 m_New.ExpPara.Add("iProjLen", 0)
@@ -94,7 +97,6 @@ Partial Public Class LCGSSQL
     Function OnLoadAcct(ByVal mDBName As String) As DataTable
         Dim sSql As String
         Dim rsTmp As DataTable = Nothing
-        Dim mOwner As String
         OnLoadAcct = rsTmp
         CurrentMainConfig.MainConn = ConnectService.Instance.CreateProvider(CurrentMainConfig.DataBaseType, mDBName, CurrentMainConfig.ConnectParamter.Server, CurrentMainConfig.ConnectParamter.User, CurrentMainConfig.ConnectParamter.Password)
         ' On SQL Server the owner is the user owning the LSDWCN user table in this database.
