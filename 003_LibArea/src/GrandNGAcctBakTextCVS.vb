@@ -283,9 +283,11 @@ Public Class GrandNGAcctBakTextCVS
 
         Dim sSql As String = ""
 
-        sSql = "SELECT k.kmdm"
-        sSql += vbCrLf & ",k.kmmc"
-        sSql += vbCrLf & "," & SQLOperator.GetSQLSubString(CurrentRowItem.ItemConn.ProviderType, "k.kmdm", 1, 1)
+        sSql = "SELECT k.kmdm" & AppendColName("AcctCode")
+        sSql += vbCrLf & ",k.kmmc" & AppendColName("AcctName")
+        sSql += vbCrLf & "," & SQLOperator.GetSQLSubString(CurrentRowItem.ItemConn.ProviderType, "k.kmdm", 1, 1) & AppendColName("AcctCate")
+        sSql += vbCrLf & "," & NG_DC("k") & AppendColName("AcctDC")
+        sSql += vbCrLf & " from " & fn_TBName("km.csv", "k")
 
         Return CurrentTransfer.TranData(sSql)
 
