@@ -222,7 +222,7 @@ Public Class WB_Excel
             ' Only the file of the row's company and year is read, named as GetAccounts reads it:
             ' 科目余额表-<year>年第<period>期-<company>.
             Dim filename() As String = sFile.Split(New String() {"-"}, StringSplitOptions.RemoveEmptyEntries)
-            If filename.Length <> 3 OrElse filename(2).Trim <> CurrentRowItem.CompanyName OrElse Not filename(1).StartsWith(CurrentRowItem.Year & "年") Then Continue For
+            If filename.Length <> 3 OrElse filename(2).Trim <> CurrentRowItem.CompanyName OrElse Not filename(1).Trim.StartsWith(CurrentRowItem.Year & "年") Then Continue For
 
             '创建conn
             Me.CurrentMainConfig.MainConn = ConnectService.Instance.CreateProviderFrom(Me.CurrentMainConfig.MainConn, ConnectService.UpdateCate.iDataBased, sFilePath)
